@@ -1,0 +1,20 @@
+Partial Class FormPurchaseProgress
+
+    Private ReadOnly _panelHeader As New Panel()
+    Private ReadOnly _labelTitle As New Label()
+    Private ReadOnly _panelRace As New Panel()
+    Private ReadOnly _labelRace As New Label()
+    Private ReadOnly _labelStatus As New Label()
+    Private ReadOnly _panelCurrent As New Panel()
+    Private ReadOnly _labelBetName As New Label()
+    Private ReadOnly _labelTickets As New Label()
+    Private ReadOnly _labelAmount As New Label()
+    Private ReadOnly _panelProgress As New Panel()
+    Private ReadOnly _progressBar As New Panel()
+    Private ReadOnly _labelProgress As New Label()
+    Private ReadOnly _textLog As New TextBox()
+    Private ReadOnly _panelResult As New Panel()
+    Private ReadOnly _labelResult As New Label()
+    Private ReadOnly _panelFooter As New Panel()
+    Private ReadOnly _buttonClose As New Button()
+End Class

@@ -1,0 +1,16 @@
+Option Strict On
+Option Explicit On
+
+Namespace Purchase
+''' <summary>買い方。</summary>
+Public Enum BetMethod
+    ''' <summary>
+    ''' Normal is 0, so an unset method reads as Normal.
+    ''' </summary>
+    Normal = 0
+    Box = 1
+    Formation = 2
+    Wheel = 3
+End Enum
+
+End Namespace
