@@ -51,9 +51,8 @@ Public NotInheritable Class JraClient
 
 		'ハンドラーが渡されない時は既定のハンドラーを作る
 		If handler Is Nothing Then
-			handler = New SocketsHttpHandler With {
-				.AutomaticDecompression = DecompressionMethods.All,
-				.PooledConnectionLifetime = TimeSpan.FromMinutes(5),
+			handler = New HttpClientHandler With {
+				.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate,
 				.UseCookies = True, ' Cookie はこのインスタンスだけの Cookie ジャー内に保つ
 				.CookieContainer = New CookieContainer()
 			}
@@ -180,7 +179,7 @@ Public NotInheritable Class JraClient
                              Return req
                          End Function,
                      Async Function(content As HttpContent, token As CancellationToken)
-                         Dim bytes = Await content.ReadAsByteArrayAsync(token).ConfigureAwait(False)
+                         Dim bytes = Await content.ReadAsByteArrayAsync().ConfigureAwait(False)
                          ' The body is decoded as Shift-JIS whatever charset the response
                          ' declares.
                          Return ShiftJis.GetString(bytes)
@@ -229,7 +228,7 @@ Public NotInheritable Class JraClient
         Inherits HttpRequestException
 
         Public Sub New(message As String, status As HttpStatusCode)
-            MyBase.New(message, Nothing, status)
+            MyBase.New(message)
         End Sub
     End Class
 
@@ -544,7 +543,7 @@ Public NotInheritable Class JraClient
                         ' excludes PermanentHttpException, so it is never retried, and KeyedAsync
                         ' then drops the venue's keys. The error count is raised here because this
                         ' throw skips the increment after the loop.
-                        If CInt(res.StatusCode) >= 400 AndAlso CInt(res.StatusCode) < 500 AndAlso res.StatusCode <> HttpStatusCode.TooManyRequests Then
+                        If CInt(res.StatusCode) >= 400 AndAlso CInt(res.StatusCode) < 500 AndAlso res.StatusCode <> CType(429, HttpStatusCode) Then
                             Interlocked.Increment(_errorCount)
                             Throw New PermanentHttpException(String.Format("取得に失敗しました: {0}（HTTP {1}）", label, CInt(res.StatusCode)), res.StatusCode)
                         End If
@@ -552,10 +551,10 @@ Public NotInheritable Class JraClient
                         ' 429 and 5xx back off 5 s times the attempt number (5 s, then 10 s). The
                         ' same floor is pushed onto the shared start schedule, so every other
                         ' caller waits too, not just this one.
-                        If res.StatusCode = HttpStatusCode.TooManyRequests OrElse CInt(res.StatusCode) >= 500 Then
+                        If res.StatusCode = CType(429, HttpStatusCode) OrElse CInt(res.StatusCode) >= 500 Then
                             backoff = TimeSpan.FromSeconds(5 * attempt)
                             PushBackStarts(backoff)
-                            Throw New HttpRequestException(String.Format("HTTP {0}", CInt(res.StatusCode)), Nothing, res.StatusCode)
+                            Throw New HttpRequestException(String.Format("HTTP {0}", CInt(res.StatusCode)))
                         End If
 
                         res.EnsureSuccessStatusCode()

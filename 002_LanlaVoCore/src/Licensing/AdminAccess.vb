@@ -228,7 +228,7 @@ Public Module LicenseClient
             Using res = Await http.PostAsync(url, content, ct).ConfigureAwait(False)
                 ' A non-success HTTP status throws here, so its body is never parsed.
                 res.EnsureSuccessStatusCode()
-                Dim json = Await res.Content.ReadAsStringAsync(ct).ConfigureAwait(False)
+                Dim json = Await res.Content.ReadAsStringAsync().ConfigureAwait(False)
                 Return Parse(json)
             End Using
         End Using

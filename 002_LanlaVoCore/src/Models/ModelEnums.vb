@@ -22,6 +22,7 @@ Public Enum OddsPageState
     NoData = 0        ' データなし（未発売など）
     Live = 1          ' 未確定（暫定オッズ）
     Final = 2         ' 確定
+    Unknown = 3       ' 解析前（まだ決まっていない）
 End Enum
 
 ''' <summary>レースの発売状況。</summary>

@@ -82,8 +82,8 @@ Namespace Monitoring
             Next
 
             ' ONE ranking feeds BOTH badges and BOTH row lists.
-            Dim ranks = RankDrops(From r In rows Where r.Odds.IsAvailable Select New ChangeSample With {
-                .Combination = r.Combination, .Odds = r.Odds.Value, .ChangePct = r.TopPct},
+            Dim ranks = RankDrops((From r In rows Where r.Odds.IsAvailable Select New ChangeSample With {
+                .Combination = r.Combination, .Odds = r.Odds.Value, .ChangePct = r.TopPct}),
                 settings.TopCount, settings.MaxOdds, settings.TopMinDropPct)
             For Each row In rows
                 Dim rank As Integer

@@ -176,12 +176,12 @@ Namespace Purchase
         ''' characters. Write and Verify must hash the same text for the chain to hold.
         ''' </summary>
         Public Shared Function HashOf(line As String) As String
-            Return Convert.ToHexString(SHA256.HashData(Utf8.GetBytes(line))).ToLowerInvariant()
+            Return Infrastructure.NetFx.Sha256Hex(Utf8.GetBytes(line))
         End Function
 
         Public Shared Function HashOfFile(path As String) As String
             Using fs = File.OpenRead(path)
-                Return Convert.ToHexString(SHA256.HashData(fs)).ToLowerInvariant()
+                Return Infrastructure.NetFx.Sha256Hex(fs)
             End Using
         End Function
 

@@ -162,7 +162,7 @@ Namespace Purchase
             ' compares it later.
             Dim fi As New FileInfo(fullPath)
             Return New JsonObject From {
-                {"path", Path.GetRelativePath(_directory, fi.FullName)},
+                {"path", Infrastructure.NetFx.RelativePath(_directory, fi.FullName)},
                 {"bytes", fi.Length},
                 {"sha256", HashOfFile(fi.FullName)}
             }

@@ -90,7 +90,7 @@ Namespace Purchase
             m = New Dictionary(Of String, LedgerEntry)()
             _stamps(day) = stamp
             If System.IO.File.Exists(p) Then
-                For Each line In System.IO.File.ReadAllLines(p, CsvUtil.Utf8Bom)
+                For Each line As String In System.IO.File.ReadAllLines(p, CsvUtil.Utf8Bom)
                     If String.IsNullOrWhiteSpace(line) Then Continue For
                     Try
                         Dim e = JsonSerializer.Deserialize(Of LedgerEntry)(line, JsonOptions)

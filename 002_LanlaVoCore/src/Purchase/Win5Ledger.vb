@@ -97,7 +97,7 @@ Public NotInheritable Class Win5Ledger
         Dim path = FilePath(day.Date)
         SyncLock _lock
             If IO.File.Exists(path) Then
-                For Each line In IO.File.ReadAllLines(path, CsvUtil.Utf8Bom)
+                For Each line As String In IO.File.ReadAllLines(path, CsvUtil.Utf8Bom)
                     If String.IsNullOrWhiteSpace(line) Then Continue For
                     Try
                         Dim e = JsonSerializer.Deserialize(Of Win5LedgerEntry)(line, JsonOptions)

@@ -21,7 +21,7 @@ Public Module Win5Rules
                    Select(Function(g) g.First()).ToList()
         ' If any leg is missing, the result is empty rather than partial. A duplicate leg keeps
         ' its first race.
-        Return If(list.Count = LegCount, list, Array.Empty(Of RaceInfo)())
+        Return If(list.Count = LegCount, list, CType(Array.Empty(Of RaceInfo)(), IReadOnlyList(Of RaceInfo)))
     End Function
 
     ''' <summary>対象の先頭レースの締切時刻。対象が無ければ Nothing。</summary>

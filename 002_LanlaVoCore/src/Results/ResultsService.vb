@@ -121,7 +121,7 @@ Public NotInheritable Class ResultsService
             ' if the write fails partway.
             Dim tmp As String = CachePath(day) & ".tmp"
             File.WriteAllText(tmp, JsonSerializer.Serialize(list, JsonOptions), CsvUtil.Utf8Bom)
-            File.Move(tmp, CachePath(day), True)
+            Infrastructure.NetFx.MoveOverwrite(tmp, CachePath(day))
         Catch ex As IOException
             ' ディスク書き込み失敗は更新を諦める（次回取り直す）
         Catch ex As UnauthorizedAccessException

@@ -87,7 +87,7 @@ Namespace Settings
             IO.File.WriteAllText(tempPath, Text.Json.JsonSerializer.Serialize(settings, JsonOptions))
             ' The settings file is replaced only after the full text is written, so a failure
             ' during writing leaves the old file intact. Nothing here creates the folder.
-            IO.File.Move(tempPath, path, True)
+            Infrastructure.NetFx.MoveOverwrite(tempPath, path)
         End Sub
     End Module
 End Namespace

@@ -5,18 +5,6 @@ Imports LanlaVo.Core.Infrastructure
 Imports LanlaVo.Core.Models
 
 Namespace Strategies
-    ''' <summary>自動判定の結果として表示する状態。</summary>
-    Public Enum AutoBuyOutcome
-        Bought
-        Unknown
-        DryRun
-        Test
-        Skipped
-        NoTickets
-        OverBudget
-        Failed
-    End Enum
-
     ''' <summary>
     ''' 自動買い履歴の1行（JSON Lines）。
     ''' 「いくら使ったか」は買った行だけを集計し、見送り・上限超え等は 0円とする。

@@ -282,7 +282,7 @@ Namespace Strategies
                         ' A blank or Nothing url falls back to the production address.
                         Using response = Await http.PostAsync(If(String.IsNullOrWhiteSpace(url), DefaultUrl, url),
                                                                content, cts.Token).ConfigureAwait(False)
-                            Dim body As String = Await response.Content.ReadAsStringAsync(cts.Token).ConfigureAwait(False)
+                            Dim body As String = Await response.Content.ReadAsStringAsync().ConfigureAwait(False)
                             ' 404 is checked before the general failure branch, so a missing
                             ' endpoint shows the "in preparation" message instead of a status
                             ' code.

@@ -2,16 +2,6 @@ Option Strict On
 Option Explicit On
 
 Namespace Strategies
-''' <summary>戦略の動作モード。</summary>
-Public Enum StrategyMode
-    ''' <summary>
-    ''' Off is 0, so an unset mode leaves the strategy off.
-    ''' </summary>
-    Off = 0
-    Test = 1
-    Buy = 2
-End Enum
-
 ''' <summary>BOARDタブ一覧の並び替え。</summary>
 Public Enum BoardSort
     Newest = 0      ' 新しい順

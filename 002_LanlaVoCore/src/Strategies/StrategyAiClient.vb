@@ -257,7 +257,7 @@ Namespace Strategies
                     cts.CancelAfter(TimeSpan.FromSeconds(TimeoutSeconds))
                     Using content = New StringContent(request, Encoding.UTF8, "application/json"),
                           resp = Await http.PostAsync(If(String.IsNullOrWhiteSpace(url), DefaultUrl, url), content, cts.Token).ConfigureAwait(False)
-                        Dim body = Await resp.Content.ReadAsStringAsync(cts.Token).ConfigureAwait(False)
+                        Dim body = Await resp.Content.ReadAsStringAsync().ConfigureAwait(False)
                         ' This check must stay ahead of IsSuccessStatusCode so that a missing
                         ' relay gives the "coming soon" text instead of the generic code message.
                         If resp.StatusCode = HttpStatusCode.NotFound Then

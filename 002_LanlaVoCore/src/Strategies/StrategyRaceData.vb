@@ -185,11 +185,11 @@ Namespace Strategies
                     Case "odds.win.ratio13" : Return Num(odf(0) / odf(2), "0.0###")
                     Case "odds.win.hasOnePointX" : Return If(win.Any(Function(r) r.WinOdds >= 1 AndAlso r.WinOdds < 2), "はい", "いいえ")
                     Case "odds.win.count1to9_9"
-                        Return win.Count(Function(r) r.WinOdds >= 1 AndAlso r.WinOdds < 10).ToString(ci)
-                    Case "odds.win.countUnder10" : Return win.Count(Function(r) r.WinOdds < 10).ToString(ci)
-                    Case "odds.win.countUnder20" : Return win.Count(Function(r) r.WinOdds < 20).ToString(ci)
-                    Case "odds.win.countUnder30" : Return win.Count(Function(r) r.WinOdds <= 30).ToString(ci)
-                    Case "odds.win.count20s" : Return win.Count(Function(r) r.WinOdds >= 20 AndAlso r.WinOdds < 30).ToString(ci)
+                        Return win.AsEnumerable().Count(Function(r) r.WinOdds >= 1 AndAlso r.WinOdds < 10).ToString(ci)
+                    Case "odds.win.countUnder10" : Return win.AsEnumerable().Count(Function(r) r.WinOdds < 10).ToString(ci)
+                    Case "odds.win.countUnder20" : Return win.AsEnumerable().Count(Function(r) r.WinOdds < 20).ToString(ci)
+                    Case "odds.win.countUnder30" : Return win.AsEnumerable().Count(Function(r) r.WinOdds <= 30).ToString(ci)
+                    Case "odds.win.count20s" : Return win.AsEnumerable().Count(Function(r) r.WinOdds >= 20 AndAlso r.WinOdds < 30).ToString(ci)
                     Case "odds.win.max" : Return If(win.Count = 0, Nothing, Num(win.Max(Function(r) r.WinOdds), "0.0##"))
                     Case Else : Return Nothing
                 End Select
@@ -207,7 +207,7 @@ Namespace Strategies
                 ' 賭式ごとの、有効なオッズの件数
                 If key = $"odds.{kv.Key}.count" Then
                     If Not HasOdds(kv.Value) Then Return Nothing
-                    Return OddsOf(kv.Value).Values.Count(Function(v) v.Value.IsAvailable).ToString(ci)
+                    Return OddsOf(kv.Value).Values.AsEnumerable().Count(Function(v) v.Value.IsAvailable).ToString(ci)
                 End If
             Next
             Return Nothing

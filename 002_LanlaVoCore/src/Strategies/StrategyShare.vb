@@ -87,7 +87,7 @@ Namespace Strategies
             Using ms As New MemoryStream()
                 ' leaveOpen keeps ms usable after z is disposed. Disposing z writes the final
                 ' compressed block, so ms.ToArray() must run only after this inner Using ends.
-                Using z As New ZLibStream(ms, CompressionLevel.SmallestSize, leaveOpen:=True)
+                Using z As New ZLibStream(ms, CompressionLevel.Optimal, leaveOpen:=True)
                     z.Write(raw, 0, raw.Length)
                 End Using
                 ' This makes Base64url without padding: "+" and "/" become "-" and "_", and "=" is
@@ -173,7 +173,7 @@ Namespace Strategies
             Dim res = Parse(text, now)
             ' This replaces the text hash from Parse with the hash of the file bytes as read.
             ' Failures before Parse leave Sha256 empty.
-            res.Sha256 = Convert.ToHexString(SHA256.HashData(bytes)).ToLowerInvariant()
+            res.Sha256 = Infrastructure.NetFx.Sha256Hex(bytes)
             Return res
         End Function
 
@@ -189,7 +189,7 @@ Namespace Strategies
             Dim res As New StrategyShareResult()
             Dim source = If(text, "")
             '' 監査で照合できるよう、受け取った文の SHA-256 を記録しておく。
-            res.Sha256 = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(source))).ToLowerInvariant()
+            res.Sha256 = Infrastructure.NetFx.Sha256Hex(Encoding.UTF8.GetBytes(source))
             If source.Trim() = "" Then _
                 Return Fail(res, "読み込む買い方がありません。共有された文字（またはファイル）を確かめてください。")
             If source.Length > MaxInputLength Then _

@@ -64,8 +64,8 @@ Namespace Strategies
             If s.FilePath = "" Then s.FilePath = NewPath(s.Name, now)
             '' 途中で壊れないよう、仮の名前へ書いてから置き換える。
             Dim tmp = s.FilePath & ".tmp"
-            File.WriteAllText(tmp, StrategyJson.ToJson(s, full:=True), New UTF8Encoding(False))
-            File.Move(tmp, s.FilePath, True)
+            File.WriteAllText(tmp, StrategyJson.ToJson(s, indented:=True), New UTF8Encoding(False))
+            Infrastructure.NetFx.MoveOverwrite(tmp, s.FilePath)
             ' The save is logged only after the move succeeds, and Changed is raised last.
             Audit?.Write("strategy.saved", $"買い方を保存しました: 「{s.Name}」（{ModeText(s.Mode)}）",
                          New JsonObject() From {{"strategy", AutoBuyPlanner.AuditStrategy(s)}, {"sourceText", s.SourceText}})

@@ -56,7 +56,7 @@ Public NotInheritable Class UpdateChecker
         ' cache has stored.
         Dim cacheBust = url & sep & "t=" & DateTime.UtcNow.Ticks.ToString()
         ' Network, HTTP status and cancellation errors are not caught here.
-        Dim json = Await http.GetStringAsync(cacheBust, ct).ConfigureAwait(False)
+        Dim json = Await http.GetStringAsync(cacheBust).ConfigureAwait(False)
         Dim manifest = UpdateManifest.Parse(json)
         Return New UpdateCheckResult(manifest, currentVersion)
     End Function

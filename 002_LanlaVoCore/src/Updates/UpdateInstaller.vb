@@ -174,9 +174,9 @@ Namespace Updates
         ''' <summary>ファイルをハッシュ化し、小文字16進の SHA-256（64桁）を返す。</summary>
         Public Shared Function ComputeSha256(filePath As String) As String
             Using fs = File.OpenRead(filePath)
-                ' Convert.ToHexString returns uppercase, so it is lowercased here. The result is
+                ' The hash is returned in lowercase hex. The result is
                 ' always 64 characters.
-                Return Convert.ToHexString(SHA256.HashData(fs)).ToLowerInvariant()
+                Return Infrastructure.NetFx.Sha256Hex(fs)
             End Using
         End Function
 
@@ -299,7 +299,7 @@ Namespace Updates
                 ' Without Content-Length the total is 0, so progress consumers must handle a total
                 ' of 0.
                 Dim total = resp.Content.Headers.ContentLength.GetValueOrDefault()
-                Using src = Await resp.Content.ReadAsStreamAsync(ct).ConfigureAwait(False)
+                Using src = Await resp.Content.ReadAsStreamAsync().ConfigureAwait(False)
                     ' File.Create truncates a leftover file of the same name.
                     Using dst = File.Create(destPath)
                         ' An upper bound of 81919 gives an 81,920-byte (80 KiB) buffer.

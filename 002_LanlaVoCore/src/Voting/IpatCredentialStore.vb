@@ -67,7 +67,7 @@ Public NotInheritable Class IpatCredentialStore
             ' if the write fails midway.
             Dim tmp = FilePath & ".tmp"
             File.WriteAllBytes(tmp, cipher)
-            File.Move(tmp, FilePath, overwrite:=True)
+            Infrastructure.NetFx.MoveOverwrite(tmp, FilePath)
         Finally
             Array.Clear(json, 0, json.Length) ' 機密バッファを消去
         End Try
