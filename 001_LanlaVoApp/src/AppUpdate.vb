@@ -119,7 +119,7 @@ Module AppUpdate
         Try
             Dim startInfo As New ProcessStartInfo(IO.Path.Combine(AppDirectory, ExeFileName))
             ' Passes this process's id to the new instance, e.g. "--updated-from=4120".
-            startInfo.Arguments = "--updated-from=" & Environment.ProcessId.ToString()
+            startInfo.Arguments = "--updated-from=" & Process.GetCurrentProcess().Id.ToString()
             startInfo.WorkingDirectory = AppDirectory
             startInfo.UseShellExecute = False
             System.Diagnostics.Process.Start(startInfo)

@@ -144,7 +144,7 @@ Partial Public NotInheritable Class BetAutomationService
         Catch ex As Exception
             ' A failing log sink is ignored so False is still returned.
             Try
-                If LogSink IsNot Nothing Then LogSink($"[警告] 事前ウォームアップに失敗: {ex.Message}")
+                If LogSink IsNot Nothing Then LogSink.Invoke($"[警告] 事前ウォームアップに失敗: {ex.Message}")
             Catch
             End Try
             Return False

@@ -29,7 +29,7 @@ Partial Public NotInheritable Class BetAutomationService
         Dim seen As New HashSet(Of String)()
         Dim combos As New List(Of Integer())()
         For Each first In firsts
-            For Each second In seconds
+            For Each second As Integer In seconds
                 ' A trio never repeats a horse; a horse listed in several columns can still
                 ' fill a different position.
                 If second <> first Then

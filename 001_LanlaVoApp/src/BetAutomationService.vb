@@ -73,11 +73,16 @@ Partial Public NotInheritable Class BetAutomationService
                "（実際の購入では全回を続けて投票します）。"
     End Function
 
+    ''' <summary>購入手順の進み具合を、経過時間つきでログに出す。</summary>
+    Private Sub ReportProgress(sw As Stopwatch, [step] As String, unitText As String, count As Integer)
+        LogLine($"[{sw.Elapsed.TotalSeconds:0.0}秒] {[step]}（{count}頭・{unitText}）")
+    End Sub
+
     Private Sub LogLine(msg As String)
         ' Sink exceptions are swallowed so logging can never interrupt a purchase step.
         Try
             If LogSink Is Nothing Then Return
-            LogSink(msg)
+            LogSink.Invoke(msg)
         Catch
         End Try
     End Sub

@@ -228,7 +228,7 @@ Friend Module BoardDialogs
             Dim titleBox As TextBox = NewText(40, False, If(editing, existing.Title, ""))
             Dim titleField As New LightField(titleBox, False, Nothing, Nothing, True) With {.Width = W}
             Dim descriptionBox As TextBox = NewText(1000, True, If(editing, existing.Description, ""))
-            descriptionBox.PlaceholderText = "どんな考えの買い方か・ねらい・使うときの注意など"
+            descriptionBox.SetPlaceholder("どんな考えの買い方か・ねらい・使うときの注意など")
             Dim descriptionField As New LightField(descriptionBox, True, Nothing, Nothing, True) With {.Width = W, .Height = 170}
             Dim counter As New Label With {.AutoSize = False, .Width = W,
                                            .Height = StrategyForm.LineHeight(LightTheme.TinyFont) + 4,

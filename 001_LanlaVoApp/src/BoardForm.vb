@@ -19,7 +19,7 @@ Partial Friend NotInheritable Class BoardForm
     ''' is used to look up the sort. Index 0 is also assumed to be Latest after posting.
     ''' </summary>
     Private Shared ReadOnly SortChoices As (Sort As BoardSort, Text As String)() = New (BoardSort, String)() {
-        (BoardSort.Latest, "新しい順"),
+        (BoardSort.Newest, "新しい順"),
         (BoardSort.Downloads, "ダウンロードの多い順"),
         (BoardSort.Recent, "この30日の人気")
     }
@@ -182,7 +182,7 @@ Partial Friend NotInheritable Class BoardForm
         _queryBox.Font = LightTheme.BodyFont
         _queryBox.ForeColor = LightTheme.TextColor
         _queryBox.MaxLength = 50
-        _queryBox.PlaceholderText = "名前・説明・ニックネームで探す"
+        _queryBox.SetPlaceholder("名前・説明・ニックネームで探す")
         AddHandler _queryBox.KeyDown, Async Sub(s, e)
                                           If e.KeyCode = Keys.Enter Then
                                               ' Suppressing the key press stops the Enter from

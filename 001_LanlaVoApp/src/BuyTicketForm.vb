@@ -1235,7 +1235,7 @@ Partial Friend NotInheritable Class BuyTicketForm
         Else
             ' Confirmed odds are named as such. Otherwise the time the odds were fetched is
             ' shown, since live odds can still move.
-            Dim basis = If(snapshot.State = OddsPageState.Confirmed, "確定オッズ", $"{snapshot.FetchedAt:HH:mm:ss} 取得のオッズ")
+            Dim basis = If(snapshot.State = OddsPageState.Final, "確定オッズ", $"{snapshot.FetchedAt:HH:mm:ss} 取得のオッズ")
             Dim line = $"的中時の払戻（{basis}）: "
             ' The range runs from the lowest low payout to the highest high payout among the
             ' lines that have odds.
@@ -1581,8 +1581,8 @@ Partial Friend NotInheritable Class BuyTicketForm
                 Dim reason = If(g.Reasons.Count > 0, String.Join(Environment.NewLine, g.Reasons), _purchase.LastRefusal)
                 MessageBox.Show(Me, $"購入しませんでした。{Environment.NewLine}{reason}", "即PATで購入する", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
-                Dim placed = list.Where(Function(e) e.Status = LedgerStatus.Placed OrElse e.Status = LedgerStatus.DryRun).ToList()
-                Dim uncertain = list.Where(Function(e) e.Status = LedgerStatus.Uncertain).ToList()
+                Dim placed = list.Where(Function(e) e.Status = LedgerStatus.Confirmed OrElse e.Status = LedgerStatus.DryRun).ToList()
+                Dim uncertain = list.Where(Function(e) e.Status = LedgerStatus.Unknown).ToList()
                 Dim missed = list.Where(Function(e) e.Status = LedgerStatus.Failed).ToList()
                 ' The list is cleared and the form closed only when every entry was placed (or
                 ' dry-run). Any failed or uncertain entry keeps the form open with a report.

@@ -12,8 +12,31 @@ Friend Enum LightButtonKind
     Secondary = 1
 End Enum
 
-Friend Enum ToolButtonKind
-    Primary = 0
-    View = 1
-    Quiet = 2
-End Enum
+
+Friend Module ControlHelpers
+    ''' <summary>
+    ''' 空欄のときに薄い案内文を出す（TextBox.PlaceholderText の代わり。.NET Framework と Mono には無い）。
+    ''' もう一度呼ぶと文を差し替える。
+    ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
+    Friend Sub SetPlaceholder(box As TextBox, text As String)
+        Dim cue As Label = box.Controls.OfType(Of Label)().FirstOrDefault(Function(l) "cue".Equals(l.Tag))
+        If cue Is Nothing Then
+            cue = New Label With {.Tag = "cue", .AutoSize = True, .Location = New Point(2, 2), .Cursor = Cursors.IBeam}
+            box.Controls.Add(cue)
+            Dim sync As Action = Sub()
+                           cue.Font = box.Font
+                           cue.BackColor = box.BackColor
+                           cue.ForeColor = Color.FromArgb(140, box.ForeColor)
+                           cue.Visible = box.TextLength = 0 AndAlso Not box.Focused
+                       End Sub
+            AddHandler box.TextChanged, Sub() sync()
+            AddHandler box.GotFocus, Sub() sync()
+            AddHandler box.LostFocus, Sub() sync()
+            AddHandler box.BackColorChanged, Sub() sync()
+            AddHandler cue.Click, Sub() box.Focus()
+            sync()
+        End If
+        cue.Text = text
+    End Sub
+End Module

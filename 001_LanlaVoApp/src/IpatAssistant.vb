@@ -127,7 +127,7 @@ Friend NotInheritable Class IpatAssistant
         Dim outcomes As New List(Of BetOutcome)()
         Dim allCombos As List(Of String) = BetCart.ExpandCartItemCombos(item)
         If result.Succeeded.Contains(item) Then
-            outcomes.Add(MakeOutcome(bt, allCombos, item.AmountYen, If(result.WasDryRun, LedgerStatus.Input, LedgerStatus.Purchased), ""))
+            outcomes.Add(MakeOutcome(bt, allCombos, item.AmountYen, If(result.WasDryRun, LedgerStatus.DryRun, LedgerStatus.Confirmed), ""))
             Return outcomes
         End If
         ' 項目ごとのエラーがなければ全体の最初のエラーを使う。
@@ -156,7 +156,7 @@ Friend NotInheritable Class IpatAssistant
         End If
         ' Key 0 means nothing was voted for that combo, so that group is dropped. The
         ' partial-stop message therefore appears only beside a failed part.
-        Dim baseStatus As LedgerStatus = If(unconfirmed, LedgerStatus.Unconfirmed, LedgerStatus.Purchased)
+        Dim baseStatus As LedgerStatus = If(unconfirmed, LedgerStatus.Unknown, LedgerStatus.Confirmed)
         ' 投票できた金額ごとにまとめる。
         For Each grp As IGrouping(Of Integer, String) In allCombos.
                 GroupBy(Function(c) item.AmountYen - (If(failedPerCombo.ContainsKey(c), failedPerCombo(c), 0))).
@@ -222,7 +222,7 @@ Friend NotInheritable Class IpatAssistant
         Next
         ' Only Purchased counts toward the total, so DryRun input and unconfirmed amounts are
         ' excluded. The sum is done in Long so it cannot overflow.
-        Dim total As Long = outcome.Outcomes.Where(Function(o) o.Status = LedgerStatus.Purchased).Sum(Function(o As BetOutcome) As Long
+        Dim total As Long = outcome.Outcomes.Where(Function(o) o.Status = LedgerStatus.Confirmed).Sum(Function(o As BetOutcome) As Long
                                                                                                              Return CLng(o.UnitYen) * o.Combinations.Count
                                                                                                          End Function)
         ' TotalYen is an Integer, so the total is clamped to Int32.MaxValue.

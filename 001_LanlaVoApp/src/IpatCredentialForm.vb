@@ -44,7 +44,7 @@ Friend NotInheritable Class IpatCredentialForm
                 .Text = "即PAT のログインに使う4つの番号を保存すると、馬券を買うとき・購入限度額を読むときに、自動でログインします。",
                 .AutoSize = True,
                 .MaximumSize = New Size(520, 0),
-                .ForeColor = TextColor,
+                .ForeColor = Theme.TextColor,
                 .Margin = New Padding(0, 0, 0, 12)
             }
             .Controls.Add(intro, 0, row)
@@ -80,7 +80,7 @@ Friend NotInheritable Class IpatCredentialForm
                 .AutoSize = True,
                 .MaximumSize = New Size(520, 0),
                 .ForeColor = DimColor,
-                .Font = SmallFont,
+                .Font = Theme.SmallFont,
                 .Margin = New Padding(0, 10, 0, 6)
             }
             .Controls.Add(note, 0, row)
@@ -104,7 +104,7 @@ Friend NotInheritable Class IpatCredentialForm
         Dim save As New Button() With {.Text = "保存", .AutoSize = True, .MinimumSize = New Size(90, 32)}
         Dim cancel As New Button() With {.Text = "キャンセル", .AutoSize = True, .MinimumSize = New Size(90, 32), .Margin = New Padding(8, 0, 0, 0), .DialogResult = DialogResult.Cancel}
         Dim delete As New Button() With {.Text = "保存した情報を消す", .AutoSize = True, .MinimumSize = New Size(140, 32), .Margin = New Padding(8, 0, 0, 0)}
-        StyleButton(save, AccentColor)
+        StyleButton(save, Theme.AccentColor)
         StyleButton(cancel)
         StyleButton(delete)
         ' The save button has no DialogResult, so Enter (AcceptButton) and clicks run validation,
@@ -128,8 +128,8 @@ Friend NotInheritable Class IpatCredentialForm
         If _existing IsNot Nothing Then
             _inetId.Text = _existing.InetId
             _subscriberNo.Text = _existing.SubscriberNo
-            _pin.PlaceholderText = "変えないときは空のまま"
-            _parsNo.PlaceholderText = "変えないときは空のまま"
+            _pin.SetPlaceholder("変えないときは空のまま")
+            _parsNo.SetPlaceholder("変えないときは空のまま")
         End If
         ' This checks Exists rather than _existing, so stored data that could not be decrypted can
         ' still be deleted.
@@ -141,7 +141,7 @@ Friend NotInheritable Class IpatCredentialForm
     ''' row.
     ''' </summary>
     Private Shared Sub AddField(layout As TableLayoutPanel, ByRef row As Integer, labelText As String, box As TextBox, maxLength As Integer, secret As Boolean)
-        layout.Controls.Add(New Label() With {.Text = labelText, .AutoSize = True, .ForeColor = TextColor, .Margin = New Padding(0, 6, 0, 0)}, 0, row)
+        layout.Controls.Add(New Label() With {.Text = labelText, .AutoSize = True, .ForeColor = Theme.TextColor, .Margin = New Padding(0, 6, 0, 0)}, 0, row)
         box.Width = 220
         box.MaxLength = maxLength
         box.UseSystemPasswordChar = secret

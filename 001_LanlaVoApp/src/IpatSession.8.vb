@@ -53,7 +53,7 @@ Partial Friend NotInheritable Class IpatSession
     ''' 指定したさまざまなセレクタ（ボタンやリンクなど）のうち、最初に表示されているチェックを済ませ、クリック（する）する
     ''' </summary>
     ''' <param name="selectors">ラベルテキストのバリエーション（クリックするボタンやリンクなどの。IEnumerable(Of String)型）</param>
-    Private Async Function ClickFirstVisibleAsync(page As IPage, selectors As IEnumerable(Of String)) As Task
+    Private Async Function ClickFirstVisibleAsync(page As IPage, ParamArray selectors As String()) As Task
         Dim frames = page.Frames.ToList()
 
         For Each selector As String In selectors

@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class IpatSession
                         Dim res = Await w.PurchaseAsync(p).ConfigureAwait(True)
                         ' DryRun is tested first, so a dry-run result is never recorded as Failed
                         ' or Submitted.
-                        status = If(res.DryRun, LedgerStatus.DryRun, If(res.Failed, LedgerStatus.Failed, LedgerStatus.Submitted))
+                        status = If(res.DryRun, LedgerStatus.DryRun, If(res.Failed, LedgerStatus.Failed, LedgerStatus.Unknown))
                         msg = res.Message
                     Catch ex As Exception
                         status = LedgerStatus.Failed
@@ -113,7 +113,7 @@ Partial Friend NotInheritable Class IpatSession
                 Next
 
                 ' This count includes parts that were never tried after an earlier failure.
-                Dim failCount = r.Parts.Count(Function(p) p.Item2 = LedgerStatus.Failed)
+                Dim failCount = r.Parts.AsEnumerable().Count(Function(p) p.Item2 = LedgerStatus.Failed)
                 If failCount = 0 Then
                     doProgress.ShowSuccess(If(DryRun, "WIN5 の動作確認が終わりました ( 購入していません )", "WIN5 の「購入する」を送りました。即PAT の投票履歴で確かめてください"))
                     doProgress.AutoCloseAfter(ProgressAutoCloseSeconds)
@@ -123,7 +123,7 @@ Partial Friend NotInheritable Class IpatSession
                     doProgress.ShowPartial($"WIN5: 送信 {r.Parts.Count - failCount} 回 / 失敗・未投票 {failCount} 回")
                 End If
                 ' 送信できた分があれば購入限度額を読み直す
-                If r.Parts.Any(Function(p) p.Item2 = LedgerStatus.Submitted) Then
+                If r.Parts.Any(Function(p) p.Item2 = LedgerStatus.Unknown) Then
                     Try
                         doProgress.AppendLog("購入限度額を更新しています…")
                         Await GoBetHomeAsync().ConfigureAwait(True)

@@ -18,8 +18,10 @@ Partial Friend NotInheritable Class IpatSession
         DebugDirectory = System.AppContext.BaseDirectory
     End Sub
 
-    Private Const LoginUrl As String = "https://www.ipat.jra.go.jp/"
-    Private Const BetHomeUrl As String = "https://www.ipat.jra.go.jp/2017/pw_890_i.cgi#!/"
+    ' LANLAVO_IPAT_BASE replaces https://www.ipat.jra.go.jp when set (another server for running and testing).
+    Private Shared ReadOnly IpatBase As String = Core.Jra.JraUrls.BaseFrom(Environment.GetEnvironmentVariable("LANLAVO_IPAT_BASE"), "https://www.ipat.jra.go.jp")
+    Private Shared ReadOnly LoginUrl As String = IpatBase & "/"
+    Private Shared ReadOnly BetHomeUrl As String = IpatBase & "/2017/pw_890_i.cgi#!/"
     Private Const ProgressAutoCloseSeconds As Integer = 10
 
     Private _playwright As IPlaywright

@@ -63,7 +63,7 @@ Friend NotInheritable Class LicenseForm : Inherits Form
         ' Typed keys are upper-cased at once; the key is normalized again before it is checked.
         _keyBox.CharacterCasing = CharacterCasing.Upper
         _keyBox.Text = settings.License.Key
-        _keyBox.PlaceholderText = "OEH-XXXX-XXXX-XXXX-XXXX"
+        _keyBox.SetPlaceholder("OEH-XXXX-XXXX-XXXX-XXXX")
         body.Controls.Add(_keyBox)
 
         _checkButton.Text = "確認する"

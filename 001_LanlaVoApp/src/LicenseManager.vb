@@ -44,8 +44,8 @@ Friend Module LicenseManager
                 End Try
                 ' "ProductId|MachineName|LanlaVo" hashes to 64 lowercase hex characters; changing
                 ' this format changes the ID sent for every PC.
-                cached = Convert.ToHexString(
-                    SHA256.HashData(Encoding.UTF8.GetBytes($"{machineId}|{Environment.MachineName}|LanlaVo"))).ToLowerInvariant()
+                cached = NetFx.Sha256Hex(
+                    Encoding.UTF8.GetBytes($"{machineId}|{Environment.MachineName}|LanlaVo"))
             End If
             Return cached
         End Get

@@ -144,7 +144,7 @@ Friend NotInheritable Class LightButton
                 face = AccentHoverColor
                 fore = Color.White
             Else
-                face = AccentColor
+                face = LightTheme.AccentColor
                 fore = Color.White
             End If
 
@@ -159,14 +159,14 @@ Friend NotInheritable Class LightButton
                 fore = DisabledTextColor
             ElseIf _pressed Then
                 face = GrayChipBack
-                fore = TextColor
+                fore = LightTheme.TextColor
             ElseIf _hover Then
                 face = PageColor
-                fore = TextColor
+                fore = LightTheme.TextColor
                 border = ColorTranslator.FromHtml("#C9C3B9")
             Else
                 face = CardColor
-                fore = TextColor
+                fore = LightTheme.TextColor
             End If
         End If
 
@@ -194,7 +194,7 @@ Friend NotInheritable Class LightButton
             ' The ring is inset 3px. It is white on the accent face and accent colour elsewhere,
             ' and is drawn only when the focus came from the keyboard.
             Using pen As New Pen(
-                If(_kind = LightButtonKind.Primary, Color.White, AccentColor),
+                If(_kind = LightButtonKind.Primary, Color.White, LightTheme.AccentColor),
                 1.5F
             )
                 Using path = RoundShape.RoundedPath(

@@ -45,7 +45,7 @@ Friend NotInheritable Class LightField
         If showFocus Then
 
             ' The focus colour follows the inner control's Enter and Leave, not the field's own.
-            AddHandler inner.Enter, Sub(s, e) SetBorder(AccentColor)
+            AddHandler inner.Enter, Sub(s, e) SetBorder(LightTheme.AccentColor)
             AddHandler inner.Leave, Sub(s, e) SetBorder(_restBorder)
         End If
     End Sub

@@ -123,9 +123,9 @@ Partial Friend NotInheritable Class MainForm
                 ' Each part gets its own row, with the dry-run flag taken from that part's status
                 ' and the parent order's fingerprint attached. Failed whole-order rows pass
                 ' Nothing instead.
-                Dim partEntry = Win5LedgerEntry.FromOrder(part.Order, part.Status = LedgerStatus.DryRunChecked, part.Status, executedAt,
+                Dim partEntry = Win5LedgerEntry.FromOrder(part.Order, part.Status = LedgerStatus.DryRun, part.Status, executedAt,
                     order.Fingerprint)
-                partEntry.Message = part.Message
+                partEntry.Message = part.Detail
                 _win5Ledger.Append(partEntry)
                 entries.Add(partEntry)
             Next
@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class MainForm
         For Each entry In entries
             ' Any status other than a dry-run check or a failure is logged as sent and still
             ' needing a check.
-            Dim statusText = If(entry.Status = LedgerStatus.DryRunChecked, "動作確認",
+            Dim statusText = If(entry.Status = LedgerStatus.DryRun, "動作確認",
                 If(entry.Status = LedgerStatus.Failed, "[注意] 失敗", "送信済み（要確認）"))
             AppendLog(executedAt, $"[WIN5] {statusText}: {entry.Points:#,0}点 {entry.TotalYen:#,0}円 {entry.Message}")
         Next

@@ -113,6 +113,12 @@ Partial Friend NotInheritable Class MainForm
         rb.FlatAppearance.BorderColor = If(rb.Checked, Theme.AccentColor, Theme.BorderColor)
     End Sub
 
+    ''' <summary>オッズ表と右の列の幅を配る。右の列は帯の半分まで、360〜660px。</summary>
+    Private Sub LayoutBand(band As Panel, side As Control)
+        Dim w = Math.Max(360, Math.Min(660, band.ClientSize.Width \ 2))
+        If side.Width <> w Then side.Width = w
+    End Sub
+
     Private Function BuildSide() As Control
         Dim side As New Panel With {
             .Dock = DockStyle.Right,

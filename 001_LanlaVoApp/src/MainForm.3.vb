@@ -91,6 +91,11 @@ Partial Friend NotInheritable Class MainForm
                                r.Deadline > now).ToList()
     End Function
 
+    ''' <summary>自動購入の対象にするレースか（監視対象の会場）。</summary>
+    Private Function MatchesFilter(race As RaceInfo) As Boolean
+        Return _settings.Monitor.IsVenueEnabled(race.Key.PlaceCode)
+    End Function
+
     Private Sub RefreshRaceList()
         _listDirty = False
         _lastListRefresh = _clock.Now
@@ -276,7 +281,7 @@ Partial Friend NotInheritable Class MainForm
                                   ' Every number in the combination is pulled out, so "3-7" gives
                                   ' [3, 7]; the row is kept only if it holds all selected numbers,
                                   ' in any order.
-                                  Dim nums = Regex.Matches(row.Combination, "\d+").
+                                  Dim nums = Regex.Matches(row.Combination, "\d+").Cast(Of Match)().
                                       Select(Function(m) Integer.Parse(m.Value)).ToList()
                                   Return filterNums.All(Function(n) nums.Contains(n))
                               End Function).ToList()
@@ -296,7 +301,7 @@ Partial Friend NotInheritable Class MainForm
 
         Dim stateText As String
         Select Case latest.State
-            Case OddsPageState.OnSale
+            Case OddsPageState.Live
                 stateText = String.Format("発売中（サイトのオッズ更新 {0}）",
                     If(latest.SiteUpdatedAt.HasValue, latest.SiteUpdatedAt.Value.ToString("hh\:mm"), "-"))
             Case OddsPageState.Final
@@ -314,7 +319,7 @@ Partial Friend NotInheritable Class MainForm
     ''' <summary>下落TOPの比較基準の表示名。</summary>
     Friend Shared Function TopBasisName(basis As TopMoverBasis) As String
         Select Case basis
-            Case TopMoverBasis.Start
+            Case TopMoverBasis.SinceStart
                 Return "監視開始比"
             Case TopMoverBasis.Previous
                 Return "前回比"

@@ -11,7 +11,7 @@ Partial Friend NotInheritable Class MainForm
     Private Function LiveHeading(now As Date) As String
         ' Only races with a known time that have not ended, at enabled venues, count for the
         ' heading.
-        Dim races = _monitor.GetRaces().Where(Function(r) r.TimeKnown AndAlso r.Status <> RaceSaleStatus.Ended AndAlso _settings.Monitor.IsVenueEnabled(r.Key.PlaceCode)).ToList()
+        Dim races = _monitor.GetRaces().Where(Function(r) r.TimeKnown AndAlso r.Status <> RaceSaleStatus.Closed AndAlso _settings.Monitor.IsVenueEnabled(r.Key.PlaceCode)).ToList()
         ' 直近に発走したレース（発走済みの中でもっとも後の発走）と次に発走するレース（未発走の中でもっとも早い締切）をそれぞれ1件ずつ表示。
         Dim lastRace = races.Where(Function(r) r.StartTime <= now).OrderByDescending(Function(r) r.StartTime).FirstOrDefault()
         ' The next race is chosen by earliest betting deadline among races not yet started, so it

@@ -21,11 +21,11 @@ Partial Friend NotInheritable Class MainForm
         ' Candidate and Skipped entries never reach the rows, so only placed, test and unverified
         ' bets are listed.
         Dim entries = _purchaseLedger.Entries(day).Where(
-            Function(e) e.Status <> LedgerStatus.Candidate AndAlso e.Status <> LedgerStatus.Skipped).ToList()
+            Function(e) e.Status <> LedgerStatus.Prepared AndAlso e.Status <> LedgerStatus.DryRun).ToList()
         ' ToDictionary throws if two results or races produce the same key string. Only results on
         ' physical competition days are matched.
         Dim resultMap = _results.GetResults(day).Where(
-            Function(r) CompetitionDay.IsPhysical(r.Race.Date)).
+            Function(r) CompetitionDay.IsPhysical(r.Race.RaceDate)).
             ToDictionary(Function(r) r.Race.ToString())
         Dim raceMap = _monitor.GetRaces().ToDictionary(Function(r) r.Key.ToString())
         Dim rows As New List(Of BetRow)()
@@ -39,8 +39,8 @@ Partial Friend NotInheritable Class MainForm
             ' descending order below.
             If raceMap.TryGetValue(entry.Race, race) AndAlso race.TimeKnown Then row.Start = race.StartTime
             Dim result As RaceResult = Nothing
-            Dim dry = entry.Status = LedgerStatus.Dry
-            If entry.Status = LedgerStatus.Skipped Then
+            Dim dry = entry.Status = LedgerStatus.Test
+            If entry.Status = LedgerStatus.DryRun Then
                 row.ResultText = "動作確認（購入なし）"
                 row.ResultColor = Theme.FaintColor
             ElseIf resultMap.TryGetValue(entry.Race, result) Then
@@ -55,11 +55,11 @@ Partial Friend NotInheritable Class MainForm
                     row.ResultText = $"{If(dry, "テストはずれ", "はずれ")}（{result.OrderText}）"
                     row.ResultColor = Theme.FaintColor
                 End If
-                If entry.Status = LedgerStatus.Unverified Then row.ResultText &= " ※要確認"
+                If entry.Status = LedgerStatus.Unknown Then row.ResultText &= " ※要確認"
             ElseIf dry Then
                 row.ResultText = "テスト（購入なし）"
                 row.ResultColor = Theme.BlueColor
-            ElseIf entry.Status = LedgerStatus.Unverified Then
+            ElseIf entry.Status = LedgerStatus.Unknown Then
                 row.ResultText = "要確認"
                 row.ResultColor = Theme.AmberColor
             ElseIf row.Start IsNot Nothing AndAlso row.Start.Value > now Then
@@ -75,7 +75,7 @@ Partial Friend NotInheritable Class MainForm
         rows = rows.OrderByDescending(Function(r) r.Start).
                     ThenByDescending(Function(r) r.Race.ToString()).
                     ThenBy(Function(r) r.Entry.BetType).
-                    ThenBy(Function(r) r.Entry.DecidedAt).ToList()
+                    ThenBy(Function(r) r.Entry.Time).ToList()
         ' The grid and labels are rebuilt only when this string changes. A change not reflected in
         ' row keys, selection, live race or result count does not trigger a redraw.
         Dim signature = String.Join("|", rows.Select(Function(r) r.Key)) & $"#{ _selectedRace }#{ _liveRace }#{ resultMap.Count }"
@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class MainForm
         Dim decided = bought.Where(Function(r) r.Decided).ToList()
         Dim payoutTotal = decided.Sum(Function(r) r.PayoutYen)
         Dim decidedCost = decided.Sum(Function(r) r.Entry.TotalYen)
-        Dim dryEntries = rows.Where(Function(r) r.Entry.Status = LedgerStatus.Dry).ToList()
+        Dim dryEntries = rows.Where(Function(r) r.Entry.Status = LedgerStatus.Test).ToList()
         Dim dryPayout = ""
         If dryEntries.Count > 0 Then
             Dim dryDecided = dryEntries.Where(Function(r) r.Decided).ToList()
@@ -116,7 +116,7 @@ Partial Friend NotInheritable Class MainForm
             ' Bought picks for the race take precedence over test picks in the detail line.
             Dim selected = rows.Where(Function(r) r.Race = race AndAlso r.Bought).ToList()
             Dim testPicks = rows.Where(
-                Function(r) r.Race = race AndAlso r.Entry.Status = LedgerStatus.Dry).ToList()
+                Function(r) r.Race = race AndAlso r.Entry.Status = LedgerStatus.Test).ToList()
             Dim result As RaceResult = Nothing
             resultMap.TryGetValue(race.ToString(), result)
             Dim parts As New List(Of String)() From {$"選択中 {race.DisplayName}"}
@@ -130,7 +130,7 @@ Partial Friend NotInheritable Class MainForm
             If result IsNot Nothing Then
                 ' The line shows only the 3連単 payout. The tooltip lists every bet type that has a
                 ' payout.
-                Dim payout = result.PayoutOf(BetType.Sanrentan)
+                Dim payout = result.PayoutOf(BetType.Trifecta)
                 parts.Add($"結果 { result.OrderText }" & If(payout Is Nothing, "", $"（3連単 ¥{ payout.PayoutYen:#,0}）"))
                 If selected.Count > 0 Then
                     Dim hit = selected.Sum(Function(r) r.PayoutYen)
@@ -149,7 +149,7 @@ Partial Friend NotInheritable Class MainForm
                 _toolTip.SetToolTip(_betsRaceLine,
                     String.Join(Environment.NewLine,
                         BetTypeInfo.AllBetTypes.
-                            Where(Function(bt) result.FindPayout(bt) IsNot Nothing).
+                            Where(Function(bt) result.PayoutOf(bt) IsNot Nothing).
                             Select(Function(bt) $"{ BetTypeInfo.DisplayName(bt) } { result.OrderTextOf(bt) }")))
             Else
                 _toolTip.SetToolTip(_betsRaceLine, "")
@@ -180,7 +180,7 @@ Partial Friend NotInheritable Class MainForm
             r.Cells("combos").ToolTipText =
                 $"{BetTypeInfo.DisplayName(entry.BetType)} {entry.Combinations.Count}点（計 ¥{entry.TotalYen:#,0}）" &
                 Environment.NewLine & String.Join(" ", entry.Combinations)
-            If entry.Status = LedgerStatus.Unverified Then
+            If entry.Status = LedgerStatus.Unknown Then
                 r.Cells("result").ToolTipText = "確定の OK のあと、投票結果を確認できませんでした。即PAT の投票履歴で確かめてください。"
             End If
             r.Cells("result").Style.ForeColor = row.ResultColor
@@ -188,8 +188,8 @@ Partial Friend NotInheritable Class MainForm
             r.Cells("result").Style.SelectionForeColor = row.ResultColor
             If row.PayoutYen > 0 Then r.Cells("result").Style.Font = Theme.UiFontBold
             If isLive Then r.Cells("race").Style.ForeColor = Theme.AccentColor
-            If entry.Status = LedgerStatus.Skipped Then r.DefaultCellStyle.ForeColor = Theme.FaintColor
-            If entry.Status = LedgerStatus.Dry Then
+            If entry.Status = LedgerStatus.DryRun Then r.DefaultCellStyle.ForeColor = Theme.FaintColor
+            If entry.Status = LedgerStatus.Test Then
                 r.DefaultCellStyle.ForeColor = Theme.DimColor
                 Dim strategy = If(entry.Source.StartsWith("テスト:", StringComparison.Ordinal),
                     entry.Source.Substring("テスト:".Length), entry.Source)
@@ -211,6 +211,23 @@ Partial Friend NotInheritable Class MainForm
         _betsGrid.ResumeLayout()
         _betsGrid.Visible = rows.Count > 0
         _betsEmpty.Visible = rows.Count = 0
+    End Sub
+
+    ''' <summary>仕切りの中央につまみの線を描く。</summary>
+    Private Sub PaintAutoSplitter(splitter As Splitter, e As PaintEventArgs)
+        Dim cx = splitter.ClientSize.Width \ 2, cy = splitter.ClientSize.Height \ 2
+        Using pen As New Pen(Theme.FaintColor, 2)
+            e.Graphics.DrawLine(pen, cx - 20, cy, cx + 20, cy)
+        End Using
+    End Sub
+
+    ''' <summary>ドラッグで決めた「自動購入」の欄の高さを設定に残す。</summary>
+    Private Sub SaveAutoPanelHeight(autoPanel As Control)
+        _settings.Strategy.PanelHeight = autoPanel.Height
+        Try
+            SettingsStore.Save(_settings, Nothing)
+        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+        End Try
     End Sub
 
     Private Sub FitAutoPanel(left As Control)

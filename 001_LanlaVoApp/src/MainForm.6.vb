@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class MainForm
             ' running, because they still watch and judge.
             If Not _strategies.Any(Function(s) s.Mode <> StrategyMode.Off) Then
                 SetAutoOn(False, "ON・テストの買い方が無くなったので、停止しました。")
-            ElseIf _strategies.Any(Function(s) s.Mode = StrategyMode.Auto) AndAlso
+            ElseIf _strategies.Any(Function(s) s.Mode = StrategyMode.Buy) AndAlso
                  LoadIpatCredentials(False) Is Nothing Then
                 SetAutoOn(False, "ON の買い方がありますが、即PAT のログイン情報が保存されていません。停止しました。保存してから、もう一度「開始」を押してください。")
             End If
@@ -146,7 +146,7 @@ Partial Friend NotInheritable Class MainForm
         Dim race = _monitor.GetRace(key)
         ' A race the monitor does not know gives Nothing, not empty data.
         If race Is Nothing Then Return Nothing
-        Return StrategyRaceData.Create(race, Function(bt) _monitor.Latest(key, bt))
+        Return StrategyRaceData.Create(race, Function(bt) _monitor.History.Latest(key, bt))
     End Function
 
     ''' <summary>
@@ -176,7 +176,7 @@ Partial Friend NotInheritable Class MainForm
             SetAutoOn(False, "停止しました。")
             Return
         End If
-        Dim autoStrategies = _strategies.Where(Function(s) s.Mode = StrategyMode.Auto).ToList()
+        Dim autoStrategies = _strategies.Where(Function(s) s.Mode = StrategyMode.Buy).ToList()
         Dim testStrategies = _strategies.Where(Function(s) s.Mode = StrategyMode.Test).ToList()
         If autoStrategies.Count = 0 AndAlso testStrategies.Count = 0 Then
             ' The "not yet available" notice appears only when creation is locked and no
@@ -283,24 +283,24 @@ Partial Friend NotInheritable Class MainForm
         ' Every outcome maps to some text. Outcomes not listed fall to "判定できず" rather than an
         ' empty cell.
         Select Case rec.Outcome
-            Case AutoBuyOutcome.TestBought
+            Case AutoBuyOutcome.Test
                 Return $"テスト {rec.Points}点 {rec.TotalYen:#,0}円"
             Case AutoBuyOutcome.Bought
                 Return $"購入 {rec.Points}点 {rec.TotalYen:#,0}円"
-            Case AutoBuyOutcome.DryRunBought
+            Case AutoBuyOutcome.DryRun
                 ' Dry-run and confirm-needed rows show points only, without a yen amount.
                 Return $"動作確認 {rec.Points}点"
-            Case AutoBuyOutcome.SkippedNoMatch
+            Case AutoBuyOutcome.Skipped
                 Return "見送り（条件）"
-            Case AutoBuyOutcome.SkippedEmpty
+            Case AutoBuyOutcome.NoTickets
                 Return "見送り（0点）"
-            Case AutoBuyOutcome.SkippedDailyCap
+            Case AutoBuyOutcome.OverBudget
                 Return "見送り（上限）"
             Case AutoBuyOutcome.Failed
                 ' A failed test record reads differently from a real purchase that could not
                 ' be made.
                 Return If(rec.IsTest, "本番は買えない", "購入できず")
-            Case AutoBuyOutcome.NeedsConfirm
+            Case AutoBuyOutcome.Unknown
                 Return $"要確認 {rec.Points}点"
             Case Else
                 Return "判定できず"

@@ -21,10 +21,10 @@ Partial Friend NotInheritable Class MainForm
         Dim day = _datePicker.Value.Date
         ' Holds both Live and Test strategies, Live first. OrderByDescending on a Boolean puts
         ' True first, and the sort is stable, so each group keeps its original order.
-        Dim isLive = _strategies.Where(Function(s) s.Mode = StrategyMode.Live OrElse s.Mode = StrategyMode.Test).
-                                 OrderByDescending(Function(s) s.Mode = StrategyMode.Live).
+        Dim isLive = _strategies.Where(Function(s) s.Mode = StrategyMode.Buy OrElse s.Mode = StrategyMode.Test).
+                                 OrderByDescending(Function(s) s.Mode = StrategyMode.Buy).
                                  ToList()
-        Dim active = isLive.Count(Function(s) s.Mode = StrategyMode.Live)
+        Dim active = isLive.AsEnumerable().Count(Function(s) s.Mode = StrategyMode.Buy)
         Dim testing = isLive.Count - active
         ' Only non-empty parts are joined. For example, 2 live and 1 test gives "ON 2件・テスト 1件",
         ' and none of either gives an empty string.
@@ -36,8 +36,8 @@ Partial Friend NotInheritable Class MainForm
         ' サマリバー（上の静かな文）
         Dim todayRecords = _autoLog.Records(day)
         ' Totals come from the log for the picker's date, which is not always today.
-        Dim primaryYen = todayRecords.Where(Function(r) r.Outcome = AutoBuyOutcome.Ordered).Sum(Function(r) r.TotalYen)
-        Dim testYen = todayRecords.Where(Function(r) r.Outcome = AutoBuyOutcome.TestOrdered).Sum(Function(r) r.TotalYen)
+        Dim primaryYen = todayRecords.Where(Function(r) r.Outcome = AutoBuyOutcome.Bought).Sum(Function(r) r.TotalYen)
+        Dim testYen = todayRecords.Where(Function(r) r.Outcome = AutoBuyOutcome.Test).Sum(Function(r) r.TotalYen)
 
         ' Running with at least one live strategy means real buying. Running with only test
         ' strategies means judging without buying.
@@ -87,11 +87,11 @@ Partial Friend NotInheritable Class MainForm
                     resultDetail = $"{logged.Time:HH:mm:ss} に判定しました。" & Environment.NewLine & logged.ShortText() &
                         If(logged.Message = "", "", Environment.NewLine & logged.Message)
                     Select Case logged.Outcome
-                        Case AutoBuyOutcome.Ordered
+                        Case AutoBuyOutcome.Bought
                             nowFore = Theme.AccentColor
-                        Case AutoBuyOutcome.TestOrdered
+                        Case AutoBuyOutcome.Test
                             nowFore = Theme.BlueColor
-                        Case AutoBuyOutcome.Skipped, AutoBuyOutcome.AlreadyBought, AutoBuyOutcome.AmountZero
+                        Case AutoBuyOutcome.Skipped, AutoBuyOutcome.OverBudget, AutoBuyOutcome.NoTickets
                             nowFore = Theme.AmberColor
                     End Select
                 Else
@@ -125,9 +125,9 @@ Partial Friend NotInheritable Class MainForm
             End If
 
             ' 今日の実績（このPC の今日の判定ログ）
-            Dim todayOfStrategy = todayRecords.Where(Function(r) r.StrategyFileId = s.FileId).ToList()
-            Dim primaryRaces = todayOfStrategy.Where(Function(r) r.Outcome = AutoBuyOutcome.Ordered).ToList()
-            Dim testRaces = todayOfStrategy.Where(Function(r) r.Outcome = AutoBuyOutcome.TestOrdered).ToList()
+            Dim todayOfStrategy = todayRecords.Where(Function(r) r.StrategyId = s.FileId).ToList()
+            Dim primaryRaces = todayOfStrategy.Where(Function(r) r.Outcome = AutoBuyOutcome.Bought).ToList()
+            Dim testRaces = todayOfStrategy.Where(Function(r) r.Outcome = AutoBuyOutcome.Test).ToList()
             Dim primaryYen2 = primaryRaces.Sum(Function(r) r.TotalYen)
             Dim testYen2 = testRaces.Sum(Function(r) r.TotalYen)
             Dim todayText = "―"

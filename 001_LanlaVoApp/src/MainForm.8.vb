@@ -58,7 +58,7 @@ Partial Friend NotInheritable Class MainForm
         ' list still counts as pending.
         Dim published = _results.GetResults(day).Where(Function(r) r.Payouts.Count > 0).Select(Function(r) r.Race.ToString).ToHashSet
         Dim pending As List(Of String) = _purchaseLedger.Entries(day) _
-                              .Where(Function(e) e.Status = LedgerStatus.発売中 AndAlso Not published.Contains(e.Race)) _
+                              .Where(Function(e) e.Status = LedgerStatus.Confirmed AndAlso Not published.Contains(e.Race)) _
                               .Select(Function(e) e.Race).Distinct.ToList()
         For Each raceText In pending
             Dim info = _monitor.GetRaces().FirstOrDefault(Function(r) r.Key.ToString = raceText)
@@ -114,7 +114,7 @@ Partial Friend NotInheritable Class MainForm
         Dim race = _monitor.GetRace(key)
         ' A race with MaxNumber 0 has no number-to-bracket mapping, so no resolver is returned.
         If race Is Nothing OrElse race.MaxNumber = 0 Then Return Nothing
-        Return Function(n) race.NumberToBracket(n)
+        Return Function(n) race.BracketOf(n)
     End Function
 
     Private Sub SelectRaceFromOutside(key As RaceKey)
@@ -211,7 +211,7 @@ Partial Friend NotInheritable Class MainForm
         _buyForm = New BuyTicketForm(_purchase, _purchaseLedger, _monitor.History, _clock, key, _
             Function() _monitor.GetRace(key), _
             _selectedBetType, _
-            Function() If(_solidChecks.Selected, _crossChecks.Selected), _
+            Function() _monitor.GetSoldBetTypes(key), _
             Function() _settings.Ui.FormationPresets)
         _buyForm.Show(Me)
         _buyForm.Activate()
@@ -275,6 +275,10 @@ Partial Friend NotInheritable Class MainForm
         If c.ForeColor <> color Then c.ForeColor = color
     End Sub
 
+    Private Sub AppendLog(message As String)
+        AppendLog(_clock.Now, message)
+    End Sub
+
     Private Sub AppendLog(time As DateTime, message As String)
         Dim line = $"{time:HH:mm:ss} {message}"
         _logLines.Add(line)
@@ -312,6 +316,20 @@ Partial Friend NotInheritable Class MainForm
         Public ResultColor As Drawing.Color
         Public PayoutYen As Long
         Public Decided As Boolean
+
+        ''' <summary>行の変化を見分けるキー（注文・状態・結果の表示）。</summary>
+        Public ReadOnly Property Key As String
+            Get
+                Return $"{Entry.OrderId}:{Entry.Status}:{ResultText}"
+            End Get
+        End Property
+
+        ''' <summary>実際に買った（支出に数える）行か。テストや動作確認は含まない。</summary>
+        Public ReadOnly Property Bought As Boolean
+            Get
+                Return Entry.CountsAsSpent
+            End Get
+        End Property
     End Class
 
     Private Async Function RunStartupChecksAsync() As Task

@@ -146,7 +146,7 @@ Partial Friend NotInheritable Class MainForm
         _ipat.LogSink = Sub(msg) PostToUi(Sub() AppendLog(msg))
         _ipat.DebugDirectory = _settings.LogDirectory
         ' The purchase limit is likewise handled on the UI thread.
-        AddHandler _ipat.PurchaseLimitRead, Sub(s, yen) PostToUi(Sub() OnPurchaseLimitRead(yen))
+        AddHandler _ipat.PurchaseLimitRead, Sub(s, yen) PostToUi(Sub() OnBalanceRead(yen))
         _purchase = New PurchaseService(_settings.Purchase, _purchaseLedger,
                                         New IpatAssistant(Me, _ipat, _ipatStore, _settings.Purchase,
                                                           AddressOf OddsForCart),
@@ -181,10 +181,10 @@ Partial Friend NotInheritable Class MainForm
         ' 裏スレッドは UI を触れないので、画面反映は UI スレッドへ回す。
         AddHandler _monitor.ScheduleUpdated, Sub() PostToUi(Sub() _scheduleDirty = True)
         AddHandler _monitor.OddsUpdated, AddressOf OnOddsUpdated
-        AddHandler _monitor.LogMessage, Sub(s, e) PostToUi(Sub() AppendLog(e.Line))
-        AddHandler _purchase.LogMessage, Sub(s, e) PostToUi(Sub() AppendLog(e.Line))
+        AddHandler _monitor.LogMessage, Sub(s, e) PostToUi(Sub() AppendLog(e.Message))
+        AddHandler _purchase.LogMessage, Sub(s, e) PostToUi(Sub() AppendLog(e.Message))
         AddHandler _results.LoadFailed, Sub(s, msg) PostToUi(Sub() AppendLog(msg))
-        AddHandler _autoEngine.LogMessage, Sub(s, e) PostToUi(Sub() AppendLog(e.Line))
+        AddHandler _autoEngine.LogMessage, Sub(s, e) PostToUi(Sub() AppendLog(e.Message))
         AddHandler _autoEngine.Recorded, Sub(s, e)
                                              PostToUi(Sub()
                                                           ' Date.MinValue makes the last auto-buy check look
@@ -339,7 +339,7 @@ Partial Friend NotInheritable Class MainForm
         AddHandler splitter.Paint, Sub(s, e) PaintAutoSplitter(splitter, e)
         AddHandler splitter.SplitterMoved, Sub(s, e) SaveAutoPanelHeight(autoPanel)
         _toolTip.SetToolTip(splitter, "上下にドラッグすると、「自動購入」の欄の高さを変えられます。")
-        AddHandler panel.Resize, Sub(s, e) FitAutoPanel(panel, autoPanel, splitter)
+        AddHandler panel.Resize, Sub(s, e) FitAutoPanel(panel)
 
         ' Fill goes first. Among the Bottom-docked controls, the later autoPanel takes the very
         ' bottom and the splitter sits just above it. Among the Top-docked ones, the heading is

@@ -10,6 +10,7 @@ Friend Module Program
     <STAThread>
     Friend Sub Main(args As String())
         Dim profile = If(Environment.GetEnvironmentVariable("LANLAVO_PROFILE"), "").Trim()
+        If profile <> "" Then AppPaths.UseFolderName($"{AppPaths.AppFolderName}-{profile}")
         ' 更新からの再起動なら、旧プロセスの終了を待ってから下の単一起動チェックに進む。
         UpdateInstaller.WaitForPreviousInstance(args)
         ' プロファイルに関わらず名前は共通（並列起動を抑止）
@@ -36,7 +37,6 @@ Friend Module Program
             ' 例外は Application.ThreadException へ、それ以外は AppDomain の
             ' UnhandledException へ来る）。背景スレッド上の未監視 Task 例外は
             ' TaskScheduler で拾う。
-            Application.SetHighDpiMode(HighDpiMode.SystemAware)
             Application.EnableVisualStyles()
             Application.SetCompatibleTextRenderingDefault(False)
             ' Routes UI-thread exceptions to ThreadException instead of ending the process.

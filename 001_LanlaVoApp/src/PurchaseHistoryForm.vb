@@ -293,7 +293,7 @@ Friend NotInheritable Class PurchaseHistoryForm
         ElseIf e.ColumnIndex = ColResult Then
             ' Result text is coloured only when something paid out. Test rows use blue so a
             ' would-have-won amount stands apart from real payouts.
-            e.CellStyle.ForeColor = If(data.PayoutYen > 0, If(data.Entry.Status = LedgerStatus.Simulated,
+            e.CellStyle.ForeColor = If(data.PayoutYen > 0, If(data.Entry.Status = LedgerStatus.Test,
                                                               Theme.BlueColor, Theme.AccentColor), Theme.DimColor)
         End If
     End Sub
@@ -316,7 +316,7 @@ Friend NotInheritable Class PurchaseHistoryForm
             Dim result = ""
             Dim result_decided As RaceResult = Nothing
             ' テストの行は購入していないので、結果は「買っていたら …」の形で示す。
-            Dim simulated = (entry.Status = LedgerStatus.Simulated)
+            Dim simulated = (entry.Status = LedgerStatus.Test)
             ' entry.Race must be in the same text form as RaceResult.Race.ToString() to match.
             If entry.TracksResult AndAlso results.TryGetValue(entry.Race, result_decided) Then
                 data.Decided = True
@@ -380,9 +380,9 @@ Friend NotInheritable Class PurchaseHistoryForm
             Dim spentDecided = decided.Sum(Function(it) it.Row.Entry.TotalYen)
             Dim payoutDecided = decided.Sum(Function(it) it.Row.PayoutYen)
             ' This counts unresolved rows among all items, not only those counted as spent.
-            Dim gross = items.Count(Function(it) it.Row.Entry.Status = LedgerStatus.Unresolved)
+            Dim gross = items.AsEnumerable().Count(Function(it) it.Row.Entry.Status = LedgerStatus.Unknown)
             ' テストの行は収支に含めず、別に示す。
-            Dim simulated = items.Where(Function(it) it.Row.Entry.Status = LedgerStatus.Simulated).ToList()
+            Dim simulated = items.Where(Function(it) it.Row.Entry.Status = LedgerStatus.Test).ToList()
             ' Test rows are totalled on their own line and kept out of spending and profit.
             ' Profit uses "+#,0;-#,0;0": a payout of 1,200 on 1,500 spent shows -300, and zero
             ' shows 0 with no sign.
@@ -457,24 +457,24 @@ Friend NotInheritable Class PurchaseHistoryForm
 
     Private Shared Function StatusText(s As LedgerStatus) As String
         Select Case s
-            Case LedgerStatus.Purchased : Return "購入済み"
-            Case LedgerStatus.Unresolved : Return "要確認"
+            Case LedgerStatus.Confirmed : Return "購入済み"
+            Case LedgerStatus.Unknown : Return "要確認"
             Case LedgerStatus.DryRun : Return "動作確認"
             Case LedgerStatus.Failed : Return "失敗"
-            Case LedgerStatus.EntryOnly : Return "入力のみ"
-            Case LedgerStatus.Simulated : Return "テスト"
+            Case LedgerStatus.Prepared : Return "入力のみ"
+            Case LedgerStatus.Test : Return "テスト"
             Case Else : Return s.ToString()
         End Select
     End Function
 
     Private Shared Function StatusColor(s As LedgerStatus) As Color
         Select Case s
-            Case LedgerStatus.Purchased : Return Theme.AccentColor
-            Case LedgerStatus.Unresolved : Return Theme.AmberColor
+            Case LedgerStatus.Confirmed : Return Theme.AccentColor
+            Case LedgerStatus.Unknown : Return Theme.AmberColor
             Case LedgerStatus.DryRun : Return Theme.DimColor
             Case LedgerStatus.Failed : Return Theme.FaintColor
-            Case LedgerStatus.EntryOnly : Return Theme.AmberColor
-            Case LedgerStatus.Simulated : Return Theme.BlueColor
+            Case LedgerStatus.Prepared : Return Theme.AmberColor
+            Case LedgerStatus.Test : Return Theme.BlueColor
             Case Else : Return Theme.TextColor
         End Select
     End Function

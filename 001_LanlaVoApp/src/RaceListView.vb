@@ -243,7 +243,7 @@ Friend NotInheritable Class RaceListView
         ' A passed deadline counts as closed even if the feed still reports the race as on sale.
         Dim closed = remaining <= TimeSpan.Zero OrElse
                      r.Status = RaceSaleStatus.Closed OrElse
-                     r.Status = RaceSaleStatus.Canceled
+                     r.Status = RaceSaleStatus.Cancelled
 
         ' 選択行の背景
         If selected Then
@@ -306,20 +306,20 @@ Friend NotInheritable Class RaceListView
         ' 状態+残り時間(右寄せ)
         Dim statusText As String
         Select Case r.Status
-            Case RaceSaleStatus.[On] : statusText = "発売中"
-            Case RaceSaleStatus.Off : statusText = "発売前"
+            Case RaceSaleStatus.OnSale : statusText = "発売中"
+            Case RaceSaleStatus.BeforeSale : statusText = "発売前"
             Case RaceSaleStatus.Closed : statusText = "締切"
-            Case RaceSaleStatus.Canceled : statusText = "中止"
+            Case RaceSaleStatus.Cancelled : statusText = "中止"
             Case Else : statusText = ""
         End Select
         Dim statusColor = Theme.DimColor
         Select Case r.Status
-            Case RaceSaleStatus.[On] : statusColor = Theme.AccentColor
-            Case RaceSaleStatus.Canceled : statusColor = Theme.RedColor
+            Case RaceSaleStatus.OnSale : statusColor = Theme.AccentColor
+            Case RaceSaleStatus.Cancelled : statusColor = Theme.RedColor
             Case RaceSaleStatus.Closed : statusColor = Theme.FaintColor
         End Select
         ' 残り時間が0以下なら、発売中のままでも締切として表示する。
-        If remaining <= TimeSpan.Zero AndAlso r.Status = RaceSaleStatus.[On] Then
+        If remaining <= TimeSpan.Zero AndAlso r.Status = RaceSaleStatus.OnSale Then
             statusText = "締切"
             statusColor = Theme.FaintColor
         End If

@@ -387,11 +387,11 @@ Friend NotInheritable Class ResultsForm
             SetPayout(row, ColWin, ColWinPop, r.PayoutOf(BetType.Win))
             row.Cells(ColPlace).Value = String.Join(" / ",
                 r.PayoutsOf(BetType.Place).Select(Function(p) $"{p.Combination}:¥{p.PayoutYen:#,0}"))
-            SetPayout(row, ColBracket, -1, r.PayoutOf(BetType.Bracket))
+            SetPayout(row, ColBracket, -1, r.PayoutOf(BetType.BracketQuinella))
             SetPayout(row, ColQui, ColQuiPop, r.PayoutOf(BetType.Quinella))
             SetPayout(row, ColExa, ColExaPop, r.PayoutOf(BetType.Exacta))
             row.Cells(ColWide).Value = String.Join(" / ",
-                r.PayoutsOf(BetType.WidePlace).Select(Function(p) $"{p.Combination}:¥{p.PayoutYen:#,0}"))
+                r.PayoutsOf(BetType.Wide).Select(Function(p) $"{p.Combination}:¥{p.PayoutYen:#,0}"))
             SetPayout(row, ColTrio, ColTrioPop, r.PayoutOf(BetType.Trio))
             SetPayout(row, ColTri, ColTriPop, r.PayoutOf(BetType.Trifecta))
             Dim notes As New List(Of String)
@@ -455,7 +455,7 @@ Friend NotInheritable Class ResultsForm
             ' winners with popularity 0 are excluded. For example, 3 wins out of 12 shows 25%.
             Dim fav = withWinner.Where(Function(r) r.Winner.Popularity > 0).ToList()
             If fav.Count > 0 Then
-                Dim n = fav.Count(Function(r) r.Winner.Popularity = 1)
+                Dim n = fav.AsEnumerable().Count(Function(r) r.Winner.Popularity = 1)
                 parts.Add($"1番人気の勝利 {n} 回（{n * 100.0 / fav.Count:0}%）")
             End If
         End If

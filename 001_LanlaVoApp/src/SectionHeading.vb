@@ -79,7 +79,7 @@ Friend NotInheritable Class SectionHeading
 
         ' 番号丸(28px・強調色・中央に番号)
 
-        Using brush As New SolidBrush(AccentColor)
+        Using brush As New SolidBrush(LightTheme.AccentColor)
             g.FillEllipse(brush, 0, circleTop, 28, 28)
         End Using
 
@@ -117,15 +117,15 @@ Friend NotInheritable Class SectionHeading
         ' below 20. For example, Width 300 with a 60-wide chip gives a cap of 300 − 38 − 70 = 192.
         Dim titleWidth As Integer = Math.Min(
             Math.Max(20, Width - padX - If(_chip = "", 0, chipExtent.Width + gap)),
-            TextRenderer.MeasureText(_title, HeadingFont, New Size(Int32.MaxValue, Height), flags).Width
+            TextRenderer.MeasureText(_title, LightTheme.HeadingFont, New Size(Int32.MaxValue, Height), flags).Width
         )
 
         TextRenderer.DrawText(
             g,
             _title,
-            HeadingFont,
+            LightTheme.HeadingFont,
             New Rectangle(padX, 0, titleWidth, Height),
-            TextColor,
+            LightTheme.TextColor,
             flags
         )
 

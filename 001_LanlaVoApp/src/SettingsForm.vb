@@ -152,7 +152,7 @@ Friend NotInheritable Class SettingsForm
         Dim buttonBar = New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .Height = 52, .Padding = New Padding(12, 10, 12, 10), .BackColor = PanelColor}
         Dim okButton = New Button() With {.Text = "OK", .Size = New Size(100, 30), .DialogResult = DialogResult.OK}
         Dim cancelBtn = New Button() With {.Text = "キャンセル", .Size = New Size(100, 30), .DialogResult = DialogResult.Cancel}
-        StyleButton(okButton, AccentColor)
+        StyleButton(okButton, Theme.AccentColor)
         StyleButton(cancelBtn)
         AddHandler okButton.Click, Sub(s, e)
                                        For Each validateCheck In _validate
@@ -196,7 +196,7 @@ Friend NotInheritable Class SettingsForm
 
     ''' <summary>ボタンフォーメーションの1プリセット行（「<券種名>  <プリセット名>」＋3列の入力ボックス）を並べ、そのボックスを返す。</summary>
     Private Function PresetRow(preset As FormationPreset) As TextBox()
-        Dim headLabel = New Label With {.Text = $"{BetTypeInfo.DisplayName(preset.BetType)}  {preset.Name}", .AutoSize = True, .ForeColor = TextColor, .Font = UiFontBold, .Margin = New Padding(0, 8, 0, 0)}
+        Dim headLabel = New Label With {.Text = $"{BetTypeInfo.DisplayName(preset.BetType)}  {preset.Name}", .AutoSize = True, .ForeColor = Theme.TextColor, .Font = UiFontBold, .Margin = New Padding(0, 8, 0, 0)}
         _layout.Controls.Add(headLabel)
         Dim row = New FlowLayoutPanel With {.AutoSize = True, .WrapContents = False, .Margin = New Padding(0, 2, 0, 2)}
         Dim boxes As New List(Of TextBox)()
@@ -234,14 +234,14 @@ Friend NotInheritable Class SettingsForm
     End Function
 
     Private Sub Section(title As String)
-        Dim heading = New Label With {.Text = title, .AutoSize = True, .Font = UiFontBold, .ForeColor = AccentColor, .Margin = New Padding(0, 16, 0, 6)}
+        Dim heading = New Label With {.Text = title, .AutoSize = True, .Font = UiFontBold, .ForeColor = Theme.AccentColor, .Margin = New Padding(0, 16, 0, 6)}
         _layout.Controls.Add(heading)
         _layout.SetColumnSpan(heading, 3)
     End Sub
 
     Private Sub Note(noteText As String)
         ' The 560-pixel width wraps long notes. A height of 0 leaves the height unlimited.
-        Dim noteLabel = New Label With {.Text = noteText, .AutoSize = True, .MaximumSize = New Size(560, 0), .ForeColor = DimColor, .Font = SmallFont, .Margin = New Padding(0, 4, 0, 4)}
+        Dim noteLabel = New Label With {.Text = noteText, .AutoSize = True, .MaximumSize = New Size(560, 0), .ForeColor = DimColor, .Font = Theme.SmallFont, .Margin = New Padding(0, 4, 0, 4)}
         _layout.Controls.Add(noteLabel)
         _layout.SetColumnSpan(noteLabel, 3)
     End Sub
@@ -249,13 +249,13 @@ Friend NotInheritable Class SettingsForm
     Private Sub Number(caption As String, value As Integer, min As Integer, max As Integer, unit As String, apply As Action(Of Integer), Optional increment As Integer = 1)
         ' Each helper must fill exactly three cells of the three-column layout (here label, box,
         ' unit). Otherwise every later row shifts.
-        _layout.Controls.Add(New Label With {.Text = caption, .AutoSize = True, .ForeColor = TextColor, .Margin = New Padding(0, 6, 0, 0)})
+        _layout.Controls.Add(New Label With {.Text = caption, .AutoSize = True, .ForeColor = Theme.TextColor, .Margin = New Padding(0, 6, 0, 0)})
         ' Stored values are clamped because NumericUpDown rejects a Value outside
         ' Minimum..Maximum. A stored 2 for a 10–120 field shows as 10, and OK saves 10.
         Dim box = New NumericUpDown() With {.Minimum = min, .Maximum = max, .Value = Math.Max(min, Math.Min(max, value)), .Increment = increment, .Width = 100, .ThousandsSeparator = True}
         box.TextAlign = HorizontalAlignment.Right
         box.BackColor = PanelColor
-        box.ForeColor = TextColor
+        box.ForeColor = Theme.TextColor
         box.BorderStyle = BorderStyle.FixedSingle
         _layout.Controls.Add(box)
         _layout.Controls.Add(New Label With {.Text = unit, .AutoSize = True, .ForeColor = DimColor, .Margin = New Padding(0, 6, 0, 0)})
@@ -263,8 +263,8 @@ Friend NotInheritable Class SettingsForm
     End Sub
 
     Private Sub Choice(caption As String, options() As String, selectedIndex As Integer, apply As Action(Of Integer))
-        _layout.Controls.Add(New Label With {.Text = caption, .AutoSize = True, .ForeColor = TextColor, .Margin = New Padding(0, 6, 0, 0)})
-        Dim combo = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 220, .BackColor = PanelColor, .ForeColor = TextColor, .FlatStyle = FlatStyle.Flat}
+        _layout.Controls.Add(New Label With {.Text = caption, .AutoSize = True, .ForeColor = Theme.TextColor, .Margin = New Padding(0, 6, 0, 0)})
+        Dim combo = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 220, .BackColor = PanelColor, .ForeColor = Theme.TextColor, .FlatStyle = FlatStyle.Flat}
         combo.Items.AddRange(options)
         ' An out-of-range stored index shows the nearest option, and OK saves that index.
         combo.SelectedIndex = Math.Max(0, Math.Min(options.Length - 1, selectedIndex))
@@ -274,7 +274,7 @@ Friend NotInheritable Class SettingsForm
     End Sub
 
     Private Sub Check(caption As String, value As Boolean, apply As Action(Of Boolean), Optional enabled As Boolean = True)
-        Dim box = New CheckBox() With {.Text = caption, .Checked = value, .AutoSize = True, .ForeColor = TextColor, .Margin = New Padding(0, 4, 0, 0), .Enabled = enabled}
+        Dim box = New CheckBox() With {.Text = caption, .Checked = value, .AutoSize = True, .ForeColor = Theme.TextColor, .Margin = New Padding(0, 4, 0, 0), .Enabled = enabled}
         _layout.Controls.Add(box)
         _layout.SetColumnSpan(box, 3)
         _apply.Add(Sub() apply(box.Checked))

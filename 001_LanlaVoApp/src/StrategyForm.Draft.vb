@@ -63,7 +63,7 @@ Partial Friend NotInheritable Class StrategyForm
             _newHeading.SetTitle("新しく作る", "準備中", Nothing, Nothing)
             _guide.Text = "買い方を作る・直す機能は、ただいま準備中です（この版では使えません）。" & Environment.NewLine &
                           "準備ができしだい、アップデートでお知らせします。"
-            _input.PlaceholderText = "例：1番人気の単勝を毎レース100円"
+            _input.SetPlaceholder("例：1番人気の単勝を毎レース100円")
             _input.ScrollBars = ScrollBars.None
             _draftTitle.Text = "AI が作った案"
             _aiButton.Text = "AI で作る"
@@ -78,25 +78,25 @@ Partial Friend NotInheritable Class StrategyForm
             _newHeading.SetTitle($"「{_editTarget.Name}」を直す", "", Nothing, Nothing)
             _guide.Text = "名前と1点の金額は、下の欄でそのまま直せます（AI は使いません）。" & Environment.NewLine &
                           "条件や買い目を変えるときは、どう直すかを文章で書いて「AI で直す」を押してください。"
-            _input.PlaceholderText = "例：1点を300円にして、阪神のレースも対象にする"
+            _input.SetPlaceholder("例：1点を300円にして、阪神のレースも対象にする")
             _draftTitle.Text = "直しているところ（保存するまでは、もとのままです）"
         ElseIf hasDraft AndAlso _draftImported <> "" Then
             _newHeading.SetTitle("新しく作る", "共有の買い方を確かめる", LightTheme.BlueChipBack, LightTheme.BlueChipText)
             _guide.Text = "ほかの人から受け取った買い方です。どのレースで・どの馬を・どの馬券で・いくら買うかを、下でよく確かめてください。" & Environment.NewLine &
                           "よければ「保存する」を押してください（OFF で保存します）。直すときは、どう直すかを文章で書いて「AI で直す」を押してください。"
-            _input.PlaceholderText = "例：1点を100円にして、芝のレースだけにする"
+            _input.SetPlaceholder("例：1点を100円にして、芝のレースだけにする")
             _draftTitle.Text = "読み込んだ買い方（保存するまでは、何も買いません）"
         ElseIf hasDraft Then
             _newHeading.SetTitle("新しく作る", "AI の案を確かめる", LightTheme.BlueChipBack, LightTheme.BlueChipText)
             _guide.Text = "下の案を確かめて、よければ「保存する」を押してください。" & Environment.NewLine &
                           "違うところがあれば、どう直すかを文章で書いて「AI で直す」を押してください。"
-            _input.PlaceholderText = "例：相手は2〜6番人気にして。牝馬限定のレースは買わない"
+            _input.SetPlaceholder("例：相手は2〜6番人気にして。牝馬限定のレースは買わない")
             _draftTitle.Text = "AI が作った案（保存するまでは、何も買いません）"
         Else
             _newHeading.SetTitle("新しく作る", "", Nothing, Nothing)
             _guide.Text = "どのレースで、どの馬を、どの馬券で、いくら買うかを、ふつうの文章で書いて「AI で作る」を押してください。" & Environment.NewLine &
                           "AI がアプリ用の買い方にします。書き方に迷ったら「例文」を見てください。"
-            _input.PlaceholderText = "例：中山の芝のレースで、1番人気から2〜5番人気へ馬連ながし。1点100円。"
+            _input.SetPlaceholder("例：中山の芝のレースで、1番人気から2〜5番人気へ馬連ながし。1点100円。")
             _draftTitle.Text = "AI が作った案"
         End If
         ' While the AI runs, everything that could change the draft or the request is disabled
@@ -287,7 +287,7 @@ Partial Friend NotInheritable Class StrategyForm
             Return
         End Try
         _log(String.Format("買い方「{0}」を保存しました（{1}）。", _draft.Name, If(_draft.Mode = StrategyMode.Test, "テストのまま", "OFF")) &
-             If(previous = StrategyMode.On, "直す前は ON でした。中身を確かめてから、もう一度 ON にしてください。", ""))
+             If(previous = StrategyMode.Buy, "直す前は ON でした。中身を確かめてから、もう一度 ON にしてください。", ""))
         ' Taken before the draft is cleared, so the list can select the saved row again.
         Dim savedId As String = _draft.FileId
         _draft = Nothing

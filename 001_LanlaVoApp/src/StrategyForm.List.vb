@@ -188,7 +188,7 @@ Partial Friend NotInheritable Class StrategyForm
                 chipText = "テスト"
                 back = LightTheme.BlueChipBack
                 fore = LightTheme.BlueChipText
-            Case StrategyMode.On
+            Case StrategyMode.Buy
                 chipText = "ON"
                 back = LightTheme.GreenChipBack
                 fore = LightTheme.GreenChipText
@@ -214,7 +214,7 @@ Partial Friend NotInheritable Class StrategyForm
         Dim choices As (StrategyMode, String)() = {
             (StrategyMode.Off, "OFF ― 使わない"),
             (StrategyMode.Test, "テスト ― 判定だけ行う（購入しません。即PAT にも触りません）"),
-            (StrategyMode.On, "ON ― 条件に合えば、実際に購入する")}
+            (StrategyMode.Buy, "ON ― 条件に合えば、実際に購入する")}
         For Each choice In choices
             Dim mode As StrategyMode = choice.Item1
             ' The current mode is marked with ●. The others are padded with a full-width space so
@@ -246,7 +246,7 @@ Partial Friend NotInheritable Class StrategyForm
                 Return
             End If
         End If
-        If mode = StrategyMode.On Then
+        If mode = StrategyMode.Buy Then
             Dim message As String = String.Format("「{0}」を ON にします。", s.Name) & Environment.NewLine & Environment.NewLine &
                 String.Join(Environment.NewLine, StrategyText.Describe(s)) & Environment.NewLine & Environment.NewLine &
                 If(autoOn, "自動購入は「動作中」です。ON にすると、次に条件に合ったレースから、実際に馬券を購入します。", "メイン画面の「自動購入」を開始すると、条件に合ったレースで、実際に馬券を購入します。") &
@@ -272,7 +272,7 @@ Partial Friend NotInheritable Class StrategyForm
         Select Case mode
             Case StrategyMode.Test
                 _log(String.Format("買い方「{0}」を テスト にしました（判定だけを行い、購入しません）。", s.Name))
-            Case StrategyMode.On
+            Case StrategyMode.Buy
                 _log(String.Format("買い方「{0}」を ON にしました。", s.Name))
             Case Else
                 _log(String.Format("買い方「{0}」を OFF にしました。", s.Name))
@@ -282,7 +282,7 @@ Partial Friend NotInheritable Class StrategyForm
         If mode = StrategyMode.Test AndAlso Not autoOn Then
             ' Loaded again after the save, so the count includes this change. A warning is shown
             ' if starting would also buy for ON strategies.
-            Dim onCount As Integer = _store.LoadAll().Where(Function(x) x.Mode = StrategyMode.On).Count()
+            Dim onCount As Integer = _store.LoadAll().Where(Function(x) x.Mode = StrategyMode.Buy).Count()
             Dim lines As New List(Of String) From {
                 String.Format("「{0}」をテストにしました。", s.Name),
                 "",
@@ -564,7 +564,7 @@ Partial Friend NotInheritable Class StrategyForm
 
     Private Sub UpdateAutoNote()
         Dim running As Boolean = _isAutoOn IsNot Nothing AndAlso _isAutoOn()
-        Dim onCount As Integer = _items.Where(Function(s) s.Mode = StrategyMode.On).Count()
+        Dim onCount As Integer = _items.Where(Function(s) s.Mode = StrategyMode.Buy).Count()
         Dim testCount As Integer = _items.Where(Function(s) s.Mode = StrategyMode.Test).Count()
         Dim counts As String = String.Format("ON {0}件・テスト {1}件", onCount, testCount)
         Dim noteText As String

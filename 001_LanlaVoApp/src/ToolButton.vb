@@ -115,7 +115,7 @@ Friend NotInheritable Class ToolButton
                 End Using
             End If
         End Using
-        Dim captionColor = If(Not Enabled, FaintColor, If(hot, _textHover, _text))
+        Dim captionColor = If(Not Enabled, Theme.FaintColor, If(hot, _textHover, _text))
         TextRenderer.DrawText(g, Text, Font, ClientRectangle, captionColor,
                               TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or
                               TextFormatFlags.SingleLine Or TextFormatFlags.NoPrefix Or TextFormatFlags.NoPadding)

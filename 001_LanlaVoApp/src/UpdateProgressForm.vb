@@ -95,7 +95,7 @@ Partial Friend NotInheritable Class UpdateProgressForm
                 ' cancelling is no longer offered from this stage on
                 _cancel.Enabled = False
                 _label.Text = "ダウンロードしたファイルを確かめています…"
-            Case UpdateStage.Installing
+            Case UpdateStage.Applying
                 _cancel.Enabled = False
                 _bar.Value = 100
                 _label.Text = "更新を適用しています…"

@@ -54,12 +54,12 @@ Partial Friend NotInheritable Class Win5Automation
         End Try
         Try
             Dim html = Await _page.ContentAsync().ConfigureAwait(True)
-            IO.File.WriteAllText(IO.Path.Combine(dir, "page_main.html"), html, Text.Encoding.UTF8)
+            IO.File.WriteAllText(IO.Path.Combine(dir, "page_main.html"), html, System.Text.Encoding.UTF8)
         Catch
         End Try
         Try
             Dim info = $"captured: {Date.Now:yyyy-MM-dd HH:mm:ss}{Environment.NewLine}tag: {tag}{Environment.NewLine}url: {SafeUrl()}{Environment.NewLine}dryRun: {DryRun}{Environment.NewLine}"
-            IO.File.WriteAllText(IO.Path.Combine(dir, "_info.txt"), info, Text.Encoding.UTF8)
+            IO.File.WriteAllText(IO.Path.Combine(dir, "_info.txt"), info, System.Text.Encoding.UTF8)
         Catch
         End Try
 
@@ -97,7 +97,7 @@ Partial Friend NotInheritable Class Win5Automation
         ' A blank result gives an empty list instead of a JSON parse error.
         If String.IsNullOrWhiteSpace(json) Then Return races
 
-        Using doc = Text.Json.JsonDocument.Parse(json)
+        Using doc = System.Text.Json.JsonDocument.Parse(json)
             For Each el In doc.RootElement.EnumerateArray()
                 races.Add(New IpatWin5Race() With {
                     .Leg = GetInt(el, "leg"),

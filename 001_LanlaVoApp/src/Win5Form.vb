@@ -664,13 +664,13 @@ Friend NotInheritable Class Win5Form
             Next
             ' The reminder is added, and the selection later cleared, only when every entry is
             ' Unconfirmed. After a dry run or a failure the picks stay for another try.
-            If problemEntries.Count = 0 AndAlso entries.All(Function(e) e.Status = LedgerStatus.Unconfirmed) Then
+            If problemEntries.Count = 0 AndAlso entries.All(Function(e) e.Status = LedgerStatus.Unknown) Then
                 report.AppendLine().Append("即PAT の投票履歴で、購入できたかを必ず確かめてください。")
             End If
             MessageBox.Show(Me, report.ToString().TrimEnd(), "WIN5",
                             MessageBoxButtons.OK, If(problemEntries.Count > 0, MessageBoxIcon.Warning, MessageBoxIcon.Information))
             ' 全組とも送信できた場合は、選択をクリアする。
-            If problemEntries.Count = 0 AndAlso entries.All(Function(e) e.Status = LedgerStatus.Unconfirmed) Then ClearAll()
+            If problemEntries.Count = 0 AndAlso entries.All(Function(e) e.Status = LedgerStatus.Unknown) Then ClearAll()
         Finally
             _placing = False
             ' This turns the button back on when allowed and refreshes the ledger line with the

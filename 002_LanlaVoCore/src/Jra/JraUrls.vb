@@ -3,12 +3,18 @@ Namespace Jra
 ''' JRA サイトのエンドポイント。
 ''' </summary>
 Public Module JraUrls
-    Public Const BaseUrl As String = "https://www.jra.go.jp"
+    ''' <summary>環境変数 LANLAVO_JRA_BASE があればその URL（別のサーバーで動かすとき）。</summary>
+    Public ReadOnly BaseUrl As String = BaseFrom(Environment.GetEnvironmentVariable("LANLAVO_JRA_BASE"), "https://www.jra.go.jp")
 
     ''' <summary>
     ''' Same host as BaseUrl, with a trailing slash.
     ''' </summary>
-    Public ReadOnly TopPage As String = "https://www.jra.go.jp/"
+    Public ReadOnly TopPage As String = BaseUrl & "/"
+
+    ''' <summary>空白なら既定の URL、そうでなければ末尾の / を除いた値。</summary>
+    Public Function BaseFrom(value As String, defaultUrl As String) As String
+        Return If(String.IsNullOrWhiteSpace(value), defaultUrl, value.Trim().TrimEnd("/"c))
+    End Function
 
     '''<summary>アクセス系エンドポイント（CGI）</summary>
     Public Const OddsAccess As String = "accessO.html"

@@ -61,6 +61,11 @@ Public NotInheritable Class RaceResult
         Return Payouts.Where(Function(p) p.BetType = bt).ToList()
     End Function
 
+    ''' <summary>その式別の払戻の組番（複数あれば " / " でつなぐ）。無ければ空文字。</summary>
+    Public Function OrderTextOf(bt As BetType) As String
+        Return String.Join(" / ", PayoutsOf(bt).Select(Function(p) p.Combination))
+    End Function
+
     ''' <summary>上位3頭の馬番（例 "5-6-15"）。揃わなければ3連単の組番、それも無ければ空文字。</summary>
     <JsonIgnore>
     Public ReadOnly Property OrderText As String

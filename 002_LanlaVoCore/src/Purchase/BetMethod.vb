@@ -11,6 +11,8 @@ Public Enum BetMethod
     Box = 1
     Formation = 2
     Wheel = 3
+    ''' <summary>組番を入力（BetTextParseResult で読む）。</summary>
+    Text = 4
 End Enum
 
 End Namespace

@@ -324,6 +324,13 @@ Namespace Strategies
         ''' <summary>人気順。0 は未設定。</summary>
         Public Property Popularity As Integer
 
+        ''' <summary>表示用（例 "3-7（12.5倍）"）。オッズが無ければ組番だけ。</summary>
+        Public ReadOnly Property DisplayText As String
+            Get
+                Return Combination & If(Odds.IsAvailable, String.Format("（{0:0.0}倍）", Odds.Low), "")
+            End Get
+        End Property
+
     End Class
 
 End Namespace
