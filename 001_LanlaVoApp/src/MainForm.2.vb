@@ -58,6 +58,8 @@ Partial Friend NotInheritable Class MainForm
                     UpdateTabColors(tab)
                     If tab.Checked Then
                         _selectedBetType = CType(tab.Tag, BetType)
+                        _monitor.FocusBetType = _selectedBetType
+                        _settings.Ui.SelectedBetType = _selectedBetType
                         RefreshOdds()
                     End If
                 End Sub

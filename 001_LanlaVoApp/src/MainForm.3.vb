@@ -85,10 +85,10 @@ Partial Friend NotInheritable Class MainForm
 #Region "レース一覧"
 
     Private Function VisibleRaces(now As Date) As List(Of RaceInfo)
-        ' 監視対象の会場 × 発売前/発売中 = 一覧に出るレース。締切済みは消す。
+        ' 監視対象の会場のレース。「終了したレースを隠す」なら締切済みは消す。
         Return _monitor.GetRaces().
             Where(Function(r) _settings.Monitor.IsVenueEnabled(r.Key.PlaceCode) AndAlso
-                               r.Deadline > now).ToList()
+                               (Not _settings.Ui.HideFinishedRaces OrElse r.Deadline > now)).ToList()
     End Function
 
     ''' <summary>自動購入の対象にするレースか（監視対象の会場）。</summary>

@@ -364,8 +364,8 @@ Namespace Jra
                 Throw New JraParseException($"別のレースのページが返りました（{pageDate:M/d} {dm.Groups("place").Value} {pageNo}R）。")
             End If
 
-            ' The state starts as NoData and only the refresh line below changes it.
-            Dim res As New OddsFetchResult With {.Race = race, .BetType = bt, .State = OddsPageState.NoData}
+            ' The state starts as Unknown and only the refresh line below changes it.
+            Dim res As New OddsFetchResult With {.Race = race, .BetType = bt, .State = OddsPageState.Unknown}
             Dim tm = HeaderTimeRe.Match(html)
             If tm.Success Then res.StartTime = race.RaceDate.AddHours(
                 Integer.Parse(tm.Groups("h").Value, CultureInfo.InvariantCulture)).AddMinutes(

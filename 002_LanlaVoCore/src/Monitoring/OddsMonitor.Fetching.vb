@@ -87,13 +87,13 @@ Partial Public NotInheritable Class OddsMonitor
 
     ''' <summary>
     ''' 計画した作業から、発売していない券種を外す。
-    ''' 発売券種をまだ得ていないレースは先に読み込む。券種を1つも得られなかったレースは今回は見送り、
-    ''' 発売していない券種は以後の計画から外す。
+    ''' 発売券種は毎回取り直す（後から発売される券種もある）。券種を1つも得られなかったレースと、
+    ''' まだ発売していない券種は、今回は見送る。
     ''' </summary>
     Private Async Function FilterBySoldAsync(work As List(Of FetchWork), ct As CancellationToken) As Task(Of List(Of FetchWork))
         Dim pending As List(Of RaceKey)
         SyncLock _lock
-            pending = work.Select(Function(w) w.Race).Distinct().Where(Function(r) Not _sold.ContainsKey(r)).ToList()
+            pending = work.Select(Function(w) w.Race).Distinct().ToList()
         End SyncLock
         If pending.Count = 0 Then Return work
 
@@ -132,9 +132,8 @@ Partial Public NotInheritable Class OddsMonitor
                     End If
                     ' Stamping the attempt delays the next try by the normal interval.
                     st.LastAttempt = now
-                    ' Marking it final removes the type from all later plans. An empty sold list
-                    ' only delays the work.
-                    If notSold Then st.FinalFetched = True
+                    ' A type not sold yet, like an empty sold list, only delays the work: the sold
+                    ' list is asked again on a later tick, so a type added later is fetched then.
                 Else
                     result.Add(w)
                 End If

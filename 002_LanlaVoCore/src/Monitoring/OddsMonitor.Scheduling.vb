@@ -9,6 +9,7 @@ Partial Public NotInheritable Class OddsMonitor
 
     ''' <summary>発売終了後にこの時間までは確定オッズの取得を続ける。</summary>
     Private Const FinalWaitMinutes As Integer = 30
+    Private Const FinalWaitIntervalSeconds As Integer = 30
 
     ''' <summary>
     ''' 発売終了時刻のあとにオッズが得られなかった取得が、これだけ続いたら確定扱いにする。

@@ -283,7 +283,7 @@ Public NotInheritable Class OddsMonitor
                         End If
                     ElseIf IsFinalWait(focusRace, now, s) Then
                         ' 発売終了後の確定待ちは、30秒以上の間隔で確定オッズを取りにいく。
-                        interval = TimeSpan.FromSeconds(Math.Max(FinalWaitMinutes, s.FocusIntervalSeconds))
+                        interval = TimeSpan.FromSeconds(Math.Max(FinalWaitIntervalSeconds, s.FocusIntervalSeconds))
                     Else
                         Continue For
                     End If
