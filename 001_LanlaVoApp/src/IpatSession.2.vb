@@ -42,7 +42,8 @@ Partial Friend NotInheritable Class IpatSession
 
             _playwright = Await Playwright.CreateAsync().ConfigureAwait(True)
             Dim launchOptions As New BrowserTypeLaunchOptions With {
-                .Headless = headless
+                .Headless = headless,
+                .ExecutablePath = If(String.IsNullOrEmpty(PlaywrightBootstrap.BrowserPath), Nothing, PlaywrightBootstrap.BrowserPath)
             }
             _browser = Await _playwright.Chromium.LaunchAsync(launchOptions).ConfigureAwait(True)
             _headed = Not headless ' headless=false ならログイン画面表示

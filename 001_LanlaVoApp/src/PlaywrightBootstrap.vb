@@ -44,7 +44,12 @@ Friend Module PlaywrightBootstrap
         Return _localRoot
     End Function
 
+    ''' <summary>環境変数 LANLAVO_BROWSER: 使うブラウザの実行ファイル（Linux では Debian の chromium）。あればブラウザを取得しない。</summary>
+    Friend ReadOnly BrowserPath As String = Environment.GetEnvironmentVariable("LANLAVO_BROWSER")
+
     Private Function DriverProbePath(root As String) As String
+        ' Linux: the package's own .playwright folder beside the exe (no bundle, no node.exe).
+        If Path.DirectorySeparatorChar = "/"c Then Return Path.Combine(root, ".playwright", "package", "cli.js")
         ' npm パッケージの node バイナリ (node_modules/playwright/... が実行時解決する正規パス)
         Return Path.Combine(root, ".playwright", "node", "win32_x64", "node.exe")
     End Function
@@ -318,7 +323,7 @@ Friend Module PlaywrightBootstrap
             Environment.SetEnvironmentVariable("PLAYWRIGHT_DRIVER_SEARCH_PATH", localRoot)
 
             ' (4) 必要な Chromium をインストールする（タイミング次第で失敗するため、先にファイルを確認すること）
-            If Not IsChromiumInstalled() Then
+            If String.IsNullOrEmpty(BrowserPath) AndAlso Not IsChromiumInstalled() Then
                 ' Runs only when either required browser build is missing, so a completed install
                 ' is not repeated on later calls.
                 Await InstallChromiumAsync(localRoot, progress).ConfigureAwait(False)
