@@ -17,10 +17,15 @@ Public NotInheritable Class JraClient
     Private Shared ReadOnly ShiftJis As System.Text.Encoding = CreateShiftJis()
 
     Private Shared Function CreateShiftJis() As System.Text.Encoding
-        ' Code page 932 (Shift-JIS) is not built into .NET. Without registering the code-pages
-        ' provider, GetEncoding(932) throws.
-        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
-        Return System.Text.Encoding.GetEncoding(932)
+        ' Code page 932 (Shift-JIS) is built into .NET Framework and Mono, but not into .NET Core,
+        ' where GetEncoding(932) throws until the code-pages provider is registered. The provider
+        ' is registered only then: under Mono it breaks HttpListener in the same process.
+        Try
+            Return System.Text.Encoding.GetEncoding(932)
+        Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException
+            System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+            Return System.Text.Encoding.GetEncoding(932)
+        End Try
     End Function
 
     ''' <summary>開催一覧キャッシュの寿命。</summary>
