@@ -42,7 +42,8 @@ Partial Friend NotInheritable Class BoardForm
     Private _busy As Boolean
     Private _filling As Boolean
     Private _emptyText As String = "読み込んでいます…"
-    Private _url As String = "https://board.example/horse/api/board.php"
+    Private _url As String = If(String.IsNullOrWhiteSpace(Environment.GetEnvironmentVariable("LANLAVO_BOARD_URL")),
+        "https://board.example/horse/api/board.php", Environment.GetEnvironmentVariable("LANLAVO_BOARD_URL").Trim())
 
     Public Sub New(store As StrategyStore, settings As AppSettings, clock As IClock,
         importer As Action(Of StrategyShareResult, String), log As Action(Of String))
