@@ -395,6 +395,11 @@ Partial Friend NotInheritable Class StrategyForm
     ''' </summary>
     Private Sub ImportFromBoard(res As StrategyShareResult, source As String)
         If IsDisposed Then Return
+        ' As for the file and clipboard imports: while the AI is working its answer would replace the draft.
+        If _busy Then
+            MessageBox.Show(Me, "AI が買い方を作っているあいだは、取り込めません。終わってから、もう一度「取り込む」を押してください。", Caption, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End If
         If WindowState = FormWindowState.Minimized Then
             WindowState = FormWindowState.Normal
         End If
