@@ -24,9 +24,11 @@ Namespace Purchase
         Private Shared ReadOnly Utf8 As New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False)
         ''' <summary>
         ''' Japanese text is stored unescaped. Verify hashes the stored line as it is, so changing
-        ''' this affects only future lines.
+        ''' this affects only future lines. The resolver is needed to write values added with
+        ''' JsonArray.Add(Of T) (as Strings does); without it every such Write failed.
         ''' </summary>
-        Private Shared ReadOnly JsonOptions As New JsonSerializerOptions With {.Encoder = Encodings.Web.JavaScriptEncoder.UnsafeRelaxedJsonEscaping}
+        Private Shared ReadOnly JsonOptions As New JsonSerializerOptions With {.Encoder = Encodings.Web.JavaScriptEncoder.UnsafeRelaxedJsonEscaping,
+            .TypeInfoResolver = New Serialization.Metadata.DefaultJsonTypeInfoResolver()}
         Private Shared ReadOnly Invariant As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
 
         Private ReadOnly _directory As String
