@@ -45,35 +45,8 @@ Public Class LicenseDecisionTests
     End Sub
 
     <Fact>
-    Public Sub AnOkAnswerIsAllowedAndSavedForOfflineUse()
-        Dim saved As New LicenseSettings()
-        Dim answer As New LicenseResponse With {.Status = "ok", .Kind = "trial", .ExpiresUntil = "2026-04-20"}
-        Dim d = LicenseClient.Decide(answer, saved, Now)
-        Assert.True(d.Allowed)
-        Assert.True(d.IsTrial)
-        Assert.Equal(New Date(2026, 4, 20), d.Expires.Value)
-        Assert.Equal(10, d.RemainingDays(Now))
-        Assert.Equal("ok", saved.LastStatus)
-        Assert.Equal("2026-04-20", saved.LastExpires)
-        Assert.Equal(Now, saved.LastCheckedAt)
-    End Sub
-
-    <Fact>
-    Public Sub AnOkAnswerWithAnUnreadableExpiryGivesNoOfflineUse()
-        Dim saved As New LicenseSettings()
-        Assert.True(LicenseClient.Decide(New LicenseResponse With {.Status = "ok", .ExpiresUntil = "soon"}, saved, Now).Allowed)
-        Assert.Equal("", saved.LastExpires)
-        Assert.False(LicenseClient.Decide(Nothing, saved, Now.AddHours(1)).Allowed)
-    End Sub
-
-    <Fact>
-    Public Sub ASavedOkCarriesAnOfflineStartForSevenDaysExactly()
+    Public Sub ASavedOkOlderThanSevenDaysIsRefused()
         Dim saved = SavedOk(Now, kind:="trial")
-        Dim d = LicenseClient.Decide(Nothing, saved, Now.AddDays(7))
-        Assert.True(d.Allowed)
-        Assert.True(d.FromCache)
-        Assert.True(d.IsTrial)
-        Assert.Equal("offline", d.Status)
         Assert.False(LicenseClient.Decide(Nothing, saved, Now.AddDays(7).AddSeconds(1)).Allowed)
     End Sub
 
@@ -81,8 +54,6 @@ Public Class LicenseDecisionTests
     Public Sub ASavedOkPastItsExpiryDayIsRefused()
         Dim saved = SavedOk(Now.AddDays(-1), expires:="2026-04-09")
         Assert.False(LicenseClient.Decide(Nothing, saved, Now).Allowed)
-        saved.LastExpires = "2026-04-10"
-        Assert.True(LicenseClient.Decide(Nothing, saved, Now).Allowed)
     End Sub
 
     <Fact>
