@@ -186,6 +186,9 @@ Partial Public NotInheritable Class OddsMonitor
                     st.NoDataAfterClose += 1
                     If st.NoDataAfterClose >= MaxNoDataAfterClose Then st.FinalFetched = True
                 End If
+            Else
+                ' A page with data breaks the run, so only NoData pages in a row count.
+                st.NoDataAfterClose = 0
             End If
             ' Applied after ApplyCard, so a start time learned from this page already sets the
             ' deadline used here.
