@@ -72,7 +72,7 @@ Public Class JraParsersTests
                                <td class="odds"><a onclick="doAction('/JRADB/accessO.html','pw151ou1006202403041120240406Z/9D')">オッズ</a></td></tr>
                            <tr><th class="race_num"><img src="12.png" alt="12レース"/></th>
                                <td class="time">16時10分</td>
-                               <td class="race_name">4歳以上1勝クラス</td>
+                               <td class="race_name"><div><div>春雷ステークス<img src="l.png" alt="リステッド競走"/></div><div>オープン</div></div></td>
                                <td class="result">中止</td></tr>
                            <tr><td class="race_name">合計</td></tr>
                        </table>
@@ -102,11 +102,14 @@ Public Class JraParsersTests
         Assert.Equal(r2.StartTime, r2.Deadline)
         Assert.False(s.Progress.StartTimes.ContainsKey(2))
 
-        ' Name, class, grade (full-width roman numeral folded), WIN5 leg, change note.
+        ' Name, class, grade (full-width roman numeral folded; an alt over six characters is no grade),
+        ' WIN5 leg, change note.
         Assert.Equal("アーリントンカップ", r11.RaceName)
         Assert.Equal("3歳オープン", r11.ClassName)
         Assert.Equal("G2", r11.Grade)
         Assert.Equal("3歳未勝利", r1.RaceName)
+        Assert.Equal("春雷ステークス", r12.RaceName)
+        Assert.Equal("", r12.Grade)
         Assert.Equal(3, r11.Win5Leg)
         Assert.Equal(0, r1.Win5Leg)
         Assert.Equal("騎手変更・出走取消", r11.ChangeNote)

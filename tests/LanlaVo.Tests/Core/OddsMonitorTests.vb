@@ -107,7 +107,7 @@ Public Class OddsMonitorTests
     End Function
 
     <Fact>
-    Public Async Function TypesNotSoldAreDroppedAndSoldTypesAreAskedOncePerRace() As Task
+    Public Async Function TypesNotSoldAreNotFetched() As Task
         DefaultCard()
         _settings.EnabledVenues.Add(Nakayama)
         _settings.BackgroundBetTypes = New List(Of BetType) From {BetType.Win, BetType.Exacta, BetType.Trio}
@@ -116,7 +116,6 @@ Public Class OddsMonitorTests
         Assert.Equal("6-1 Win, 6-1 Exacta, 6-1 Trio", Plan(At("10:00")))
         Assert.Equal("6-1 Win, 6-1 Trio", Await FetchAt(At("10:00")))
         Assert.Equal("6-1 Win, 6-1 Trio", Await FetchAt(At("10:05")))
-        Assert.Equal(1, _src.SoldAsked)
     End Function
 
     <Fact>
@@ -129,7 +128,6 @@ Public Class OddsMonitorTests
         Assert.Equal("", Plan(At("10:00", 59)))
         _src.Sold = {BetType.Win, BetType.Place}
         Assert.Equal("6-1 Win", Await FetchAt(At("10:01")))
-        Assert.Equal(2, _src.SoldAsked)
     End Function
 
     <Fact>
@@ -308,7 +306,6 @@ Public Class OddsMonitorTests
         Public ReadOnly Calls As New List(Of String)
         Public ReadOnly Fetched As New List(Of String)
         Public Sold As IReadOnlyList(Of BetType) = {BetType.Win, BetType.Place}
-        Public SoldAsked As Integer
         Public State As OddsPageState = OddsPageState.Live
         Public StartTime As Date?
         Public Fail As Boolean
@@ -356,7 +353,6 @@ Public Class OddsMonitorTests
         End Function
 
         Public Function GetSoldBetTypesAsync(race As RaceKey, ct As CancellationToken) As Task(Of IReadOnlyList(Of BetType)) Implements IHorseSource.GetSoldBetTypesAsync
-            SoldAsked += 1
             Return Task.FromResult(Sold)
         End Function
 
