@@ -397,7 +397,8 @@ Friend NotInheritable Class LivePanel
             _body.Controls.Add(web)
             web.BringToFront()
             Await web.EnsureCoreWebView2Async(environment)
-        Catch ex As WebView2RuntimeNotFoundException
+        ' Without the native WebView2Loader.dll (not on Windows) there is no runtime either.
+        Catch ex As Exception When TypeOf ex Is WebView2RuntimeNotFoundException OrElse TypeOf ex Is DllNotFoundException
             web.Dispose()
             _unavailable = True
             _placeholder.Text = "この PC には WebView2 ランタイム（Edge）がないため、ここにライブを映せません。ブラウザでグリーンチャンネルWeb 無料版（https://sp.gch.jp/jra）をご覧ください。"
