@@ -262,8 +262,8 @@ Partial Friend NotInheritable Class MainForm
 
     Private Sub OpenLogFolder()
         Dim dir = AppPaths.EnsureDir(_settings.LogDirectory)
-        ' The folder path is quoted so paths with spaces reach explorer as one argument.
-        Process.Start(New ProcessStartInfo("explorer.exe", $"""{dir}""") With {.UseShellExecute = True})
+        ' The shell opens the folder itself: Explorer on Windows, the desktop's file manager elsewhere.
+        Process.Start(New ProcessStartInfo(dir) With {.UseShellExecute = True})
     End Sub
 
     Private Shared Sub SetText(c As Control, text As String)
