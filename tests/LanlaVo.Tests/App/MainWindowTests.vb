@@ -14,7 +14,7 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
-    Public Sub MainWindowShowsItsPartsEmptyAndClosesWithNoExceptionLogged()
+    Public Sub MainWindowShowsItsPartsAndClosesWithNoExceptionLogged()
         Dim logFrom = AppLogLength()
         RunSta(Sub()
                    Dim form = ShowMainForm()
@@ -30,10 +30,8 @@ Public Class MainWindowTests
                        Dim status = Controls(Of StatusStrip)(form).Single()
                        Assert.True(status.Visible)
 
-                       ' The monitor has met the closed JRA port (TestHosts) and the 500 ms tick has shown it.
-                       PumpUntil(Function() Regex.IsMatch(status.Items(0).Text, "エラー [1-9]"), "a failed fetch in the status bar")
-                       Assert.Null(races.SelectedRace)
-                       Assert.Equal(0, odds.Rows.Count)
+                       ' The monitor has read the day from the JRA stand-in (TestHosts) and the list shows it.
+                       PumpUntil(Function() races.RaceAt(New Drawing.Point(10, 10)) IsNot Nothing, "a race in the race list")
                        ' The bets panel shows its empty note in place of its grid; the auto panel its grid.
                        Dim grids = Controls(Of DataGridView)(form).ToList()
                        Assert.Contains(grids, Function(g) g.Columns.Contains("combos") AndAlso Not g.Visible)
