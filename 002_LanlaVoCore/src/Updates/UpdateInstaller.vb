@@ -16,7 +16,7 @@ Namespace Updates
         Public Const RestartArgPrefix As String = "--updated-from="
 
         ''' <summary>更新ファイル（zip）に必ず入っているべきメインアセンブリ名。</summary>
-        Public Const MainAssemblyFileName As String = "LanlaVo.dll"
+        Public Const MainAssemblyFileName As String = "LanlaVo.exe"
 
         Private Sub New()
         End Sub
@@ -63,13 +63,17 @@ Namespace Updates
                         ElseIf seen.Add(target) Then
                             ' Only the first entry for each target path (ignoring case) gets here,
                             ' so later duplicates are dropped. The main assembly counts only at
-                            ' the zip root; "sub/LanlaVo.dll" does not.
+                            ' the zip root; "sub/LanlaVo.exe" does not.
                             If rel.Equals(MainAssemblyFileName, StringComparison.OrdinalIgnoreCase) Then hasMain = True
                             Directory.CreateDirectory(Path.GetDirectoryName(target))
                             ' The temp file sits beside its target, so the later move stays in the
                             ' same folder. Overwrite is on, so a stale .upd_new from an earlier
                             ' run is replaced.
                             Dim tmp = target & NewSuffix
+                            ' On Unix a fresh file loses the mode of the one it replaces (e.g. the
+                            ' executable bit of a bundled tool); a copy keeps it and the extract
+                            ' below only rewrites its content.
+                            If Path.DirectorySeparatorChar = "/"c AndAlso File.Exists(target) Then File.Copy(target, tmp, True)
                             entry.ExtractToFile(tmp, True)
                             staged.Add((target, tmp))
                         End If
@@ -161,7 +165,12 @@ Namespace Updates
                             Using prev As Process = Process.GetProcessById(pid)
                                 ' If the old process is still running after 20 seconds, startup
                                 ' continues anyway.
-                                prev.WaitForExit(20000)
+                                ' Mono returns from WaitForExit at once for a process it did not
+                                ' start, so HasExited is polled as well.
+                                Dim sw = Stopwatch.StartNew()
+                                Do Until prev.WaitForExit(200) OrElse prev.HasExited OrElse sw.ElapsedMilliseconds >= 20000
+                                    Threading.Thread.Sleep(200)
+                                Loop
                             End Using
                         Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is InvalidOperationException
                             ' 既に終了している or プロセスIDが不正ならそのまま起動を続ける
