@@ -278,6 +278,10 @@ Namespace Updates
             Dim zipPath = Path.Combine(downloadDir, $"LanlaVo_update_{SafeFileName(manifest.Version)}.zip")
             Try
                 Await DownloadAsync(http, manifest.UpdateZipUrl, zipPath, progress, ct).ConfigureAwait(False)
+                ' A size of 0 in the manifest means unknown; otherwise it must match exactly.
+                If manifest.UpdateZipSize > 0 AndAlso New FileInfo(zipPath).Length <> manifest.UpdateZipSize Then
+                    Return "ダウンロードしたファイルの大きさが公開されている大きさと違います。"
+                End If
 
                 progress?.Report(New UpdateProgress(UpdateStage.Verifying, 0, 0))
                 ' Hashing a large zip runs off the caller's thread.
