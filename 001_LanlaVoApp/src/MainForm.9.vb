@@ -68,7 +68,8 @@ Partial Friend NotInheritable Class MainForm
         End If
 
         If Not _updateResult.IsNewer Then
-            ' 最新のときは、手動確認の場合だけ伝える
+            ' ログ（画面下の状態表示）には毎回残し、手動確認のときはさらに伝える
+            AppendLog(_clock.Now, $"お使いのバージョン（{AppVersion.ToDisplay(AppUpdate.CurrentVersion)}）が最新です。")
             If userInitiated Then
                 MessageBox.Show(Me, $"お使いのバージョン（{AppVersion.ToDisplay(AppUpdate.CurrentVersion)}）が最新です。",
                                 "ZalriVan Horse", MessageBoxButtons.OK, MessageBoxIcon.Information)
