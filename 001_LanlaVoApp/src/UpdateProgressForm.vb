@@ -26,6 +26,9 @@ Partial Friend NotInheritable Class UpdateProgressForm
         MaximizeBox = False
         MinimizeBox = False
         StartPosition = FormStartPosition.CenterParent
+        ' Set before the window exists: changing it in OnLoad recreates the window, and under Mono the
+        ' first one stays on screen and later gets messages after the dialog is disposed.
+        ShowInTaskbar = False
         ClientSize = New Size(460, 124)
 
         _label.SetBounds(16, 16, 428, 24)
