@@ -44,6 +44,7 @@ Public Module StubServer
     Public Function CreateSite(name As String, dataDir As String) As IStubSite
         Select Case name
             ' Each stand-in adds its line here.
+            Case "update" : Return New UpdateSite(dataDir)
             Case Else
                 Throw New ArgumentException("unknown stand-in: " & name)
         End Select
