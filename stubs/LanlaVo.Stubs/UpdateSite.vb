@@ -5,6 +5,7 @@
 '   version=1.0.1          optional; default: the assembly version of folder/LanlaVo.exe
 '   minVersion=1.0.0       optional; notes=... optional (\n for a line break)
 '   sha256=... / size=...  optional: publish a wrong hash or size to try the refusals
+'   kbps=20000             optional: serve the zip at about this many KB per second (to watch the progress)
 ' Without update.txt or folder it publishes version 0.0.0 (nothing newer).
 ' GET /<anything>.json → manifest; GET /LanlaVo-<version>.zip → the zip; GET /download → a short page.
 Imports System.IO.Compression
@@ -53,8 +54,15 @@ Public NotInheritable Class UpdateSite
             EnsureZip(folder, version)
             ctx.Response.ContentType = "application/zip"
             ctx.Response.ContentLength64 = New FileInfo(_zipPath).Length
+            Dim kbps = Integer.Parse(Value(cfg, "kbps", "0"))
+            Dim buf(65535) As Byte
             Using fs = File.OpenRead(_zipPath)
-                fs.CopyTo(ctx.Response.OutputStream)
+                Do
+                    Dim n = fs.Read(buf, 0, buf.Length)
+                    If n = 0 Then Exit Do
+                    ctx.Response.OutputStream.Write(buf, 0, n)
+                    If kbps > 0 Then Threading.Thread.Sleep(n \ kbps)
+                Loop
             End Using
         ElseIf reqPath = "/download" Then
             Dim html = $"<html><body><h1>Download</h1><p>Version {version}: <a href=""/{zipName}"">{zipName}</a></p></body></html>"
