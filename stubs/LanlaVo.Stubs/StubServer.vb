@@ -46,6 +46,7 @@ Public Module StubServer
             ' Each stand-in adds its line here.
             Case "jra" : Return New JraSite(dataDir)
             Case "board" : Return New BoardSite(dataDir)
+            Case "update" : Return New UpdateSite(dataDir)
             Case Else
                 Throw New ArgumentException("unknown stand-in: " & name)
         End Select
