@@ -46,14 +46,19 @@ case "${1:-test}" in
   start)
     build 001_LanlaVoApp/src/LanlaVoApp.vbproj
     build stubs/LanlaVo.Stubs/LanlaVo.Stubs.vbproj
+    # The stand-ins, each on its own port on 127.0.0.1 (see README).
+    base=${LANLAVO_STUB_PORT_BASE:-8700}
     data=${LANLAVO_STUB_DATA:-$ROOT/tmp/stubs}
     mkdir -p "$data"
-    ports=$(mono stubs/LanlaVo.Stubs/bin/Debug/net48/LanlaVo.Stubs.exe --free-ports 0)
-    exec_app() {
-      cd 001_LanlaVoApp/src/bin/Debug/net48
-      if [ -n "${DISPLAY:-}" ]; then mono LanlaVo.exe; else xvfb-run -a -s "-screen 0 1600x1000x24" mono LanlaVo.exe; fi
-    }
-    exec_app
+    mono stubs/LanlaVo.Stubs/bin/Debug/net48/LanlaVo.Stubs.exe --data "$data" \
+      jra=$((base + 1)) board=$((base + 3)) update=$((base + 5)) >"$data/stubs.log" 2>&1 &
+    stubs=$!
+    trap 'kill $stubs 2>/dev/null || true' EXIT
+    export LANLAVO_JRA_BASE=http://127.0.0.1:$((base + 1))/
+    export LANLAVO_BOARD_URL=http://127.0.0.1:$((base + 3))/
+    export LANLAVO_UPDATE_MANIFEST=${LANLAVO_UPDATE_MANIFEST:-http://127.0.0.1:$((base + 5))/manifest.json}
+    cd 001_LanlaVoApp/src/bin/Debug/net48
+    if [ -n "${DISPLAY:-}" ]; then mono LanlaVo.exe; else xvfb-run -a -s "-screen 0 1600x1000x24" mono LanlaVo.exe; fi
     ;;
   *) echo "usage: $0 test|start" >&2; exit 2 ;;
 esac
