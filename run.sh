@@ -51,10 +51,11 @@ case "${1:-test}" in
     data=${LANLAVO_STUB_DATA:-$ROOT/tmp/stubs}
     mkdir -p "$data"
     mono stubs/LanlaVo.Stubs/bin/Debug/net48/LanlaVo.Stubs.exe --data "$data" \
-      jra=$((base + 1)) board=$((base + 3)) update=$((base + 5)) >"$data/stubs.log" 2>&1 &
+      jra=$((base + 1)) ipat=$((base + 2)) board=$((base + 3)) update=$((base + 5)) >"$data/stubs.log" 2>&1 &
     stubs=$!
     trap 'kill $stubs 2>/dev/null || true' EXIT
     export LANLAVO_JRA_BASE=http://127.0.0.1:$((base + 1))/
+    export LANLAVO_IPAT_BASE=http://127.0.0.1:$((base + 2))/
     export LANLAVO_BOARD_URL=http://127.0.0.1:$((base + 3))/
     export LANLAVO_UPDATE_MANIFEST=${LANLAVO_UPDATE_MANIFEST:-http://127.0.0.1:$((base + 5))/manifest.json}
     cd 001_LanlaVoApp/src/bin/Debug/net48

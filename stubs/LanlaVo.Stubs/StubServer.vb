@@ -47,6 +47,7 @@ Public Module StubServer
             Case "jra" : Return New JraSite(dataDir)
             Case "board" : Return New BoardSite(dataDir)
             Case "update" : Return New UpdateSite(dataDir)
+            Case "ipat" : Return New IpatSite(dataDir)
             Case Else
                 Throw New ArgumentException("unknown stand-in: " & name)
         End Select
