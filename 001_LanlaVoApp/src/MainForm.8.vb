@@ -350,7 +350,7 @@ Partial Friend NotInheritable Class MainForm
             _venueStripKey = ""
             _venueStrip.Controls.Clear()
             ShowRaceHeader(Nothing)
-            _grid.SetRows(New List(Of OddsRow))
+            RefreshOdds()
             _monitor.Start(day)
             _resultsCollector.Start(day)
         End If
