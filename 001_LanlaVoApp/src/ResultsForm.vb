@@ -377,7 +377,7 @@ Friend NotInheritable Class ResultsForm
         _grid.Rows.Clear()
         Dim rows As New List(Of DataGridViewRow)
         For Each r In visible
-            Dim row As New DataGridViewRow
+            Dim row = CType(_grid.RowTemplate.Clone(), DataGridViewRow)
             row.CreateCells(_grid)
             row.Tag = r
             row.Cells(ColVenue).Value = VenueCatalog.VenueName(r.PlaceCode)
