@@ -86,6 +86,8 @@ Friend NotInheritable Class OddsGraphForm
         plt.Legend.FontColor = C(Theme.TextColor)
         plt.Legend.OutlineColor = C(Theme.BorderColor)
         plt.Font.Set("Yu Gothic UI")
+        ' Added once: each call adds another legend panel, which Clear does not remove.
+        plt.ShowLegend(ScottPlot.Edge.Right)
     End Sub
 
     Private Sub Redraw(force As Boolean)
@@ -171,7 +173,6 @@ Friend NotInheritable Class OddsGraphForm
             plt.Axes.Left.TickGenerator = ticks
         End If
 
-        plt.ShowLegend(ScottPlot.Edge.Right)
         plt.Axes.AutoScale()
         _plot.Refresh()
     End Sub
