@@ -23,9 +23,9 @@ Partial Friend NotInheritable Class MainForm
         Dim entries = _purchaseLedger.Entries(day).Where(
             Function(e) e.Status <> LedgerStatus.Prepared AndAlso e.Status <> LedgerStatus.DryRun).ToList()
         ' ToDictionary throws if two results or races produce the same key string. Only results on
-        ' physical competition days are matched.
+        ' physical competition days are matched, and only once their payouts are in.
         Dim resultMap = _results.GetResults(day).Where(
-            Function(r) CompetitionDay.IsPhysical(r.Race.RaceDate)).
+            Function(r) CompetitionDay.IsPhysical(r.Race.RaceDate) AndAlso r.Payouts.Count > 0).
             ToDictionary(Function(r) r.Race.ToString())
         Dim raceMap = _monitor.GetRaces().ToDictionary(Function(r) r.Key.ToString())
         Dim rows As New List(Of BetRow)()
