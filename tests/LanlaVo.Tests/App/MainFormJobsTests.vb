@@ -193,7 +193,7 @@ Public Class MainFormJobsTests
                                           End Sub)
                     MainWindow.WaitFor(Function() Loaded(w), "the race list")
                     Dim now = JraSite.JstNow()
-                    Dim live = JraSite.RacesOf(now.Date).Where(Function(r) r.State(now) = JraSaleState.OnSale AndAlso r.Deadline > now.AddSeconds(40)).
+                    Dim live = JraSite.RacesOf(now.Date).Where(Function(r) r.State(now) = JraSaleState.OnSale AndAlso r.Deadline > now.AddMinutes(2)).
                         OrderBy(Function(r) r.Deadline).FirstOrDefault()
                     If live Is Nothing Then Return ' after the day's last deadline nothing is on sale
                     MainWindow.WaitFor(Function() Selected(w).HasValue, "a selected race")

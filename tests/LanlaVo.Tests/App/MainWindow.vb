@@ -88,8 +88,7 @@ Friend NotInheritable Class MainWindow
 
     ''' <summary>Calls a protected or private method, such as OnMouseDown, with its arguments.</summary>
     Friend Shared Function [Call](target As Object, name As String, ParamArray args As Object()) As Object
-        Dim m = target.GetType().GetMethods(Flags).Concat(target.GetType().BaseType.GetMethods(Flags)).
-            First(Function(x) x.Name = name AndAlso x.GetParameters().Length = args.Length AndAlso
+        Dim m = target.GetType().GetMethods(Flags).First(Function(x) x.Name = name AndAlso x.GetParameters().Length = args.Length AndAlso
                               x.GetParameters().Select(Function(p, i) args(i) Is Nothing OrElse p.ParameterType.IsInstanceOfType(args(i))).All(Function(ok) ok))
         Return m.Invoke(target, args)
     End Function

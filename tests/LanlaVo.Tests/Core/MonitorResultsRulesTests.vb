@@ -69,7 +69,7 @@ Public Class MonitorResultsRulesTests
     Public Async Function MonitorReadsOnItsScheduleFinalOddsOnceNothingBeforeSaleAndReloadsOnRequest() As Task
         Dim now = JraSite.JstNow()
         Dim site = JraSite.RacesOf(now.Date)
-        Dim live = site.Where(Function(r) r.State(now) = JraSaleState.OnSale AndAlso r.Deadline > now.AddSeconds(40)).OrderBy(Function(r) r.Deadline).FirstOrDefault()
+        Dim live = site.Where(Function(r) r.State(now) = JraSaleState.OnSale AndAlso r.Deadline > now.AddMinutes(2)).OrderBy(Function(r) r.Deadline).FirstOrDefault()
         Dim over = site.FirstOrDefault(Function(r) r.State(now) = JraSaleState.Finished)
         Dim early = site.FirstOrDefault(Function(r) r.State(now.AddMinutes(2)) = JraSaleState.BeforeSale AndAlso r.Deadline < now.AddMinutes(175))
         If live Is Nothing OrElse over Is Nothing Then Return ' the stand-in's day has not both now
