@@ -14,6 +14,7 @@ Imports LanlaVo.Stubs
 ''' parts (JraClient → OddsMonitor → race list, card, odds grid; ResultsService → results window,
 ''' today's bets). Expected values come from the stand-in's data for the same day.
 ''' </summary>
+<Collection(WinForms.Collection)>
 Public Class MainFormJobsTests
 
     Public Sub New()
@@ -56,7 +57,7 @@ Public Class MainFormJobsTests
 
     <Fact>
     Public Sub DatePickerAndVenueTilesFillTheRaceListAndFinishedRacesHideAndShow()
-        Sta.Run(
+        RunSta(
             Sub()
                 Using w As New MainWindow()
                     Dim picker = w.Field(Of DateTimePicker)("_datePicker")
@@ -123,7 +124,7 @@ Public Class MainFormJobsTests
 
     <Fact>
     Public Sub SelectingARaceShowsItsCardAndOddsPerTabAndHorseRowsFilterTheGrid()
-        Sta.Run(
+        RunSta(
             Sub()
                 Using w As New MainWindow(Sub(s) s.Ui.HideFinishedRaces = False)
                     Dim list = w.Field(Of RaceListView)("_raceList")
@@ -182,7 +183,7 @@ Public Class MainFormJobsTests
 
     <Fact>
     Public Sub DropRankingAndBadgesFollowTheOddsHistoryRefreshedOnTheMonitorsSchedule()
-        Sta.Run(
+        RunSta(
             Sub()
                 ' Every drop counts and the basis is the first reading, so two readings are enough.
                 Using w As New MainWindow(Sub(s)
@@ -226,7 +227,7 @@ Public Class MainFormJobsTests
 
     <Fact>
     Public Sub OddsGraphDrawsLinesFromDoubleClickGridMenuAndToolbar()
-        Sta.Run(
+        RunSta(
             Sub()
                 Using w As New MainWindow(Sub(s) s.Ui.HideFinishedRaces = False)
                     MainWindow.WaitFor(Function() Loaded(w), "the race list")
@@ -282,7 +283,7 @@ Public Class MainFormJobsTests
 
     <Fact>
     Public Sub ResultsWindowListsFinishedRacesWithPayoutsTogglesVenuesAndOpensARace()
-        Sta.Run(
+        RunSta(
             Sub()
                 Using w As New MainWindow(Sub(s) s.Ui.HideFinishedRaces = False)
                     MainWindow.WaitFor(Function() Loaded(w), "the race list")
@@ -356,7 +357,7 @@ Public Class MainFormJobsTests
         ledger.Append(hit)
         ledger.Append(miss)
         Dim yen = PayoutYen(FinalWin(done)(order(0)))
-        Sta.Run(
+        RunSta(
             Sub()
                 Using w As New MainWindow()
                     Dim bets = w.Field(Of DataGridView)("_betsGrid")
@@ -381,7 +382,7 @@ Public Class MainFormJobsTests
 
     <Fact>
     Public Sub StatusBarCountsRequestsAndClockSavesRawSamplesAndTheSiteLinkIsTheStandIn()
-        Sta.Run(
+        RunSta(
             Sub()
                 Dim since = DateTime.UtcNow.AddSeconds(-1)
                 Using w As New MainWindow()

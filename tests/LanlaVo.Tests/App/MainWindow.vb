@@ -7,44 +7,6 @@ Imports LanlaVo.App
 Imports LanlaVo.Core.Settings
 
 ''' <summary>
-''' Runs an action on the STA thread WinForms needs and rethrows its failure. It is one thread for
-''' every test, as the program has one UI thread: Mono's forms context posts through a single control
-''' made on the first UI thread, so on a later one the window's awaits would never resume.
-''' </summary>
-Friend Module Sta
-    Private ReadOnly Work As New Concurrent.BlockingCollection(Of Action)
-    Private ReadOnly Worker As Thread = StartWorker()
-
-    Private Function StartWorker() As Thread
-        Dim t As New Thread(Sub()
-                                For Each a In Work.GetConsumingEnumerable()
-                                    a()
-                                Next
-                            End Sub) With {.IsBackground = True}
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        Return t
-    End Function
-
-    Friend Sub Run(action As Action)
-        Dim failure As Exception = Nothing
-        Using done As New ManualResetEventSlim()
-            Work.Add(Sub()
-                         Try
-                             action()
-                         Catch ex As Exception
-                             failure = ex
-                         Finally
-                             done.Set()
-                         End Try
-                     End Sub)
-            done.Wait()
-        End Using
-        If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
-    End Sub
-End Module
-
-''' <summary>
 ''' The main window as Program.vb creates it after the licence check, against the JRA stand-in,
 ''' with the settings file removed first (defaults, or the ones <c>prepare</c> sets). Its private
 ''' controls are reached by name; protected input handlers stand in for mouse and keys.

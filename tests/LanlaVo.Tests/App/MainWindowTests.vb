@@ -32,11 +32,11 @@ Public Class MainWindowTests
 
                        ' The monitor has read the day from the JRA stand-in (TestHosts) and the list shows it.
                        PumpUntil(Function() races.RaceAt(New Drawing.Point(10, 10)) IsNot Nothing, "a race in the race list")
-                       ' The bets panel shows its empty note in place of its grid; the auto panel its grid.
+                       ' The bets panel (its grid, or its empty note when no bet is in the ledger) and the auto panel's grid.
                        Dim grids = Controls(Of DataGridView)(form).ToList()
-                       Assert.Contains(grids, Function(g) g.Columns.Contains("combos") AndAlso Not g.Visible)
                        Assert.True(ControlWithText(Of Label)(form, "今日の買い目").Visible)
-                       Assert.Contains(Controls(Of Label)(form), Function(l) l.Visible AndAlso l.Text.StartsWith("まだ買い目はありません。"))
+                       Assert.True(grids.Any(Function(g) g.Columns.Contains("combos") AndAlso g.Visible) OrElse
+                                   Controls(Of Label)(form).Any(Function(l) l.Visible AndAlso l.Text.StartsWith("まだ買い目はありません。")))
                        Assert.Contains(grids, Function(g) g.Columns.Contains("mode") AndAlso g.Visible)
                    Finally
                        CloseMainForm(form)
