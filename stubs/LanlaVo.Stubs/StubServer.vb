@@ -45,6 +45,7 @@ Public Module StubServer
         Select Case name
             ' Each stand-in adds its line here.
             Case "jra" : Return New JraSite(dataDir)
+            Case "relay" : Return New RelaySite(dataDir)
             Case Else
                 Throw New ArgumentException("unknown stand-in: " & name)
         End Select
