@@ -1,3 +1,4 @@
+Imports LanlaVo.Core.Settings
 Imports LanlaVo.Stubs
 
 ''' <summary>
@@ -40,6 +41,12 @@ Friend Module TestHosts
                 End Try
                 Dim variable As String = Nothing
                 If Variables.TryGetValue(name, variable) Then Environment.SetEnvironmentVariable(variable, Started(name))
+                ' The relay address is a setting, not a variable: it goes into this run's settings.json.
+                If name = "relay" Then
+                    Dim settings = SettingsStore.Load()
+                    settings.Strategy.RelayUrl = Started(name)
+                    SettingsStore.Save(settings)
+                End If
             Next
             ' An address where nothing answers, for the hosts without a stand-in.
             For Each kv In Variables
