@@ -47,7 +47,11 @@ Friend NotInheritable Class WrapLabel
     Private Function Pitch() As Integer
         ' Natural line height is the em size in device pixels. Example: 9 pt at 96 DPI gives
         ' 12 px, times 1.6 is 19.2, rounded up to 20. The result is never below Font.Height.
-        Dim natural As Single = Font.SizeInPoints * DeviceDpi / 72.0F
+        ' The screen's DPI, not Control.DeviceDpi, which Mono does not have.
+        Dim natural As Single
+        Using g As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+            natural = Font.SizeInPoints * g.DpiY / 72.0F
+        End Using
         Return Math.Max(Font.Height, CInt(Math.Ceiling(natural * _lineRatio)))
     End Function
 
