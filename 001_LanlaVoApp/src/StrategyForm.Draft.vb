@@ -404,7 +404,7 @@ Partial Friend NotInheritable Class StrategyForm
         AddHandler _manualButton.Click, Sub(s, e) ShowManualMenu()
         Dim usageGap As Control = Gap(6)
         _usage.AutoSize = False
-        _usage.Height = LineHeight(LightTheme.TinyFont) + 2
+        _usage.Height = Math.Max(LineHeight(LightTheme.TinyFont), LightTheme.TinyFont.Height) + 2   ' Mono draws no line taller than the label
         _usage.Font = LightTheme.TinyFont
         _usage.ForeColor = LightTheme.MutedColor
         _usage.AutoEllipsis = True
