@@ -174,7 +174,7 @@ Partial Friend NotInheritable Class StrategyForm
             If Clipboard.ContainsText() Then
                 pasted = Clipboard.GetText()
             End If
-        Catch ex As ExternalException
+        Catch ex As Exception When TypeOf ex Is ExternalException OrElse TypeOf ex Is Runtime.Serialization.SerializationException   ' Mono, when the owner answers formats it did not offer
         End Try
         ApplyBoxes()
         ' Prefers the request that went out in the copied prompt. The current input is used only

@@ -468,7 +468,7 @@ Partial Friend NotInheritable Class StrategyForm
             If Clipboard.ContainsText() Then
                 pasted = Clipboard.GetText()
             End If
-        Catch ex As ExternalException
+        Catch ex As Exception When TypeOf ex Is ExternalException OrElse TypeOf ex Is Runtime.Serialization.SerializationException   ' Mono, when the owner answers formats it did not offer
         End Try
         If pasted.Trim() = "" Then
             MessageBox.Show(Me, "コピーした文字がありません。" & Environment.NewLine & Environment.NewLine &
