@@ -97,7 +97,7 @@ Partial Friend NotInheritable Class MainForm
                 Else
                     ' 未判定。すぐに買わずにチャンスを待つためのライブ試算（発売締切に近づけば買える）。
                     Dim e = StrategyEvaluator.Evaluate(s, selData)
-                    Dim msgs = e.FilterReasons.Concat(e.SetSummary.Select(Function(t) t & " …買い方に 組 はありません")).Concat(e.Messages).ToList()
+                    Dim msgs = e.FilterReasons.Concat(e.SetSummary.Select(Function(t) "馬 " & t)).Concat(e.Messages).ToList()
 
                     ' Order matters: missing odds are reported before race conditions, and race
                     ' conditions before the ticket count.
