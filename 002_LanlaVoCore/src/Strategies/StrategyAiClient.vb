@@ -120,8 +120,8 @@ Namespace Strategies
             ' takes now.
             s.CreatedAt = If(current Is Nothing, now, current.CreatedAt)
             ' A revision appends the new text, e.g. "A" then "B" gives "A", a line feed, then
-            ' "（直し）B". An empty or Nothing SourceText just takes the new text.
-            s.SourceText = If(current Is Nothing OrElse current.SourceText = "", body, current.SourceText & vbLf & "（直し）" & body)
+            ' "（直し）B". An empty or Nothing SourceText just takes the new text; an empty new text adds nothing.
+            s.SourceText = If(current Is Nothing OrElse current.SourceText = "", body, If(body = "", current.SourceText, current.SourceText & vbLf & "（直し）" & body))
             If current IsNot Nothing Then s.FilePath = current.FilePath
             Return s
         End Function
