@@ -197,6 +197,13 @@ Public NotInheritable Class RelaySite
         ' race conditions the system prompt offers
         Dim filters = If(TryCast(s("raceFilters"), JsonArray), New JsonArray())
         s("raceFilters") = filters
+        For i = filters.Count - 1 To 0 Step -1
+            Dim field = Text(TryCast(filters(i), JsonObject), "field")
+            If Not Offered(system, field) Then
+                filters.RemoveAt(i)
+                notes.Add($"このアプリで使えない条件「{field}」を外した。")
+            End If
+        Next
         Dim places = {"札幌", "函館", "福島", "新潟", "東京", "中山", "中京", "京都", "阪神", "小倉"}.Where(Function(p) t.Contains(p)).ToList()
         If places.Count > 0 Then SetFilter(filters, system, "race.place", If(places.Count = 1, "==", "in"), String.Join(",", places))
         If t.Contains("ダート") Then
@@ -300,9 +307,14 @@ Public NotInheritable Class RelaySite
         Return groups
     End Function
 
+    ''' <summary>Whether the system prompt's field list offers the field (odds.win.fav3 as odds.win.favN).</summary>
+    Private Shared Function Offered(system As String, field As String) As Boolean
+        Return If(system, "").Contains("- " & Regex.Replace(field, "(fav|rank)\d+$", "$1N") & " ")
+    End Function
+
     ''' <summary>Adds (or replaces) a race condition, only for a field the system prompt lists.</summary>
     Private Shared Sub SetFilter(filters As JsonArray, system As String, field As String, op As String, value As String)
-        If Not If(system, "").Contains("- " & field & " ") Then Return
+        If Not Offered(system, field) Then Return
         For i = filters.Count - 1 To 0 Step -1
             If TypeOf filters(i) Is JsonObject AndAlso Text(CType(filters(i), JsonObject), "field") = field Then filters.RemoveAt(i)
         Next
