@@ -36,7 +36,7 @@ Partial Friend NotInheritable Class MainForm
         ' サマリバー（上の静かな文）
         Dim todayRecords = _autoLog.Records(day)
         ' Totals come from the log for the picker's date, which is not always today.
-        Dim primaryYen = todayRecords.Where(Function(r) r.Outcome = AutoBuyOutcome.Bought).Sum(Function(r) r.TotalYen)
+        Dim primaryYen = todayRecords.Where(Function(r) r.CountsAsSpent).Sum(Function(r) r.TotalYen)
         Dim testYen = todayRecords.Where(Function(r) r.Outcome = AutoBuyOutcome.Test).Sum(Function(r) r.TotalYen)
 
         ' Running with at least one live strategy means real buying. Running with only test
@@ -126,7 +126,7 @@ Partial Friend NotInheritable Class MainForm
 
             ' 今日の実績（このPC の今日の判定ログ）
             Dim todayOfStrategy = todayRecords.Where(Function(r) r.StrategyId = s.FileId).ToList()
-            Dim primaryRaces = todayOfStrategy.Where(Function(r) r.Outcome = AutoBuyOutcome.Bought).ToList()
+            Dim primaryRaces = todayOfStrategy.Where(Function(r) r.CountsAsSpent).ToList()
             Dim testRaces = todayOfStrategy.Where(Function(r) r.Outcome = AutoBuyOutcome.Test).ToList()
             Dim primaryYen2 = primaryRaces.Sum(Function(r) r.TotalYen)
             Dim testYen2 = testRaces.Sum(Function(r) r.TotalYen)
