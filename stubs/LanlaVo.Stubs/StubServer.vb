@@ -1,7 +1,9 @@
 ' Stand-in host for the outside servers (JRA site, IPAT, board, AI relay, update server).
 ' Not the real services: each site is a small working replacement on 127.0.0.1, see README.
-' Usage: LanlaVo.Stubs.exe [--data DIR] name=port [name=port ...]   (name: jra, ipat, board, relay, update)
-' Prints "ready <name> <url>" per site, then serves until the process is ended.
+' Usage: LanlaVo.Stubs.exe [--data DIR] [--settings FILE] name=port [name=port ...]   (name: jra, ipat, board, relay, update)
+' Prints "ready <name> <url>" per site, then serves until the process is ended. With --settings, the
+' relay's address is written into that settings.json as Strategy.RelayUrl (the program has no variable for it).
+Imports System.Text.Json
 Imports System.Threading
 
 Public Interface IStubSite
@@ -13,9 +15,12 @@ Public Module StubServer
     Public Function Main(args As String()) As Integer
         Dim dataDir = Path.Combine(Path.GetTempPath(), "lanlavo-stubs")
         Dim pairs As New List(Of String)
+        Dim settingsFile As String = Nothing
         For i = 0 To args.Length - 1
             If args(i) = "--data" AndAlso i + 1 < args.Length Then
                 dataDir = args(i + 1) : i += 1
+            ElseIf args(i) = "--settings" AndAlso i + 1 < args.Length Then
+                settingsFile = args(i + 1) : i += 1
             Else
                 pairs.Add(args(i))
             End If
@@ -28,11 +33,27 @@ Public Module StubServer
             Dim parts = p.Split("="c)
             Dim url = Start(parts(0), Integer.Parse(parts(1)), dataDir)
             Console.WriteLine($"ready {parts(0)} {url}")
+            If parts(0) = "relay" AndAlso settingsFile IsNot Nothing Then WriteRelayUrl(settingsFile, url)
         Next
         Console.Out.Flush()
         Thread.Sleep(Timeout.Infinite)
         Return 0
     End Function
+
+    ''' <summary>Sets Strategy.RelayUrl in a settings.json, keeping everything else in it.</summary>
+    Public Sub WriteRelayUrl(settingsFile As String, url As String)
+        Dim root As Nodes.JsonObject = Nothing
+        If File.Exists(settingsFile) Then root = TryCast(Nodes.JsonNode.Parse(File.ReadAllText(settingsFile).TrimStart(ChrW(&HFEFF))), Nodes.JsonObject)
+        If root Is Nothing Then root = New Nodes.JsonObject()
+        Dim strategy = TryCast(root("Strategy"), Nodes.JsonObject)
+        If strategy Is Nothing Then
+            strategy = New Nodes.JsonObject()
+            root("Strategy") = strategy
+        End If
+        strategy("RelayUrl") = url
+        Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(settingsFile)))
+        File.WriteAllText(settingsFile, root.ToJsonString(New Json.JsonSerializerOptions With {.WriteIndented = True, .Encoder = Encodings.Web.JavaScriptEncoder.UnsafeRelaxedJsonEscaping}))
+    End Sub
 
     ''' <summary>Creates the named site and serves it on 127.0.0.1:port (0 = a free port). Returns its base URL.</summary>
     Public Function Start(name As String, port As Integer, dataDir As String) As String
