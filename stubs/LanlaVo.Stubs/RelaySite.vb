@@ -109,10 +109,15 @@ Public NotInheritable Class RelaySite
         Dim structures = EnumOf(Prop(ticketSchema, "structure"))
         Dim notes As New List(Of String) From {"この案は、中継の代役が文章から読み取れたこと（券種・組み方・人気・金額・競馬場など）だけで作りました（AI ではありません）。"}
 
-        ' bet type: the one named first in the text
+        ' bet type: the last one said to be bought (「複勝を買う」), else the last one named
+        ' (「単勝1倍台の馬がいるとき、…3連単フォーメーション」 buys 3連単)
         Dim ticket = TryCast(s("ticket"), JsonObject)
-        Dim betType = betTypes.Select(Function(b) (b, t.IndexOf(b, StringComparison.Ordinal))).
-            Where(Function(x) x.Item2 >= 0).OrderBy(Function(x) x.Item2).Select(Function(x) x.b).FirstOrDefault()
+        Dim betType = betTypes.Select(Function(b) (b, t.LastIndexOf(b & "を", StringComparison.Ordinal))).
+            Where(Function(x) x.Item2 >= 0).OrderByDescending(Function(x) x.Item2).Select(Function(x) x.b).FirstOrDefault()
+        If betType Is Nothing Then
+            betType = betTypes.Select(Function(b) (b, t.LastIndexOf(b, StringComparison.Ordinal))).
+                Where(Function(x) x.Item2 >= 0).OrderByDescending(Function(x) x.Item2).Select(Function(x) x.b).FirstOrDefault()
+        End If
         Dim currentBet = If(ticket IsNot Nothing, Text(ticket, "betType"), "")
         If betType Is Nothing Then
             If current IsNot Nothing AndAlso betTypes.Contains(currentBet) Then
@@ -226,7 +231,8 @@ Public NotInheritable Class RelaySite
         ' name, summary, notes
         Dim finalTicket = CType(s("ticket"), JsonObject)
         Dim structText = StructureText(Text(finalTicket, "structure"))
-        Dim where = If(places.Count > 0, String.Join("・", places), "全開催場")
+        Dim where = If(filters.Count = 0, "全開催場",
+                       String.Join("・", filters.OfType(Of JsonObject)().Select(Function(f) $"{Text(f, "field")} {Text(f, "op")} {Text(f, "value")}")) & " ")
         If current Is Nothing OrElse Text(s, "name") = "" Then
             Dim name = $"{If(places.Count > 0, String.Join("・", places) & " ", "")}{Text(finalTicket, "betType")}{structText}"
             s("name") = If(name.Length > 20, name.Substring(0, 20), name)
