@@ -66,6 +66,9 @@ Public Module StubServer
         Select Case name
             ' Each stand-in adds its line here.
             Case "jra" : Return New JraSite(dataDir)
+            Case "board" : Return New BoardSite(dataDir)
+            Case "update" : Return New UpdateSite(dataDir)
+            Case "ipat" : Return New IpatSite(dataDir)
             Case "relay" : Return New RelaySite(dataDir)
             Case Else
                 Throw New ArgumentException("unknown stand-in: " & name)

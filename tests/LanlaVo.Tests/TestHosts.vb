@@ -2,58 +2,72 @@ Imports LanlaVo.Core.Settings
 Imports LanlaVo.Stubs
 
 ''' <summary>
-''' Starts the stand-ins once per test run, in this process, and points the program at them
-''' through its LANLAVO_* variables. The program reads some of them once per process, so every
-''' test that touches the program's classes calls EnsureStarted first.
+''' The one place that sets what the program reads once per process: its settings profile and the
+''' outside servers. The stand-ins are started once per test run, in this process, and the program
+''' is pointed at them through its LANLAVO_* variables (LANLAVO_JRA_BASE and LANLAVO_IPAT_BASE go
+''' into Shared ReadOnly fields on first use). Test classes that open the program's windows or
+''' touch such a class call EnsureStarted first.
 ''' </summary>
-Friend Module TestHosts
-    Private ReadOnly Gate As New Object()
+Public Module TestHosts
+    Private ReadOnly Gate As New Object
     Private ReadOnly Started As New Dictionary(Of String, String)
-    Private _done As Boolean
+    Private _started As Boolean
 
+    ''' <summary>The profile name; the settings folder is LanlaVo-&lt;Profile&gt; under the local application data.</summary>
+    Public ReadOnly Property Profile As String = $"test-{Process.GetCurrentProcess().Id}"
     ''' <summary>Folder the stand-ins keep their data in (logs, board posts…).</summary>
-    Friend ReadOnly DataDir As String = Path.Combine(Path.GetTempPath(), $"lanlavo-tests-{Process.GetCurrentProcess().Id}")
+    Public ReadOnly Property StubDataDirectory As String = Path.Combine(Path.GetTempPath(), $"lanlavo-{Profile}")
 
     Private ReadOnly Variables As New Dictionary(Of String, String) From {
         {"jra", "LANLAVO_JRA_BASE"}, {"ipat", "LANLAVO_IPAT_BASE"}, {"board", "LANLAVO_BOARD_URL"}}
 
     ''' <summary>Base URL of a started stand-in ("http://127.0.0.1:port/"), or Nothing.</summary>
-    Friend Function Url(name As String) As String
+    Public Function Url(name As String) As String
         EnsureStarted()
         Dim u As String = Nothing
         Started.TryGetValue(name, u)
         Return u
     End Function
 
-    Friend Sub EnsureStarted()
+    Public Sub EnsureStarted()
         SyncLock Gate
-            If _done Then Return
-            _done = True
-            AppPaths.UseFolderName($"{AppPaths.AppFolderName}-tests-{Process.GetCurrentProcess().Id}")
+            If _started Then Return
+            _started = True
+            Environment.SetEnvironmentVariable("LANLAVO_PROFILE", Profile)
+            ' What Program.Main does with LANLAVO_PROFILE before the licence check.
+            AppPaths.UseFolderName($"{AppPaths.AppFolderName}-{Profile}")
             If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("LANLAVO_BROWSER")) Then
                 Environment.SetEnvironmentVariable("LANLAVO_BROWSER", "/usr/bin/chromium")
             End If
             For Each name In {"jra", "ipat", "board", "relay", "update"}
                 Try
-                    Started(name) = StubServer.Start(name, 0, DataDir)
+                    Started(name) = StubServer.Start(name, 0, StubDataDirectory)
                 Catch ex As ArgumentException
                     Continue For ' not registered in this build
                 End Try
-                Dim variable As String = Nothing
-                If Variables.TryGetValue(name, variable) Then Environment.SetEnvironmentVariable(variable, Started(name))
-                ' The relay address is a setting, not a variable: it goes into this run's settings.json.
-                If name = "relay" Then
-                    Dim settings = SettingsStore.Load()
-                    settings.Strategy.RelayUrl = Started(name)
-                    SettingsStore.Save(settings)
-                End If
             Next
-            ' An address where nothing answers, for the hosts without a stand-in.
+            ' A closed 127.0.0.1 port for the hosts without a stand-in.
             For Each kv In Variables
-                If Environment.GetEnvironmentVariable(kv.Value) Is Nothing Then
-                    Environment.SetEnvironmentVariable(kv.Value, $"http://127.0.0.1:{StubServer.FreePort()}/")
-                End If
+                Dim u As String = Nothing
+                If Not Started.TryGetValue(kv.Key, u) Then u = $"http://127.0.0.1:{StubServer.FreePort()}/"
+                Environment.SetEnvironmentVariable(kv.Value, u)
             Next
+            ' The relay's address is a setting, not a variable: it goes into this run's settings.json.
+            Dim relay As String = Nothing
+            If Started.TryGetValue("relay", relay) Then
+                Dim settings = SettingsStore.Load()
+                settings.Strategy.RelayUrl = relay
+                SettingsStore.Save(settings)
+            End If
+            Dim folder = AppPaths.SettingsDirectory
+            AddHandler AppDomain.CurrentDomain.ProcessExit,
+                Sub()
+                    Try
+                        Directory.Delete(folder, True)
+                        Directory.Delete(StubDataDirectory, True)
+                    Catch
+                    End Try
+                End Sub
         End SyncLock
     End Sub
 End Module
