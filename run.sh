@@ -50,10 +50,13 @@ case "${1:-test}" in
     base=${LANLAVO_STUB_PORT_BASE:-8700}
     data=${LANLAVO_STUB_DATA:-$ROOT/tmp/stubs}
     mkdir -p "$data"
-    mono stubs/LanlaVo.Stubs/bin/Debug/net48/LanlaVo.Stubs.exe --data "$data" \
-      jra=$((base + 1)) ipat=$((base + 2)) board=$((base + 3)) update=$((base + 5)) >"$data/stubs.log" 2>&1 &
+    # The AI relay's address is a setting: the stub host writes it into this profile's settings.json.
+    settings="${XDG_DATA_HOME:-$HOME/.local/share}/LanlaVo${LANLAVO_PROFILE:+-$LANLAVO_PROFILE}/settings.json"
+    mono stubs/LanlaVo.Stubs/bin/Debug/net48/LanlaVo.Stubs.exe --data "$data" --settings "$settings" \
+      jra=$((base + 1)) ipat=$((base + 2)) board=$((base + 3)) relay=$((base + 4)) update=$((base + 5)) >"$data/stubs.log" 2>&1 &
     stubs=$!
     trap 'kill $stubs 2>/dev/null || true' EXIT
+    for _ in $(seq 50); do grep -q "^ready relay" "$data/stubs.log" 2>/dev/null && break; sleep 0.2; done
     export LANLAVO_JRA_BASE=http://127.0.0.1:$((base + 1))/
     export LANLAVO_IPAT_BASE=http://127.0.0.1:$((base + 2))/
     export LANLAVO_BOARD_URL=http://127.0.0.1:$((base + 3))/
