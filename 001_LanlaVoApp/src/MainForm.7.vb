@@ -139,6 +139,8 @@ Partial Friend NotInheritable Class MainForm
             ElseIf testRaces.Count > 0 Then
                 todayText = $"{testRaces.Count}R {testYen2:#,0}円"
                 todayFore = Theme.BlueColor
+            ElseIf todayOfStrategy.Any(Function(r) r.Outcome = AutoBuyOutcome.DryRun) Then
+                todayText = $"動作確認 {todayOfStrategy.AsEnumerable().Count(Function(r) r.Outcome = AutoBuyOutcome.DryRun)}R"
             ElseIf todayOfStrategy.Count > 0 Then
                 todayText = $"見送り {todayOfStrategy.Count}R"
             End If
