@@ -36,7 +36,7 @@ Partial Friend NotInheritable Class MainForm
         ' サマリバー（上の静かな文）
         Dim todayRecords = _autoLog.Records(day)
         ' Totals come from the log for the picker's date, which is not always today.
-        Dim primaryYen = todayRecords.Where(Function(r) r.Outcome = AutoBuyOutcome.Bought).Sum(Function(r) r.TotalYen)
+        Dim primaryYen = todayRecords.Where(Function(r) r.CountsAsSpent).Sum(Function(r) r.TotalYen)
         Dim testYen = todayRecords.Where(Function(r) r.Outcome = AutoBuyOutcome.Test).Sum(Function(r) r.TotalYen)
 
         ' Running with at least one live strategy means real buying. Running with only test
@@ -97,7 +97,7 @@ Partial Friend NotInheritable Class MainForm
                 Else
                     ' 未判定。すぐに買わずにチャンスを待つためのライブ試算（発売締切に近づけば買える）。
                     Dim e = StrategyEvaluator.Evaluate(s, selData)
-                    Dim msgs = e.FilterReasons.Concat(e.SetSummary.Select(Function(t) t & " …買い方に 組 はありません")).Concat(e.Messages).ToList()
+                    Dim msgs = e.FilterReasons.Concat(e.SetSummary.Select(Function(t) "馬 " & t)).Concat(e.Messages).ToList()
 
                     ' Order matters: missing odds are reported before race conditions, and race
                     ' conditions before the ticket count.
@@ -126,7 +126,7 @@ Partial Friend NotInheritable Class MainForm
 
             ' 今日の実績（このPC の今日の判定ログ）
             Dim todayOfStrategy = todayRecords.Where(Function(r) r.StrategyId = s.FileId).ToList()
-            Dim primaryRaces = todayOfStrategy.Where(Function(r) r.Outcome = AutoBuyOutcome.Bought).ToList()
+            Dim primaryRaces = todayOfStrategy.Where(Function(r) r.CountsAsSpent).ToList()
             Dim testRaces = todayOfStrategy.Where(Function(r) r.Outcome = AutoBuyOutcome.Test).ToList()
             Dim primaryYen2 = primaryRaces.Sum(Function(r) r.TotalYen)
             Dim testYen2 = testRaces.Sum(Function(r) r.TotalYen)
@@ -139,6 +139,8 @@ Partial Friend NotInheritable Class MainForm
             ElseIf testRaces.Count > 0 Then
                 todayText = $"{testRaces.Count}R {testYen2:#,0}円"
                 todayFore = Theme.BlueColor
+            ElseIf todayOfStrategy.Any(Function(r) r.Outcome = AutoBuyOutcome.DryRun) Then
+                todayText = $"動作確認 {todayOfStrategy.AsEnumerable().Count(Function(r) r.Outcome = AutoBuyOutcome.DryRun)}R"
             ElseIf todayOfStrategy.Count > 0 Then
                 todayText = $"見送り {todayOfStrategy.Count}R"
             End If

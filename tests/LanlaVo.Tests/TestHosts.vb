@@ -1,3 +1,4 @@
+Imports LanlaVo.Core.Settings
 Imports LanlaVo.Stubs
 
 ''' <summary>
@@ -51,6 +52,13 @@ Public Module TestHosts
                 If Not Started.TryGetValue(kv.Key, u) Then u = $"http://127.0.0.1:{StubServer.FreePort()}/"
                 Environment.SetEnvironmentVariable(kv.Value, u)
             Next
+            ' The relay's address is a setting, not a variable: it goes into this run's settings.json.
+            Dim relay As String = Nothing
+            If Started.TryGetValue("relay", relay) Then
+                Dim settings = SettingsStore.Load()
+                settings.Strategy.RelayUrl = relay
+                SettingsStore.Save(settings)
+            End If
             Dim folder = AppPaths.SettingsDirectory
             AddHandler AppDomain.CurrentDomain.ProcessExit,
                 Sub()
