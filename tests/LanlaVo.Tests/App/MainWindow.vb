@@ -8,7 +8,7 @@ Imports LanlaVo.Core.Settings
 
 ''' <summary>
 ''' The main window as Program.vb creates it after the licence check, against the JRA stand-in,
-''' with the settings file removed first (defaults, or the ones <c>prepare</c> sets). Its private
+''' with default settings (and the ones <c>prepare</c> sets). Its private
 ''' controls are reached by name; protected input handlers stand in for mouse and keys.
 ''' </summary>
 Friend NotInheritable Class MainWindow
@@ -19,12 +19,11 @@ Friend NotInheritable Class MainWindow
 
     Friend Sub New(Optional prepare As Action(Of AppSettings) = Nothing)
         TestHosts.EnsureStarted()
-        File.Delete(SettingsStore.SettingsPath)
-        If prepare IsNot Nothing Then
-            Dim s As New AppSettings()
-            prepare(s)
-            SettingsStore.Save(s, Nothing)
-        End If
+        ' Default settings, but for the relay's address that TestHosts put in.
+        Dim s As New AppSettings()
+        s.Strategy.RelayUrl = If(TestHosts.Url("relay"), s.Strategy.RelayUrl)
+        prepare?.Invoke(s)
+        SettingsStore.Save(s, Nothing)
         Form = New MainForm()
         Form.Show()
         Form.WindowState = FormWindowState.Normal

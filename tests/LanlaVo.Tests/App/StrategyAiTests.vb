@@ -9,9 +9,7 @@ Public Class StrategyAiTests
     Private Shared ReadOnly Now As New Date(2026, 4, 6, 10, 0, 0)
 
     Private Shared Function RelayUrl() As String
-        TestHosts.EnsureStarted()
-        ' The form reads the address from the run's settings, as here.
-        Return SettingsStore.Load().Strategy.RelayUrl
+        Return TestHosts.Url("relay")
     End Function
 
     Private Shared Function Generate(hw As String, text As String, current As PurchaseStrategy) As StrategyAiResult
