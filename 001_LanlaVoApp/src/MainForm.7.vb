@@ -285,7 +285,7 @@ Partial Friend NotInheritable Class MainForm
 
         ' The target races are registered with the monitor while the window is open.
         _monitor.SetExtraWinRaces(targets.Select(Function(r) r.Key))
-        _win5Form = New Win5Form(Function() _monitor.GetRaces(),
+        _win5Form = New Win5Form(Function() Win5Rules.TargetRaces(_monitor.GetRaces(), day),
                                  Function(key) _monitor.History.Latest(key, BetType.Win),
                                  _settings.Purchase,
                                  _win5Ledger,
