@@ -88,7 +88,7 @@ Partial Friend NotInheritable Class IpatSession
                     Try
                         Dim res = Await w.PurchaseAsync(p).ConfigureAwait(True)
                         ' DryRun is tested first, so a dry-run result is never recorded as Failed
-                        ' or Submitted.
+                        ' or Unknown.
                         status = If(res.DryRun, LedgerStatus.DryRun, If(res.Failed, LedgerStatus.Failed, LedgerStatus.Unknown))
                         msg = res.Message
                     Catch ex As Exception

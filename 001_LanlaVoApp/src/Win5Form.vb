@@ -663,7 +663,7 @@ Friend NotInheritable Class Win5Form
                 report.AppendLine($"・{label}　{entry.Points:#,0}点 {entry.TotalYen:#,0}円　{entry.Message}")
             Next
             ' The reminder is added, and the selection later cleared, only when every entry is
-            ' Unconfirmed. After a dry run or a failure the picks stay for another try.
+            ' Unknown (sent, to be checked). After a dry run or a failure the picks stay for another try.
             If problemEntries.Count = 0 AndAlso entries.All(Function(e) e.Status = LedgerStatus.Unknown) Then
                 report.AppendLine().Append("即PAT の投票履歴で、購入できたかを必ず確かめてください。")
             End If
