@@ -59,6 +59,10 @@ Public Module TestHosts
                 settings.Strategy.RelayUrl = relay
                 SettingsStore.Save(settings)
             End If
+            ' The runner's folder is this process's base folder; the Playwright set-up looks for its
+            ' driver (.playwright) in the program's folder, which is beside the test assembly.
+            GetType(PlaywrightBootstrap).GetField("_baseDir", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).
+                SetValue(Nothing, Path.GetDirectoryName(GetType(PlaywrightBootstrap).Assembly.Location) & Path.DirectorySeparatorChar)
             Dim folder = AppPaths.SettingsDirectory
             AddHandler AppDomain.CurrentDomain.ProcessExit,
                 Sub()

@@ -16,11 +16,6 @@ Public Class AutoBuyIpatTests
 
     Public Sub New()
         TestHosts.EnsureStarted()
-        ' The runner's folder is this process's base directory; the program's files, Playwright's
-        ' driver (.playwright) among them, sit beside the test assembly, as beside LanlaVo.exe.
-        Dim baseDir = GetType(PlaywrightBootstrap).GetField("_baseDir", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-        baseDir.GetValue(Nothing)
-        baseDir.SetValue(Nothing, Path.GetDirectoryName(GetType(IpatSession).Assembly.Location))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -12,10 +12,6 @@ Public Class Win5Tests
 
     Public Sub New()
         TestHosts.EnsureStarted()
-        ' The runner's folder is this process's base folder; the Playwright set-up looks for its
-        ' driver in the program's folder, where it finds it when the program runs.
-        GetType(PlaywrightBootstrap).GetField("_baseDir", BindingFlags.NonPublic Or BindingFlags.Static).
-            SetValue(Nothing, Path.GetDirectoryName(GetType(MainForm).Assembly.Location) & Path.DirectorySeparatorChar)
     End Sub
 
     Private Shared ReadOnly PurchaseLog As String = Path.Combine(TestHosts.StubDataDirectory, "ipat-purchases.jsonl")
