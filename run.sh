@@ -7,7 +7,7 @@ cd "$(dirname "$0")"
 ROOT=$PWD
 
 need=()
-for p in mono-complete xvfb xauth chromium fonts-ipafont-gothic; do
+for p in mono-complete xvfb xauth chromium fonts-ipafont-gothic xdg-utils; do
   dpkg -s "$p" >/dev/null 2>&1 || need+=("$p")
 done
 if [ ${#need[@]} -gt 0 ]; then

@@ -137,7 +137,7 @@ Module AppUpdate
         ' opens http or https addresses.
         If Not IsWebUrl(url) Then Return
         Try
-            System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(url) With {.UseShellExecute = True})
+            ShellOpen(url)
         Catch ex As ComponentModel.Win32Exception
             System.Windows.Forms.MessageBox.Show(owner, $"ブラウザを開けませんでした。{Environment.NewLine}{url}", Caption, System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
         End Try

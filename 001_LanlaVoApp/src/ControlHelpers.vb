@@ -40,3 +40,18 @@ Friend Module ControlHelpers
         cue.Text = text
     End Sub
 End Module
+
+Friend Module ShellLauncher
+    ''' <summary>
+    ''' URL やフォルダーを既定のブラウザ・ファイラーで開く。Windows はシェル（UseShellExecute）、
+    ''' それ以外（Mono）は xdg-open に渡す（Mono のシェル実行は URL を開けない）。
+    ''' 開けなければ Win32Exception。
+    ''' </summary>
+    Friend Sub ShellOpen(target As String)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start(New ProcessStartInfo("xdg-open", $"""{target}""") With {.UseShellExecute = False})
+        Else
+            Process.Start(New ProcessStartInfo(target) With {.UseShellExecute = True})
+        End If
+    End Sub
+End Module

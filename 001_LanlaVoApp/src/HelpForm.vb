@@ -184,9 +184,7 @@ Friend NotInheritable Class HelpForm
     ''' </summary>
     Private Sub OpenUrl(url As String)
         Try
-            ' UseShellExecute must stay True. On .NET it defaults to False, and then the URL is
-            ' treated as a program path and fails to start.
-            Process.Start(New ProcessStartInfo(url) With {.UseShellExecute = True})
+            ShellOpen(url)
         Catch ex As Exception When TypeOf ex Is Win32Exception OrElse TypeOf ex Is InvalidOperationException
             MessageBox.Show(Me, $"開けませんでした: {url}" & Environment.NewLine & ex.Message, "ヘルプ", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try

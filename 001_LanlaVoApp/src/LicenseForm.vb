@@ -140,7 +140,7 @@ Friend NotInheritable Class LicenseForm : Inherits Form
 
     Private Sub OpenUrl(url As String)
         Try
-            Process.Start(New ProcessStartInfo(url) With {.UseShellExecute = True})
+            ShellOpen(url)
         Catch ex As System.ComponentModel.Win32Exception
             MessageBox.Show(Me, $"ブラウザを開けませんでした。{Environment.NewLine}{url}",
                             Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)

@@ -139,8 +139,7 @@ Partial Friend NotInheritable Class MainForm
 
     Private Sub OpenUrl(url As String, what As String)
         Try
-            ' UseShellExecute is needed for a URL to open in the default browser.
-            Process.Start(New ProcessStartInfo(url) With {.UseShellExecute = True})
+            ShellOpen(url)
             AppendLog(_clock.Now, $"{what}を開きました: {url}")
         Catch ex As ComponentModel.Win32Exception
             AppendLog(_clock.Now, $"[注意] {what}を開けませんでした: {ex.Message}")
@@ -263,7 +262,7 @@ Partial Friend NotInheritable Class MainForm
     Private Sub OpenLogFolder()
         Dim dir = AppPaths.EnsureDir(_settings.LogDirectory)
         ' The shell opens the folder itself: Explorer on Windows, the desktop's file manager elsewhere.
-        Process.Start(New ProcessStartInfo(dir) With {.UseShellExecute = True})
+        ShellOpen(dir)
     End Sub
 
     Private Shared Sub SetText(c As Control, text As String)

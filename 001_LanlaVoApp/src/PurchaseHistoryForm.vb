@@ -130,10 +130,10 @@ Friend NotInheritable Class PurchaseHistoryForm
     ''' <summary>証跡のフォルダーをエクスプローラーで開く。</summary>
     Private Sub OpenAuditFolder()
         Try
-            ' Creating the folder first lets Explorer open it even before any record has been
-            ' written. The path is quoted so spaces in it survive.
+            ' Creating the folder first lets the file manager open it even before any record has
+            ' been written.
             Directory.CreateDirectory(_auditDirectory)
-            Process.Start(New ProcessStartInfo("explorer.exe", $"""{_auditDirectory}""") With {.UseShellExecute = True})
+            ShellOpen(_auditDirectory)
         Catch ex As Exception When TypeOf ex Is IOException OrElse
             TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is Win32Exception
             MessageBox.Show(Me, "フォルダーを開けませんでした: " & ex.Message, "購入の証跡",
