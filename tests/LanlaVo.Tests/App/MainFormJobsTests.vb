@@ -405,9 +405,8 @@ Public Class MainFormJobsTests
                     menu.Items.OfType(Of ToolStripMenuItem)().First(Function(i) i.Text = "公式サイト（JRA）を開く").PerformClick()
                     menu.Close()
                     Dim last = w.Field(Of List(Of String))("_logLines").Last()
-                    ' Mono 6 cannot hand a URL to the desktop (Process.Start: "Cannot find the
-                    ' specified file"); elsewhere the line names the address opened.
-                    Assert.Matches($"公式サイト（JRA）を開(きました: {Regex.Escape(JraUrls.TopPage)}|けませんでした)", last)
+                    ' The address is handed to the desktop (xdg-open under Mono) and logged.
+                    Assert.Contains($"公式サイト（JRA）を開きました: {JraUrls.TopPage}", last)
                 End Using
             End Sub)
     End Sub
