@@ -12,7 +12,7 @@ Public Enum BetMethod
     Formation = 2
     Wheel = 3
     ''' <summary>組番を入力（BetTextParseResult で読む）。</summary>
-    Text = 4
+    Text = Normal
 End Enum
 
 End Namespace
