@@ -21,7 +21,7 @@ Partial Friend NotInheritable Class MainForm
         ' Candidate and Skipped entries never reach the rows, so only placed, test and unverified
         ' bets are listed.
         Dim entries = _purchaseLedger.Entries(day).Where(
-            Function(e) e.Status <> LedgerStatus.Prepared AndAlso e.Status <> LedgerStatus.DryRun).ToList()
+            Function(e) e.Status <> LedgerStatus.Prepared AndAlso e.Status <> LedgerStatus.DryRun AndAlso e.Status <> LedgerStatus.Failed).ToList()
         ' ToDictionary throws if two results or races produce the same key string. Only results on
         ' physical competition days are matched.
         Dim resultMap = _results.GetResults(day).Where(
