@@ -106,10 +106,13 @@ Partial Friend NotInheritable Class IpatSession
             If Not betSvc.DryRun Then
                 ' ドライランは購入確定がなく結果ダイアログが出ないため未確認にならない。
                 If Not Await betSvc.DismissResultDialogAsync(10000).ConfigureAwait(True) Then
-                    ' Insufficient funds gets a plain error. Any other missing dialog gets its
-                    ' own exception type, because the bet may have gone through.
+                    ' Insufficient funds, or an error the site shows (the エラー that closes its
+                    ' dialog), gets a plain error. Any other missing dialog gets its own exception
+                    ' type, because the bet may have gone through.
                     If BetAutomationService.LastPurchaseInsufficientFunds Then
                         Throw New Exception("購入金額が足りませんでした ( " & BetAutomationService.LastPurchaseFailure & " )")
+                    ElseIf BetAutomationService.LastPurchaseFailure.Contains("エラー") Then
+                        Throw New Exception("投票できませんでした ( " & BetAutomationService.LastPurchaseFailure & " )")
                     Else
                         Throw New PurchaseUnconfirmedException("購入の OK を押しましたが、投票結果の画面を確認できませんでした。買えている可能性があるため、JRA の投票履歴を確認してください ( 二重購入を防ぐため予約からは外します )。")
                     End If
