@@ -43,7 +43,7 @@ Public Class IpatSite
 
     Public Sub New(dataDir As String)
         _dataDir = dataDir
-        _assetDir = Path.Combine(AppContext.BaseDirectory, "ipat")
+        _assetDir = Path.Combine(Path.GetDirectoryName(GetType(IpatSite).Assembly.Location), "ipat")
         Dim envLimit = Environment.GetEnvironmentVariable("LANLAVO_IPAT_LIMIT")
         If Not String.IsNullOrWhiteSpace(envLimit) Then WriteLimit(Integer.Parse(envLimit.Trim().Replace(",", "")))
         ' Receipt numbers go on from the last one in the log, so a restart does not repeat them.
