@@ -35,6 +35,12 @@ Public Module TestHosts
             Environment.SetEnvironmentVariable("LANLAVO_PROFILE", Profile)
             ' What Program.Main does with LANLAVO_PROFILE before the licence check.
             AppPaths.UseFolderName($"{AppPaths.AppFolderName}-{Profile}")
+            ' The program finds Playwright's driver (.playwright) beside its exe; under the runner
+            ' (-noappdomain) the base directory is the runner's, so it is pointed at this folder,
+            ' where the build copies the driver as it does beside LanlaVo.exe.
+            GetType(MainForm).Assembly.GetType("LanlaVo.App.PlaywrightBootstrap").
+                GetField("_baseDir", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).
+                SetValue(Nothing, Path.GetDirectoryName(GetType(TestHosts).Assembly.Location))
             If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("LANLAVO_BROWSER")) Then
                 Environment.SetEnvironmentVariable("LANLAVO_BROWSER", "/usr/bin/chromium")
             End If
