@@ -33,7 +33,7 @@ Partial Friend NotInheritable Class IpatSession
         Dim placeText As String = If(item.PlaceText, "")
         ' Needs one of the ten listed venues plus a full-width bracketed weekday, e.g.
         ' "中山（日）". Half-width brackets fail.
-        If Not Regex.IsMatch(placeText, "^(札幌|函館|福島|新潟|東京|中山|中京|京都|阪神|小倉)（[日月火水木金土]）$") Then
+        If Not Regex.IsMatch(placeText, "^(" & Core.Models.VenueCatalog.NamePattern & ")（[日月火水木金土]）$") Then
             Throw New Exception($"場名が判定できませんでした ( PlaceText='{item.PlaceText}' )")
         End If
 

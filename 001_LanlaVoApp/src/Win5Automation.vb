@@ -111,7 +111,7 @@ Partial Friend NotInheritable Class Win5Automation
         Public ReadOnly Property Venue As String
             Get
                 ' The first venue name found in CourseR is returned.
-                Dim m = Regex.Match(If(CourseR, ""), "(札幌|函館|福島|新潟|東京|中山|中京|京都|阪神|小倉)")
+                Dim m = Regex.Match(If(CourseR, ""), "(" & Core.Models.VenueCatalog.NamePattern & ")")
                 Return If(m.Success, m.Value, "")
             End Get
         End Property
