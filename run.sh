@@ -31,7 +31,9 @@ case "${1:-test}" in
     runner=$(ls -d "$HOME"/.nuget/packages/xunit.runner.console/2.9.3/tools/net4*/ | tail -1)
     out=$(mktemp)
     set +e
-    xvfb-run -a -s "-screen 0 1600x1000x24" mono "$runner/xunit.console.exe" \
+    # -noreset: an X server that resets when its last client leaves refuses connections for a moment,
+    # and the first window test could land in that moment after a browser test closed its window.
+    xvfb-run -a -s "-screen 0 1600x1000x24 -noreset" mono "$runner/xunit.console.exe" \
       tests/LanlaVo.Tests/bin/Debug/net48/LanlaVo.Tests.dll -parallel none -noappdomain 2>&1 | tee "$out"
     rc=${PIPESTATUS[0]}
     set -e
@@ -62,7 +64,7 @@ case "${1:-test}" in
     export LANLAVO_BOARD_URL=http://127.0.0.1:$((base + 3))/
     export LANLAVO_UPDATE_MANIFEST=${LANLAVO_UPDATE_MANIFEST:-http://127.0.0.1:$((base + 5))/manifest.json}
     cd 001_LanlaVoApp/src/bin/Debug/net48
-    if [ -n "${DISPLAY:-}" ]; then mono LanlaVo.exe; else xvfb-run -a -s "-screen 0 1600x1000x24" mono LanlaVo.exe; fi
+    if [ -n "${DISPLAY:-}" ]; then mono LanlaVo.exe; else xvfb-run -a -s "-screen 0 1600x1000x24 -noreset" mono LanlaVo.exe; fi
     ;;
   *) echo "usage: $0 test|start" >&2; exit 2 ;;
 esac
