@@ -65,6 +65,7 @@ Namespace Purchase
             Dim prevHash As String = ""
             Dim lastSeq As Long = 0
             Dim first As Boolean = True
+            Dim afterUnreadable As Boolean = False
 
             For Each auditFile In AllFiles(directory)
                 result.Files += 1
@@ -84,16 +85,17 @@ Namespace Purchase
 
                     If node Is Nothing Then
                         result.Problems.Add($"{where}: 読めません（壊れています）。")
-                        ' An unreadable line still feeds its hash into the chain. The next line is
-                        ' then compared with what is really on disk, so one damaged line is
-                        ' reported once, not twice.
-                        prevHash = HashOf(line) : first = False
+                        ' The next record's prev and seq point at what this line held before it was
+                        ' damaged, so they are not checked against it: one damaged line is reported
+                        ' once, not three times.
+                        afterUnreadable = True : first = False
                         Continue For
                     End If
                     result.Records += 1
 
                     Dim prev = StrOf(node("prev"))
-                    If first Then
+                    If afterUnreadable Then
+                    ElseIf first Then
                         ' A non-empty prev on the first record found means earlier records are
                         ' gone, for example a deleted older day file.
                         If prev <> "" Then
@@ -113,7 +115,7 @@ Namespace Purchase
                     Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is FormatException OrElse TypeOf ex Is NullReferenceException
                         result.Problems.Add($"{where}: 通し番号がありません。")
                     End Try
-                    If Not first AndAlso seq <> 0 AndAlso seq <> lastSeq Then
+                    If Not first AndAlso Not afterUnreadable AndAlso seq <> 0 AndAlso seq <> lastSeq Then
                         result.Problems.Add($"{where}: 通し番号が飛んでいます（{lastSeq} のはずが {seq}。行が消された可能性があります）。")
                     End If
                     ' Each record expects the next one to be seq + 1. For example, seq 7 means the
@@ -124,7 +126,7 @@ Namespace Purchase
                     CheckFiles(directory, node("data"), where, result)
 
                     prevHash = HashOf(line)
-                    first = False
+                    first = False : afterUnreadable = False
                 Next
             Next
             Return result

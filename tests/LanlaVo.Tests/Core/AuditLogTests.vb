@@ -80,6 +80,16 @@ Public Class AuditLogTests
     End Sub
 
     <Fact>
+    Public Sub ADamagedLineIsReportedOnceAndTheChainGoesOnAfterIt()
+        WriteThree()
+        Assert.True(New PurchaseAuditLog(_dir, _clock).Write("auto.decide", "四件目"))
+        EditLines(Sub(l) l(1) = l(1).Substring(0, 20))
+        Dim r = PurchaseAuditLog.Verify(_dir)
+        Assert.Equal(3, r.Records)
+        Assert.Equal(Path.GetFileName(LogFile()) & " の 2行目: 読めません（壊れています）。", r.Problems.Single())
+    End Sub
+
+    <Fact>
     Public Sub AReplacedEvidenceFileIsReported()
         Dim shot = WriteThree()
         File.WriteAllBytes(shot, {1, 2, 3, 5})
