@@ -32,13 +32,8 @@ Public Class AutoBuyIpatTests
         credentials.Save(New IpatCredentials With {.InetId = "TEST0001", .SubscriberNo = "12345678", .Pin = "1234", .ParsNo = "5678"})
 
         Dim client As New JraClient(New ServerClock)
-        Dim today = client.Clock.Now.Date
-        ' Today's first race on sale with five minutes left (the race list marks only races before sale).
-        Dim race = client.GetVenuesAsync(today, CancellationToken.None).GetAwaiter().GetResult().
-            SelectMany(Function(v) client.GetVenueRacesAsync(today, v.PlaceCode, CancellationToken.None).GetAwaiter().GetResult()).
-            Where(Function(r) r.Status <> RaceSaleStatus.BeforeSale AndAlso r.Status <> RaceSaleStatus.Cancelled AndAlso r.TimeKnown AndAlso
-                              (r.Deadline - client.Clock.Now).TotalSeconds >= 300).
-            OrderBy(Function(r) r.Deadline).First()
+        ' Today's first race on sale with five minutes left.
+        Dim race = StrategyJobsTests.RaceOnSale(client, 300)
         Dim result As (AutoBuyRecord, LedgerEntry) = Nothing
         WinForms.RunSta(
             Sub()
@@ -62,32 +57,26 @@ Public Class AutoBuyIpatTests
         Return result
     End Function
 
-    ''' <summary>Lines in the IPAT stand-in's record of what it sold.</summary>
-    Private Shared Function Sold() As String()
-        Dim file = Path.Combine(TestHosts.StubDataDirectory, "ipat-purchases.jsonl")
-        Return If(IO.File.Exists(file), IO.File.ReadAllLines(file), Array.Empty(Of String)())
-    End Function
-
     <Fact>
     Public Sub AnOnStrategyBuysThroughTheIpatStandIn()
-        Dim before = Sold().Length
+        Dim before = IpatRun.StubLines("ipat-purchases.jsonl").Count
         Dim round = RunRound(False, "1番人気の単勝（ON）")
         Assert.True(round.Record.Outcome = AutoBuyOutcome.Bought, $"{round.Record.Outcome}: {round.Record.Message} {round.Ledger.Message}")
         Assert.Equal(100, round.Record.TotalYen)
         Assert.Equal(LedgerStatus.Confirmed, round.Ledger.Status)
         Assert.StartsWith(AutoBuyPlanner.SourcePrefix, round.Ledger.Source)
         ' The stand-in sold it: one 単勝 line of 100 yen for that race.
-        Dim line = Sold().Skip(before).Single()
-        Assert.Contains("""betType"":""単勝""", line)
-        Assert.Contains("""yen"":100", line)
+        Dim line = IpatRun.StubLines("ipat-purchases.jsonl").Skip(before).Single()
+        Assert.Equal("単勝", line("betType").GetValue(Of String)())
+        Assert.Equal(100, line("yen").GetValue(Of Integer)())
     End Sub
 
     <Fact>
     Public Sub WithTheDryRunSettingItStopsAtTheConfirmation()
-        Dim before = Sold().Length
+        Dim before = IpatRun.StubLines("ipat-purchases.jsonl").Count
         Dim round = RunRound(True, "1番人気の単勝（動作確認）")
         Assert.True(round.Record.Outcome = AutoBuyOutcome.DryRun, $"{round.Record.Outcome}: {round.Record.Message} {round.Ledger.Message}")
         Assert.Equal(LedgerStatus.DryRun, round.Ledger.Status)
-        Assert.Equal(before, Sold().Length)
+        Assert.Equal(before, IpatRun.StubLines("ipat-purchases.jsonl").Count)
     End Sub
 End Class

@@ -65,13 +65,7 @@ Friend NotInheritable Class MainWindow
 
     ''' <summary>Lets the window run (timers, posted work) until the condition holds.</summary>
     Friend Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 40)
-        Dim until = DateTime.UtcNow.AddSeconds(seconds)
-        Do
-            Application.DoEvents()
-            If condition() Then Return
-            Thread.Sleep(50)
-        Loop While DateTime.UtcNow < until
-        Throw New TimeoutException($"waited {seconds} s for: {what}")
+        PumpUntil(condition, what, seconds)
     End Sub
 
     Friend Shared Sub Pump(seconds As Double)
@@ -86,7 +80,6 @@ Friend NotInheritable Class MainWindow
         For Each f In Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot Form).ToList()
             f.Close()
         Next
-        Form.Close()
-        WaitFor(Function() Form.IsDisposed, "the main window to close")
+        CloseMainForm(Form)
     End Sub
 End Class

@@ -30,7 +30,7 @@ Public Class StrategyJobsTests
     End Function
 
     ''' <summary>Today's first race on sale whose deadline is at least <paramref name="minSeconds"/> away, as the monitor lists it.</summary>
-    Private Shared Function RaceOnSale(client As JraClient, minSeconds As Integer) As RaceInfo
+    Friend Shared Function RaceOnSale(client As JraClient, minSeconds As Integer) As RaceInfo
         Dim today = client.Clock.Now.Date
         Dim races As New List(Of RaceInfo)
         For Each v In client.GetVenuesAsync(today, CancellationToken.None).GetAwaiter().GetResult()

@@ -14,12 +14,7 @@ Public Class Win5Tests
         TestHosts.EnsureStarted()
     End Sub
 
-    Private Shared ReadOnly PurchaseLog As String = Path.Combine(TestHosts.StubDataDirectory, "ipat-purchases.jsonl")
     Private Shared ReadOnly LimitFile As String = Path.Combine(TestHosts.StubDataDirectory, "ipat-limit.txt")
-
-    Private Shared Function PurchaseLines() As String()
-        Return If(File.Exists(PurchaseLog), File.ReadAllLines(PurchaseLog), Array.Empty(Of String)())
-    End Function
 
     <Fact>
     Public Sub Win5IsPickedCheckedBoughtRecordedGuardedTriedAndRefusedOverTheLimit()
@@ -94,7 +89,7 @@ Public Class Win5Tests
 
                 Dim picks = legs.Select(Function(l) l.Controls.OfType(Of CheckBox)().Where(Function(c) c.Checked).Select(Function(c) CInt(c.Text)).ToList()).ToList()
                 Dim points = picks.Aggregate(1L, Function(p, l) p * l.Count)
-                Dim bought = PurchaseLines().Length
+                Dim bought = IpatRun.StubLines("ipat-purchases.jsonl").Count
                 Dim buy = Sub(what As String)
                               Dim answered = boxes.Seen.Count
                               place.PerformClick()
@@ -104,8 +99,8 @@ Public Class Win5Tests
 
                 ' Bought: the stand-in logs the combinations, points and yen; the ledger has them as sent.
                 buy("the WIN5 purchase")
-                Dim logged = JsonNode.Parse(PurchaseLines().Last())
-                Assert.Equal(bought + 1, PurchaseLines().Length)
+                Dim logged = IpatRun.StubLines("ipat-purchases.jsonl").Last()
+                Assert.Equal(bought + 1, IpatRun.StubLines("ipat-purchases.jsonl").Count)
                 Assert.Equal("WIN5", CStr(logged("betType")))
                 Assert.Equal(picks.Select(Function(l) String.Join(",", l)), logged("combinations").AsArray().Select(Function(c) CStr(c)))
                 Assert.Equal(points, CLng(logged("points")))
@@ -139,7 +134,7 @@ Public Class Win5Tests
                 Assert.Equal(LedgerStatus.Failed, entry.Status)
                 Assert.Contains("購入限度額を超えているため購入できません。購入可能金額は 100円 です", entry.Message)
                 Assert.Contains(boxes.Seen, Function(t) t.Contains("購入可能金額は 100円 です"))
-                Assert.Equal(bought + 1, PurchaseLines().Length)
+                Assert.Equal(bought + 1, IpatRun.StubLines("ipat-purchases.jsonl").Count)
                 File.WriteAllText(LimitFile, "100000")
 
                 ' 動作確認モード (set in the settings window) stops before 購入する and buys nothing.
@@ -155,7 +150,7 @@ Public Class Win5Tests
                 Assert.Equal(LedgerStatus.DryRun, entry.Status)
                 Assert.True(entry.IsDryRun)
                 Assert.Contains("「購入する」の手前で止めました", entry.Message)
-                Assert.Equal(bought + 1, PurchaseLines().Length)
+                Assert.Equal(bought + 1, IpatRun.StubLines("ipat-purchases.jsonl").Count)
                 Assert.Contains($"購入・要確認 1件 計 {points * 100:#,0}円", ledgerLine.Text)
                 ' Neither the refusal nor the dry run counts as bought: the same picks may still be bought.
                 Assert.Equal("", problems())
