@@ -134,7 +134,7 @@ Public Class MainFormJobsTests
                     Dim nextRace = JraSite.RacesOf(now.Date).Where(Function(r) r.Deadline > now.AddSeconds(5)).
                         OrderBy(Function(r) r.Deadline).FirstOrDefault()
                     If nextRace IsNot Nothing Then
-                        MainWindow.WaitFor(Function() Selected(w) = KeyOf(nextRace), "auto-follow to " & KeyOf(nextRace).ToString())
+                        MainWindow.WaitFor(Function() Selected(w).Equals(KeyOf(nextRace)), "auto-follow to " & KeyOf(nextRace).ToString())
                     End If
 
                     ' Home (arrow keys), a click on the second row, Up: the first race of the day.
@@ -150,7 +150,7 @@ Public Class MainFormJobsTests
                     ' Horse card and win odds; the first race is over, so its odds are final.
                     Dim site = SiteRace(key)
                     Dim table = w.Field(Of HorseTable)("_horseTable")
-                    MainWindow.WaitFor(Function() GridRows(w).Count = site.Horses.Count AndAlso w.Field(Of RaceInfo)("_race", table)?.Horses.Count = site.Horses.Count, "card and win odds")
+                    MainWindow.WaitFor(Function() GridRows(w).Count = site.Horses.Count AndAlso If(w.Field(Of RaceInfo)("_race", table)?.Horses.Count, 0) = site.Horses.Count, "card and win odds")
                     Assert.Equal(site.Horses.Select(Function(h) h.Name), w.Field(Of RaceInfo)("_race", table).Horses.Select(Function(h) h.Name))
                     If site.State(JraSite.JstNow()) = JraSaleState.Finished Then
                         MainWindow.WaitFor(Function() w.Text("_gridInfo").StartsWith("最終オッズ"), "final odds")
