@@ -42,8 +42,7 @@ Partial Friend NotInheritable Class BoardForm
     Private _busy As Boolean
     Private _filling As Boolean
     Private _emptyText As String = "読み込んでいます…"
-    Private _url As String = If(String.IsNullOrWhiteSpace(Environment.GetEnvironmentVariable("LANLAVO_BOARD_URL")),
-        "https://board.example/horse/api/board.php", Environment.GetEnvironmentVariable("LANLAVO_BOARD_URL").Trim())
+    Private _url As String = Core.Jra.JraUrls.BaseFrom(Environment.GetEnvironmentVariable("LANLAVO_BOARD_URL"), "https://board.example/horse/api/board.php")
 
     Public Sub New(store As StrategyStore, settings As AppSettings, clock As IClock,
         importer As Action(Of StrategyShareResult, String), log As Action(Of String))

@@ -44,14 +44,19 @@ Friend NotInheritable Class WrapLabel
         End Set
     End Property
 
+    ' The screen's DPI, read once: Mono has no Control.DeviceDpi.
+    Private Shared ReadOnly ScreenDpiY As Single = ReadScreenDpiY()
+
+    Private Shared Function ReadScreenDpiY() As Single
+        Using g As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+            Return g.DpiY
+        End Using
+    End Function
+
     Private Function Pitch() As Integer
         ' Natural line height is the em size in device pixels. Example: 9 pt at 96 DPI gives
         ' 12 px, times 1.6 is 19.2, rounded up to 20. The result is never below Font.Height.
-        ' The screen's DPI, not Control.DeviceDpi, which Mono does not have.
-        Dim natural As Single
-        Using g As Graphics = Graphics.FromHwnd(IntPtr.Zero)
-            natural = Font.SizeInPoints * g.DpiY / 72.0F
-        End Using
+        Dim natural As Single = Font.SizeInPoints * ScreenDpiY / 72.0F
         Return Math.Max(Font.Height, CInt(Math.Ceiling(natural * _lineRatio)))
     End Function
 

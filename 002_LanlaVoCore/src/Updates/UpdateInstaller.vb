@@ -166,9 +166,9 @@ Namespace Updates
                                 ' If the old process is still running after 20 seconds, startup
                                 ' continues anyway.
                                 ' Mono returns from WaitForExit at once for a process it did not
-                                ' start, so HasExited is polled as well.
+                                ' start, so HasExited is polled instead.
                                 Dim sw = Stopwatch.StartNew()
-                                Do Until prev.WaitForExit(200) OrElse prev.HasExited OrElse sw.ElapsedMilliseconds >= 20000
+                                Do Until prev.HasExited OrElse sw.ElapsedMilliseconds >= 20000
                                     Threading.Thread.Sleep(200)
                                 Loop
                             End Using
