@@ -75,12 +75,7 @@ Public NotInheritable Class BoardSite
             StubServer.Send(ctx, 405, "text/plain", Encoding.UTF8.GetBytes("POST only"))
             Return
         End If
-        Dim req As JsonObject
-        Try
-            req = TryCast(JsonNode.Parse(StubServer.ReadBody(ctx)), JsonObject)
-        Catch ex As JsonException
-            req = Nothing
-        End Try
+        Dim req = StubServer.ReadJsonObject(ctx)
         If req Is Nothing Then
             StubServer.Send(ctx, 400, "text/plain", Encoding.UTF8.GetBytes("JSON object expected"))
             Return

@@ -32,12 +32,7 @@ Public NotInheritable Class RelaySite
             Reply(ctx, 405, New JsonObject From {{"status", "error"}, {"message", "POST only"}})
             Return
         End If
-        Dim req As JsonObject
-        Try
-            req = TryCast(JsonNode.Parse(ReadBody(ctx)), JsonObject)
-        Catch ex As JsonException
-            req = Nothing
-        End Try
+        Dim req = ReadJsonObject(ctx)
         If req Is Nothing Then
             Reply(ctx, 400, New JsonObject From {{"status", "error"}, {"message", "JSON の要求ではありません。"}})
             Return

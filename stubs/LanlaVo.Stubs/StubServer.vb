@@ -129,6 +129,15 @@ Public Module StubServer
         End Using
     End Function
 
+    ''' <summary>The request body as a JSON object; Nothing when it is not one.</summary>
+    Public Function ReadJsonObject(ctx As HttpListenerContext) As Nodes.JsonObject
+        Try
+            Return TryCast(Nodes.JsonNode.Parse(ReadBody(ctx)), Nodes.JsonObject)
+        Catch ex As JsonException
+            Return Nothing
+        End Try
+    End Function
+
     Public Sub Send(ctx As HttpListenerContext, status As Integer, contentType As String, body As Byte())
         ctx.Response.StatusCode = status
         ctx.Response.ContentType = contentType
