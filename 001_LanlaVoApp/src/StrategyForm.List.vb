@@ -73,7 +73,9 @@ Partial Friend NotInheritable Class StrategyForm
                                         End If
                                     End Sub
         AddHandler _grid.CellMouseMove, Sub(s, e) _grid.Cursor = If(e.RowIndex >= 0 AndAlso e.ColumnIndex = 0, Cursors.Hand, Cursors.Default)
-        AddHandler _grid.SelectionChanged, Sub(s, e) ShowDetail()
+        ' Mono's grid clears its selection while the form disposes it, after the detail box is
+        ' gone, so the detail is not redrawn then.
+        AddHandler _grid.SelectionChanged, Sub(s, e) If Not Disposing Then ShowDetail()
         AddHandler _grid.CellDoubleClick, Sub(s, e)
                                               ' The state column is excluded, so clicking the chip
                                               ' never also starts an edit.

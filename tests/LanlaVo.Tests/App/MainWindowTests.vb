@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports System.Text.RegularExpressions
+Imports LanlaVo.Core.Strategies
 
 ''' <summary>
 ''' The program's windows under Mono and Xvfb, begun behind the licence check the way Program does
@@ -176,5 +177,34 @@ Public Class MainWindowTests
         Assert.Contains(lines, Function(l) l.Contains("[注意] WebView2 ランタイムが見つからない"))
         Assert.DoesNotContain(lines, Function(l) l.Contains("ライブ映像を表示できませんでした"))
         Assert.True(SettingsStore.Load().Ui.AutoLive)
+    End Sub
+
+    <Fact>
+    Public Sub StrategyScreenWithASavedStrategyClosesWithoutErrorAndOpensAgain()
+        RunSta(Sub()
+                   Using w As New MainWindow()
+                       Dim store = w.Field(Of StrategyStore)("_strategyStore")
+                       Dim s As New PurchaseStrategy With {.Name = "閉じる確認の買い方", .AmountYen = 200}
+                       s.HorseSets.Add(New StrategyHorseSet With {.Id = "A", .Selector = "popularity", .Ranks = New List(Of Integer) From {1}})
+                       s.Ticket = New StrategyTicket With {.BetType = "単勝", .Structure = "single", .Columns = New List(Of String) From {"A"}}
+                       store.Save(s, Date.Now)
+                       Try
+                           Dim button = ControlWithText(Of ToolButton)(w.Form, "自動購入")
+                           button.PerformClick()
+                           Dim first = OpenForm(Of StrategyForm)()
+                           Dim grid = w.Field(Of DataGridView)("_grid", first)
+                           PumpUntil(Function() grid.SelectedRows.Count = 1, "the saved strategy selected in the list")
+                           ' Closing disposes the list while a row is selected; the detail is not drawn again.
+                           first.Close()
+                           PumpUntil(Function() first.IsDisposed, "the strategy screen to close")
+                           button.PerformClick()
+                           Dim second = OpenForm(Of StrategyForm)()
+                           Assert.NotNull(second)
+                           Assert.NotSame(first, second)
+                       Finally
+                           store.Delete(s)
+                       End Try
+                   End Using
+               End Sub)
     End Sub
 End Class
