@@ -184,9 +184,7 @@ Public Class MainWindowTests
         RunSta(Sub()
                    Using w As New MainWindow()
                        Dim store = w.Field(Of StrategyStore)("_strategyStore")
-                       Dim s As New PurchaseStrategy With {.Name = "閉じる確認の買い方", .AmountYen = 200}
-                       s.HorseSets.Add(New StrategyHorseSet With {.Id = "A", .Selector = "popularity", .Ranks = New List(Of Integer) From {1}})
-                       s.Ticket = New StrategyTicket With {.BetType = "単勝", .Structure = "single", .Columns = New List(Of String) From {"A"}}
+                       Dim s = StrategyJobsTests.QuinellaTop2("閉じる確認の買い方")
                        store.Save(s, Date.Now)
                        Try
                            Dim button = ControlWithText(Of ToolButton)(w.Form, "自動購入")

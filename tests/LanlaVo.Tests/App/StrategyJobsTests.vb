@@ -22,7 +22,7 @@ Public Class StrategyJobsTests
     End Sub
 
     ''' <summary>「1番人気と2番人気の馬連」: the draft the relay makes of that sentence, as the screen saves it.</summary>
-    Private Shared Function QuinellaTop2(name As String) As PurchaseStrategy
+    Friend Shared Function QuinellaTop2(name As String) As PurchaseStrategy
         Dim s As New PurchaseStrategy With {.Name = name, .AmountYen = 100, .Summary = "1番人気と2番人気の馬連"}
         s.HorseSets.Add(New StrategyHorseSet With {.Id = "A", .Selector = "popularity", .Ranks = New List(Of Integer) From {1, 2}})
         s.Ticket = New StrategyTicket With {.BetType = "馬連", .Structure = "box", .Columns = New List(Of String) From {"A"}}
