@@ -56,8 +56,10 @@ Partial Public NotInheritable Class BetAutomationService
                     ' DryRun または購入しない場合は、ここで追加を打ち切る。
                     If DryRun OrElse Not proceedPurchase Then
                         ' Stopping happens at the first split, so splitCount is always 1 here and
-                        ' the arguments are (2, 1).
-                        LastSplitNote = SplitSkippedNote(splitCount + 1, splitCount)
+                        ' the total is the number of batches all trio combinations would need.
+                        Dim totalTrio = normalized.Where(Function(c) c.Length >= 3).Sum(Function(c) BuildTrioCombos(c.ToList()).Count())
+                        Dim totalBatches = (totalTrio + maxTickets - 1) \ maxTickets
+                        LastSplitNote = SplitSkippedNote(totalBatches, splitCount)
                         splitSkippedDueToLimit = True
                         Exit For
                     End If
