@@ -57,7 +57,7 @@ Partial Public NotInheritable Class BetAutomationService
                 Try
                     ' A missing check within 3 seconds is caught so the next frame is tried
                     ' instead of failing at once.
-                    Await fr.Page.WaitForFunctionAsync("() => { const x=document.querySelector('#" & inputId & "'); return x && x.checked; }", Nothing, New PageWaitForFunctionOptions With {.Timeout = 3000}).ConfigureAwait(False)
+                    Await fr.WaitForFunctionAsync("() => { const x=document.querySelector('#" & inputId & "'); return x && x.checked; }", Nothing, New FrameWaitForFunctionOptions With {.Timeout = 3000}).ConfigureAwait(False)
                 Catch ex As Exception
                     reason = "クリック後 #" & inputId & " がチェックされない ( 3秒タイムアウト )"
                     Continue For
