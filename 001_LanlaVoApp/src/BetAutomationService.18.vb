@@ -63,8 +63,8 @@ Partial Public NotInheritable Class BetAutomationService
                 Try
                     ' A click alone is not trusted; this waits up to 3 seconds for the box to
                     ' be checked, and on timeout moves to the next frame.
-                    Await frame.Page.WaitForFunctionAsync($"() => {{ const x=document.querySelector('#{targetId}'); return x && x.checked; }}",
-                                                     Nothing, New PageWaitForFunctionOptions With {.Timeout = 3000}).ConfigureAwait(False)
+                    Await frame.WaitForFunctionAsync($"() => {{ const x=document.querySelector('#{targetId}'); return x && x.checked; }}",
+                                                     Nothing, New FrameWaitForFunctionOptions With {.Timeout = 3000}).ConfigureAwait(False)
                 Catch ex As Exception
                     lastReason = $"クリック後 #{targetId} がチェックされない ( 3秒タイムアウト )"
                     Continue For
