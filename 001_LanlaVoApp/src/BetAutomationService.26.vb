@@ -38,7 +38,10 @@ Partial Public NotInheritable Class BetAutomationService
                         ' The nearest ancestors are checked first, and the loop stops at the first
                         ' level showing a mark, so changing this order changes which element
                         ' decides a win.
-                        Dim ancestorLevels() As String = {"xpath=..", "xpath=../..", "xpath=../../..", "xpath=ancestor::tr[1]", "xpath=ancestor::li[1]", "xpath=ancestor::div[contains(@class,'row')][1]"}
+                        ' A level counts only while it holds no other receipt number than this one.
+                        ' XPath takes no predicate after an abbreviated "..", so parent::* stands for it.
+                        Dim ownRowOnly As String = "[count(.//a[string-length(normalize-space(.))=4 and translate(normalize-space(.),'0123456789','')=''])<=1]"
+                        Dim ancestorLevels() As String = {"xpath=parent::*" & ownRowOnly, "xpath=../parent::*" & ownRowOnly, "xpath=../../parent::*" & ownRowOnly, "xpath=ancestor::tr[1]" & ownRowOnly, "xpath=ancestor::li[1]" & ownRowOnly, "xpath=ancestor::div[contains(@class,'row')][1]" & ownRowOnly}
 
                         For Each level In ancestorLevels
                             Try
