@@ -61,7 +61,11 @@ Partial Public NotInheritable Class BetAutomationService
                 If switched Then
                     Return
                 End If
-                If Environment.TickCount - startTick > 3000 Then
+                Dim elapsed As Long = CLng(Environment.TickCount) - CLng(startTick)
+                If elapsed < 0L Then
+                    elapsed += 4294967296L
+                End If
+                If elapsed > 3000L Then
                     Throw New Exception("枠連: 「ゾロ目」ボタンを押しましたが、ゾロ目の選び方に切り替わりませんでした")
                 End If
                 Await page.WaitForTimeoutAsync(100).ConfigureAwait(False)
