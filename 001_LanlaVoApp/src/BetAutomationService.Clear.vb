@@ -14,11 +14,12 @@ Partial Public NotInheritable Class BetAutomationService
             Return
         End If
         Try
-            ' Setting checked directly fires no change events; errors are ignored.
+            ' Each unchecked box dispatches input and change events so the page model follows; errors
+            ' are ignored.
             Await _page.EvaluateAsync("() => {" & vbLf &
 "  const inputs = Array.from(document.querySelectorAll('input[type=radio],input[type=checkbox]'));" & vbLf &
 "  for (const x of inputs) {" & vbLf &
-"    if (x.checked) x.checked = false;" & vbLf &
+"    if (x.checked) { x.checked = false; x.dispatchEvent(new Event('input', { bubbles: true })); x.dispatchEvent(new Event('change', { bubbles: true })); }" & vbLf &
 "  }" & vbLf &
 "}").ConfigureAwait(False)
         Catch
