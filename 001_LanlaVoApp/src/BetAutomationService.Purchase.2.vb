@@ -81,9 +81,9 @@ Partial Public NotInheritable Class BetAutomationService
         Await WaitVisibleAnyAsync(_page, {"button[ng-click='vm.onSet()']", "button.btn-set:has-text('セット')"},
             PurchaseStepTimeoutMs).ConfigureAwait(False)
         ' JS が「セット」の disabled を解除するまで待機
-        Await _page.WaitForFunctionAsync(
-            "() => { const b=document.querySelector(""button[ng-click='vm.onSet()']""); return b && !b.disabled; }",
-            Nothing, New PageWaitForFunctionOptions With {.Timeout = 10000}).ConfigureAwait(False)
+        Await unitFrame.WaitForFunctionAsync(
+            "() => { const b=document.querySelector(""button[ng-click='vm.onSet()']"") || Array.from(document.querySelectorAll('button.btn-set')).find(x => (x.textContent || '').includes('セット')); return b && !b.disabled; }",
+            Nothing, New FrameWaitForFunctionOptions With {.Timeout = 10000}).ConfigureAwait(False)
 
         Await ClickFirstVisibleAsync(_page, {
             "button[ng-click='vm.onSet()']",
