@@ -347,11 +347,14 @@ Public NotInheritable Class BetCart
     Public Shared Function SplitCartItemForIpatLimits(item As PurchaseCartItem) As List(Of PurchaseCartItem)
         Dim result As New List(Of PurchaseCartItem)()
         If item Is Nothing Then Return result
-        ' Ticket lists are returned unsplit whatever their size. BuildItemsFromCombos builds them
-        ' only up to MaxTicketListPoints tickets.
+        ' Ticket lists within the yen limit are returned unsplit; otherwise only the amount is
+        ' split. BuildItemsFromCombos builds them only up to MaxTicketListPoints tickets.
         If item.IsTicketList Then
-            result.Add(item)
-            Return result
+            Dim tlPoints = CartItemPoints(item)
+            If CLng(item.AmountYen) * tlPoints <= IpatMaxYenPerSubmission OrElse tlPoints > IpatMaxPointsPerSubmission Then
+                result.Add(item)
+                Return result
+            End If
         End If
         Dim allCombos = ExpandCartItemCombos(item) ' 元の買い目集合
         Dim points = Math.Max(1, allCombos.Count)
@@ -737,7 +740,8 @@ Public NotInheritable Class BetCart
         Return New PurchaseCartItem() With {
             .BetType = src.BetType, .Method = method, .Columns = colsClone, .Combo = comboText,
             .AmountYen = amountYen, .RaceLabel = src.RaceLabel, .PlaceText = src.PlaceText,
-            .RaceNoText = src.RaceNoText, .ExpandedTickets = expanded}
+            .RaceNoText = src.RaceNoText, .ExpandedTickets = expanded,
+            .FixedTickets = If(src.FixedTickets Is Nothing, Nothing, src.FixedTickets.ToList())}
     End Function
 
     ''' <summary>選択された買い目一覧を、1点・ボックス・フォーメーション・個別の購入単位へまとめる。
