@@ -668,6 +668,7 @@ Partial Friend NotInheritable Class BoardForm
         If Not res.Ok Then
             If Not append Then
                 _posts.Clear()
+                _hasMore = False
                 FillGrid(selectId)
             End If
             _emptyText = res.Message
