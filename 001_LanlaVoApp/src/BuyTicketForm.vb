@@ -614,8 +614,18 @@ Partial Friend NotInheritable Class BuyTicketForm
         If isBracket <> _lastWasBracket Then keep = New List(Of KeptRow)() Else keep = _rows.Select(Function(r) New KeptRow() With {.Role = r.Role, .Index = r.Index, .Position = r.Position, .Numbers = r.Selected()}).ToList()
         _lastWasBracket = isBracket
 
+        Dim axisBox = _axisPattern.Parent
         _inputPanel.Controls.Clear()
+        For Each r In _rows
+            DisposeRow(r)
+        Next
         _rows.Clear()
+        ' The axis-pattern combo and the Multi box are reused, so they are taken out before their
+        ' old holder is disposed.
+        If axisBox IsNot Nothing Then
+            axisBox.Controls.Clear()
+            axisBox.Dispose()
+        End If
 
         Select Case SelectedMethod
             Case BetMethod.Text
@@ -765,6 +775,7 @@ Partial Friend NotInheritable Class BuyTicketForm
         Dim opponents = Selected(RowRole.Opponents)
         For Each r In _rows.ToList()
             _inputPanel.Controls.Remove(r.Buttons(0).Parent)
+            DisposeRow(r)
             _rows.Remove(r)
         Next
         AddWheelRows()
@@ -778,6 +789,15 @@ Partial Friend NotInheritable Class BuyTicketForm
         _inputPanel.ResumeLayout()
         _building = wasBuilding
         Recalculate()
+    End Sub
+
+    ''' <summary>行のボタンの説明文を外し、行の枠ごとボタンを破棄する。</summary>
+    Private Sub DisposeRow(r As NumberRow)
+        For Each b In r.Buttons
+            _toolTip.SetToolTip(b, Nothing)
+        Next
+        If r.AllButton IsNot Nothing Then _toolTip.SetToolTip(r.AllButton, Nothing)
+        r.Buttons(0).Parent.Dispose()
     End Sub
 
     Private Shared Sub SetSelected(row As NumberRow, cars As List(Of Integer))
@@ -1344,14 +1364,13 @@ Partial Friend NotInheritable Class BuyTicketForm
 
     ''' <summary>追加済みの買い目があるまま閉じるときは確かめる。購入している途中は閉じさせない。</summary>
     Private Sub ConfirmPendingListBeforeClose(sender As Object, e As FormClosingEventArgs)
-        ' With an empty pending list the form closes without a question, even while _placing
-        ' is set.
-        If _pendingOrders.Count = 0 Then Return
         If _placing Then
             ' 購入している途中で画面が消えると、投票がすんだあとの記録がどこに残るかわからなくなる。
             e.Cancel = True
             Return
         End If
+        ' With an empty pending list the form closes without a question.
+        If _pendingOrders.Count = 0 Then Return
 
         Dim answer = MessageBox.Show(Me, $"リストに追加した買い目（{_pendingOrders.Count}セット）を、まだ購入していません。閉じるとリストは消えます。閉じてよいですか？",
                                      "馬券を買う", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
@@ -1564,8 +1583,8 @@ Partial Friend NotInheritable Class BuyTicketForm
         _purchase.Audit?.WriteConfirm("即PATで購入する", args, answered, New JsonObject From {{"orders", PurchaseAuditLog.OrdersJson(orders)}})
         If Not answered Then Return
 
-        ' While _placing is set, presets, AddCombinations, both buttons and closing with a
-        ' pending list are all blocked. It is reset in Finally even if the vote throws.
+        ' While _placing is set, presets, AddCombinations, both buttons and closing are all
+        ' blocked. It is reset in Finally even if the vote throws, and before the form closes.
         _placing = True
         _placeButton.Enabled = False
         Try
@@ -1589,6 +1608,7 @@ Partial Friend NotInheritable Class BuyTicketForm
                 If missed.Count = 0 AndAlso uncertain.Count = 0 Then
                     _pendingOrders.Clear()
                     UpdatePendingListUi()
+                    _placing = False
                     Close()
                 Else
                     Dim report As New List(Of String) From {_raceKey.DisplayName}
