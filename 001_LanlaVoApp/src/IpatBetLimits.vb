@@ -111,9 +111,8 @@ Public Module IpatBetLimits
                                   units As Integer) As List(Of BetPlan)
         Dim list As List(Of Integer) = NormalizeColumn(horses)
         If EnumerateCombos(ordered, list, list, list).Count <= MaxPointsFor(units) Then
-            ' When the box fits in one submission, this returns Nothing instead of a plan
-            ' list, so callers must check for it.
-            Return Nothing
+            ' When the box fits in one submission, this returns a list holding a single plan.
+            Return New List(Of BetPlan) From {MakePlan(ordered, list, list, list)}
         End If
         Return BuildFormationPlans(ordered, list, list, list, units)
     End Function

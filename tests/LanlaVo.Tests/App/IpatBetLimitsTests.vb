@@ -36,8 +36,8 @@ Public Class IpatBetLimitsTests
     End Sub
 
     <Fact>
-    Public Sub BoxThatFitsOneSubmissionGivesNoPlans()
-        Assert.Null(IpatBetLimits.BuildBoxPlans(True, {1, 2, 3, 4, 5, 6}, 1))
+    Public Sub BoxThatFitsOneSubmissionGivesOnePlan()
+        Assert.Equal(120, Assert.Single(IpatBetLimits.BuildBoxPlans(True, {1, 2, 3, 4, 5, 6}, 1)).Points)
         Assert.Equal(336, IpatBetLimits.BuildBoxPlans(True, {1, 2, 3, 4, 5, 6, 7, 8}, 1).Sum(Function(p) p.Points))
     End Sub
 End Class
