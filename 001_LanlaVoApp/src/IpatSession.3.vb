@@ -61,7 +61,14 @@ Partial Friend NotInheritable Class IpatSession
         Else
             loginOk = Await LoginOnlyAsync(creds, True, True).ConfigureAwait(True)
         End If
-        If Not loginOk Then Return Nothing
+        If Not loginOk Then
+            ' A failed fresh login may still have opened a browser; release it before returning.
+            Try
+                Await CleanupLoginSessionAsync("限度額確認").ConfigureAwait(True)
+            Catch
+            End Try
+            Return Nothing
+        End If
 
         Dim result As Integer? = Nothing
         Try
