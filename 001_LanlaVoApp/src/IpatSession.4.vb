@@ -53,6 +53,12 @@ Partial Friend NotInheritable Class IpatSession
                     result.FirstError = "JRAログインに失敗しました。即PATのログイン情報 ( INET-ID・加入者番号・暗証番号・P-ARS番号 ) を確認してください。"
                     progress.ShowError(result.FirstError)
                     AuditWrite("ipat.login", "即PAT にログインできませんでした。購入していません。", Nothing)
+                    If Not keepSession Then
+                        Try
+                            Await CleanupLoginSessionAsync("手動購入").ConfigureAwait(True)
+                        Catch
+                        End Try
+                    End If
                     Return result
                 End If
                 progress.AppendLog("ログイン成功", False)
