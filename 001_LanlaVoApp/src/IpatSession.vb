@@ -180,7 +180,7 @@ Partial Friend NotInheritable Class IpatSession
         Dim mYen = Regex.Match(s, "([0-9]{1,3}(?:,[0-9]{3})*|[0-9]+)\s*円")
         Dim n As Integer
         If mYen.Success AndAlso Integer.TryParse(mYen.Groups(1).Value.Replace(",", ""), n) Then Return n
-        Dim m = Regex.Match(s, "([0-9]{1,3}(?:,[0-9]{3})*|[0-9]+)")
+        Dim m = Regex.Match(s, "([0-9]{1,3}(?:,[0-9]{3})+|[0-9]+)")
         ' Fallback: the first bare number anywhere in the text. This also runs when the 円
         ' number overflows Integer, and then it may pick an earlier, unrelated number.
         If m.Success AndAlso Integer.TryParse(m.Groups(1).Value.Replace(",", ""), n) Then Return n
