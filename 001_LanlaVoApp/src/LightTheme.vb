@@ -266,10 +266,10 @@ Friend Module LightTheme
             ' cbSize tells the control which PARAFORMAT version is being passed.
             pf.cbSize = Marshal.SizeOf(GetType(PARAFORMAT2))
             pf.dwMask = PFM_LINESPACING
-            ' The value is scaled by 20: lines = 1.5 sends 30. CInt rounds half to even, so 1.025
-            ' sends 20.
-            pf.bLineSpacingRule = 5               ' 指定行送り(6ptフォントでも20ptに固定)
-            pf.dyLineSpacing = CInt(lines * 20)
+            ' The value is in twips (20 per pt, 20pt per line): lines = 1.5 sends 600. CInt rounds
+            ' half to even.
+            pf.bLineSpacingRule = 4               ' 指定行送り(6ptフォントでも20ptに固定)
+            pf.dyLineSpacing = CInt(lines * 400)
             ' The array must be allocated with exactly 32 elements to match SizeConst before it
             ' can be marshalled.
             pf.rgxTabs = New Integer(31) {}
@@ -279,10 +279,13 @@ Friend Module LightTheme
             Dim selBegin = box.SelectionStart
             Dim selLength = box.SelectionLength
             box.SelectAll()
-            ' Reading Handle creates the window if it does not exist yet. The return value is
-            ' ignored.
-            SendParaFormat(box.Handle, EM_SETPARAFORMAT, IntPtr.Zero, pf)
-            box.Select(selBegin, selLength)
+            Try
+                ' Reading Handle creates the window if it does not exist yet. The return value is
+                ' ignored.
+                SendParaFormat(box.Handle, EM_SETPARAFORMAT, IntPtr.Zero, pf)
+            Finally
+                box.Select(selBegin, selLength)
+            End Try
         Catch ex As EntryPointNotFoundException
         Catch ex As DllNotFoundException
         End Try
