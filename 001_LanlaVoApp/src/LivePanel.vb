@@ -405,6 +405,10 @@ Friend NotInheritable Class LivePanel
             _placeholder.Visible = True
             RaiseEvent LogMessage(Me, "[注意] WebView2 ランタイムが見つからないため、ライブ映像を画面の中に映せません。")
             Return
+        Catch
+            _body.Controls.Remove(web)
+            web.Dispose()
+            Throw
         End Try
         With web.CoreWebView2.Settings
             .AreDevToolsEnabled = False
