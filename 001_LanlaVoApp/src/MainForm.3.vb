@@ -20,7 +20,12 @@ Partial Friend NotInheritable Class MainForm
         ' タイルは会場名。監視する会場はボタン形のチェックで選び、会場色で塗る
         ' (Theme.VenueColor)。開催名と発売状況はツールチップに出す。
         _venueStrip.SuspendLayout()
+        Dim oldTiles = _venueStrip.Controls.OfType(Of Control)().ToList()
         _venueStrip.Controls.Clear()
+        For Each old In oldTiles
+            _toolTip.SetToolTip(old, Nothing)
+            old.Dispose()
+        Next
         For Each v In venues
             Dim cb As New CheckBox() With {
                 .Text = v.Name,
