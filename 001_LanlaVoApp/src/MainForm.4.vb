@@ -22,7 +22,7 @@ Partial Friend NotInheritable Class MainForm
             parts.Add($"{lastRace.Key.VenueName} {lastRace.Key.RaceNo}R {(If(lastRace.StartTime > now, "まもなく発走", "発走"))} {lastRace.StartTime:HH:mm}")
         End If
         If nextRace IsNot Nothing Then parts.Add($"次 {nextRace.Key.VenueName} {nextRace.Key.RaceNo}R 発走 {nextRace.StartTime:HH:mm}（締切まで {Theme.FormatRemaining(nextRace.Deadline - now).Replace("あと ", "")}）")
-        If lastRace Is Nothing AndAlso nextRace Is Nothing AndAlso races.Count > 0 Then parts.Add("本日のレースは終わりました")
+        If lastRace Is Nothing AndAlso nextRace Is Nothing AndAlso _monitor.GetRaces().Any(Function(r) r.TimeKnown AndAlso _settings.Monitor.IsVenueEnabled(r.Key.PlaceCode)) Then parts.Add("本日のレースは終わりました")
         Return String.Join("　｜　", parts)
     End Function
 
