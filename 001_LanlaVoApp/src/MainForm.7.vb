@@ -18,7 +18,6 @@ Partial Friend NotInheritable Class MainForm
         End If
 
         _autoCheckedAt = now
-        Dim day = _datePicker.Value.Date
         ' Holds both Live and Test strategies, Live first. OrderByDescending on a Boolean puts
         ' True first, and the sort is stable, so each group keeps its original order.
         Dim isLive = _strategies.Where(Function(s) s.Mode = StrategyMode.Buy OrElse s.Mode = StrategyMode.Test).
@@ -34,8 +33,8 @@ Partial Friend NotInheritable Class MainForm
 
         ' 今日の実績（このPC の今日の判定ログ）。
         ' サマリバー（上の静かな文）
-        Dim todayRecords = _autoLog.Records(day)
-        ' Totals come from the log for the picker's date, which is not always today.
+        Dim todayRecords = _autoLog.Records(_clock.Now.Date)
+        ' Totals come from the log for today's date, whatever date the picker shows.
         Dim primaryYen = todayRecords.Where(Function(r) r.CountsAsSpent).Sum(Function(r) r.TotalYen)
         Dim testYen = todayRecords.Where(Function(r) r.Outcome = AutoBuyOutcome.Test).Sum(Function(r) r.TotalYen)
 
