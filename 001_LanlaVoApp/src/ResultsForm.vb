@@ -513,13 +513,15 @@ Friend NotInheritable Class ResultsForm
         ' thread and always marks the list dirty, including after cancellation.
         If _refreshing Then Return
         _refreshing = True
+        Dim day = _datePicker.Value.Date
         Try
-            Await Task.Run(Function() _service.RefreshAsync(_datePicker.Value.Date, _cts.Token))
+            Await Task.Run(Function() _service.RefreshAsync(day, _cts.Token))
         Catch ex As OperationCanceledException
         Finally
             _refreshing = False
             _dirty = True
         End Try
+        If Not _cts.IsCancellationRequested AndAlso _datePicker.Value.Date <> day Then RefreshNow()
     End Sub
 
 End Class
