@@ -56,7 +56,9 @@ Partial Friend NotInheritable Class Win5Automation
 
                 Await _page.WaitForTimeoutAsync(600).ConfigureAwait(True)
             End If
-        Catch
+        Catch ex As Exception
+            Throw New Exception("前の購入予定リストを確実に閉じられませんでした。" _
+                                & Environment.NewLine & "誤ってその買い目を発注しないよう中止します。アプリを起動し直してから、もう一度お試しください。", ex)
         End Try
 
         '3) 購入予定リストがまだ見えていれば、画面を WIN5 のホームへ戻し直す。
