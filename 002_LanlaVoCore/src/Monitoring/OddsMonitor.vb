@@ -182,6 +182,10 @@ Public NotInheritable Class OddsMonitor
         _cts.Cancel()
         Try
             If _loop IsNot Nothing Then Await _loop.ConfigureAwait(False)
+        Catch ex As OperationCanceledException
+            ' 停止依頼による正常終了
+        End Try
+        Try
             ' The schedule reload runs outside the loop task, so it is awaited separately before
             ' the token source is disposed.
             Await _scheduleTask.ConfigureAwait(False)
