@@ -400,9 +400,9 @@ Namespace Purchase
 
                     Dim axis = Valid(_AxisNumbers)
 
-                    ' This uses the same count comparison that ExpandWheel uses to reject the
-                    ' wheel.
-                    If axis.Length <> _AxisNumbers.Count Then problems.Add($"軸に同じ{horseWord}が2回あります")
+                    ' Only a repeated number is reported here. Out-of-range numbers are reported
+                    ' by CheckNumbers above.
+                    If _AxisNumbers.Distinct().Count() <> _AxisNumbers.Count Then problems.Add($"軸に同じ{horseWord}が2回あります")
 
                     If axis.Length = 0 Then
 
@@ -519,7 +519,9 @@ Namespace Purchase
                         Dim yen As Integer
                         If Not Integer.TryParse(token.Replace("円", "").Replace("@", ""), yen) Then
 
-                            result.Errors.Add($"{linePrefix}金額「{token}」が大きすぎます（上限 {MaxUnitYen:#,0}円）")
+                            result.Errors.Add(If(BetSelection.DigitsOnly.IsMatch(token.Replace("円", "").Replace("@", "")),
+                                $"{linePrefix}金額「{token}」が大きすぎます（上限 {MaxUnitYen:#,0}円）",
+                                $"{linePrefix}金額「{token}」が読めません"))
 
                         ElseIf Not BetSelection.IsValidUnit(yen) Then
 
