@@ -173,12 +173,18 @@ Namespace Purchase
         ''' <summary>続いて書く前に、いまの鎖の最後（ここまでの印・通し番号）を知っておく</summary>
         Private Sub EnsureLoaded()
             If _loaded Then Return
-            ' This is marked before reading, so loading is attempted only once per instance.
-            _loaded = True
+            ' This is marked only after reading succeeds, so a failed load is tried again on the next
+            ' Write.
             Dim last = LatestFile(_directory)
-            If last Is Nothing Then Return   ' 初めての記録は印を作る基点から
+            If last Is Nothing Then   ' 初めての記録は印を作る基点から
+                _loaded = True
+                Return
+            End If
             Dim line As String = File.ReadAllLines(last, Utf8).LastOrDefault(Function(l) l.Trim() <> "")
-            If line Is Nothing Then Return
+            If line Is Nothing Then
+                _loaded = True
+                Return
+            End If
             ' The hash is taken even if the line will not parse, matching how Verify chains
             ' through unreadable lines.
             _lastHash = HashOf(line)
@@ -189,6 +195,7 @@ Namespace Purchase
                 ' 最後の行だけ読めないときは、読める行の数で続きを決める
                 _seq = AllFiles(_directory).Sum(Function(f) File.ReadAllLines(f, Utf8).Count(Function(l) l.Trim() <> ""))
             End Try
+            _loaded = True
         End Sub
 
     End Class
