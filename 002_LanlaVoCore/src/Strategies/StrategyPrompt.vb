@@ -45,6 +45,7 @@ Namespace Strategies
                 .Summary = "中山の芝で、出走10頭以上かつ単勝1.0〜1.99倍の馬がいるとき、人気順位の固定10パターンで3連単を1点100円で買う。",
                 .AmountYen = 100
             }
+            s.Notes.Add("1点の金額の指定が無いため100円とした。")
             s.RaceFilters.Add(Cond("race.place", "==", "中山"))
             s.RaceFilters.Add(Cond("race.surface", "==", "芝"))
             s.RaceFilters.Add(Cond("race.headCount", ">=", "10"))
