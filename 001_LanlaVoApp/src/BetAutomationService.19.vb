@@ -55,7 +55,7 @@ Partial Public NotInheritable Class BetAutomationService
                     Await box.ClickAsync().ConfigureAwait(False)
 
                     ' クリック反映待ち
-                    Await fr.Page.WaitForFunctionAsync(
+                    Await fr.WaitForFunctionAsync(
 "() => {
                               const rows = Array.from(document.querySelectorAll(""tr[ng-repeat*='vm.oaRacecard']""));
                               const hasChecked =
@@ -69,7 +69,7 @@ Partial Public NotInheritable Class BetAutomationService
                               return !!hasChecked;
                             }",
                         Nothing,
-                        New PageWaitForFunctionOptions With {.Timeout = 3000}
+                        New FrameWaitForFunctionOptions With {.Timeout = 3000}
                     ).ConfigureAwait(False)
 
                     Return
