@@ -53,6 +53,12 @@ Partial Friend NotInheritable Class IpatSession
                 r.FirstError = "JRA へのログインに失敗しました。即PAT のログイン情報 ( INET-ID・加入者番号・暗証番号・P-ARS番号 ) を確かめてください。"
                 doProgress.ShowError(r.FirstError)
                 AuditWrite("ipat.login", "即PAT にログインできませんでした ( WIN5 )。購入していません。", Nothing)
+                If Not browserReusable Then
+                    Try
+                        Await CleanupLoginSessionAsync("WIN5").ConfigureAwait(True)
+                    Catch
+                    End Try
+                End If
                 Return r
             End If
             doProgress.AppendLog("ログイン成功")
