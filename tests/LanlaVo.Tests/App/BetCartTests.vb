@@ -120,6 +120,13 @@ Public Class BetCartTests
         Dim parts = BetCart.SplitCartItemForIpatLimits(Item("馬連", "ボックス", 150000, {1, 2, 3, 4, 5}))
         Assert.Equal({100000, 50000}, parts.Select(Function(p) p.AmountYen))
         Assert.All(parts, Sub(p) Assert.Equal(10, BetCart.ExpandCartItemCombos(p).Count))
+        ' A list of picked tickets splits its amount the same way and stays that list:
+        ' 16 tickets at 100,000 yen are 62,500 and 37,500 a ticket.
+        Dim list As New PurchaseCartItem With {.BetType = "3連単", .Method = BetCart.TicketListMethod, .AmountYen = 100000,
+                                               .FixedTickets = Enumerable.Range(3, 16).Select(Function(n) $"1-2-{n}").ToList()}
+        parts = BetCart.SplitCartItemForIpatLimits(list)
+        Assert.Equal({62500, 37500}, parts.Select(Function(p) p.AmountYen))
+        Assert.All(parts, Sub(p) Assert.Equal(list.FixedTickets, BetCart.ExpandCartItemCombos(p)))
     End Sub
 
     <Fact>

@@ -458,6 +458,34 @@ Public Class IpatJobsTests
     End Sub
 
     <Fact>
+    Public Sub TicketWindowBuyingOnlyItsInputStaysOpenWhileTheVoteRunsThenCloses()
+        _run.EnsureOpen()
+        IpatRun.Limit = 50000
+        Dim before = IpatRun.StubLines("ipat-purchases.jsonl").Count
+        Dim race = _run.Race()
+        Dim n = _run.Runners()
+        RunSta(Sub()
+                   Dim form As New BuyTicketForm(_run.Purchase, _run.Ledger, New OddsHistoryStore(), _run.Clock, race.Key, Function() race, BetType.Wide)
+                   form.Show()
+                   Try
+                       Controls(Of RadioButton)(form).Single(Function(b) b.Text = "ボックス").Checked = True
+                       Dim row = Controls(Of FlowLayoutPanel)(form).First(Function(p) p.Controls.OfType(Of CheckBox)().Any(Function(b) b.Text = "1"))
+                       For Each b In row.Controls.OfType(Of CheckBox)().Where(Function(x) {n(5), n(6)}.Contains(CInt(x.Tag)))
+                           b.Checked = True
+                       Next
+                       Answering({"OK"}, Sub() ControlWithText(Of Button)(form, "即PATで購入する").PerformClick())
+                       ' The vote now runs with an empty list; closing is refused until it ends.
+                       form.Close()
+                       Assert.False(form.IsDisposed)
+                       PumpUntil(Function() form.IsDisposed, "the window to close once its vote is bought", 120)
+                   Finally
+                       If Not form.IsDisposed Then form.Dispose()
+                   End Try
+               End Sub, 180)
+        Assert.Equal(before + 1, IpatRun.StubLines("ipat-purchases.jsonl").Count)
+    End Sub
+
+    <Fact>
     Public Sub ARefusalForAClosedRaceFailsRatherThanMaybeBought()
         _run.EnsureOpen()
         IpatRun.Limit = 50000

@@ -46,7 +46,12 @@ Public Class AuditLogTests
     <Fact>
     Public Sub ANewWriterContinuesTheChainAndTheNumbering()
         WriteThree()
-        Assert.True(New PurchaseAuditLog(_dir, _clock).Write("auto.decide", "四件目"))
+        Dim log As New PurchaseAuditLog(_dir, _clock)
+        ' While the file is held elsewhere the record is lost, but the next one still continues.
+        Using held As New FileStream(LogFile(), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            Assert.False(log.Write("auto.decide", "書けない"))
+        End Using
+        Assert.True(log.Write("auto.decide", "四件目"))
         Dim r = PurchaseAuditLog.Verify(_dir)
         Assert.True(r.Ok, String.Join(" / ", r.Problems))
         Assert.Equal(4L, JsonNode.Parse(File.ReadAllLines(LogFile()).Last())("seq").GetValue(Of Long)())
