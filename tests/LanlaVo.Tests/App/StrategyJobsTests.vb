@@ -60,12 +60,15 @@ Public Class StrategyJobsTests
         Dim store As New StrategyStore(_dir)
         Dim t0 As New Date(2026, 4, 6, 9, 0, 0)
         store.Save(QuinellaTop2("馬連 1-2"), t0)
-        Dim place As PurchaseStrategy = QuinellaTop2("中山だけ")
-        place.RaceFilters.Add(New StrategyCondition With {.Field = "race.place", .Op = "==", .Value = "中山"})
+        ' A venue the stand-in does not race today (its venues change with the date).
+        Dim racing = LanlaVo.Stubs.JraSite.VenuesOf(LanlaVo.Stubs.JraSite.JstNow().Date)
+        Dim elsewhere = LanlaVo.Stubs.JraSite.VenueNames(Enumerable.Range(1, 10).First(Function(c) Not racing.Contains(c)))
+        Dim place As PurchaseStrategy = QuinellaTop2("開催のない場だけ")
+        place.RaceFilters.Add(New StrategyCondition With {.Field = "race.place", .Op = "==", .Value = elsewhere})
         store.Save(place, t0.AddMinutes(1))
 
         Dim listed = store.LoadAll()
-        Assert.Equal({"馬連 1-2", "中山だけ"}, listed.Select(Function(s) s.Name).ToArray())
+        Assert.Equal({"馬連 1-2", "開催のない場だけ"}, listed.Select(Function(s) s.Name).ToArray())
         Assert.Empty(store.LoadErrors)
 
         Using client As New JraClient(New ServerClock)
@@ -76,7 +79,7 @@ Public Class StrategyJobsTests
             Dim fav = data.Runners.Where(Function(r) r.Popularity = 1 OrElse r.Popularity = 2).Select(Function(r) r.Number).OrderBy(Function(n) n).ToList()
             Assert.Equal($"{fav(0)}={fav(1)}", first.Tickets.Single().Combination)
             Assert.True(first.Tickets.Single().Odds.IsAvailable)
-            ' The stand-in's venues are not 中山, so the second strategy does not match.
+            ' The second strategy names a venue not racing today, so it does not match.
             Assert.False(StrategyEvaluator.Evaluate(listed(1), data).RaceOk)
 
             ' 判定し直す: the same strategy against another race uses that race's odds.
