@@ -1,6 +1,5 @@
 Imports System.Text.Json
 Imports Microsoft.Playwright
-Imports LanlaVo.Core.Storage
 
 Partial Public NotInheritable Class BetAutomationService
 

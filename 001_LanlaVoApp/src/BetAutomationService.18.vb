@@ -4,7 +4,6 @@ Imports System.Runtime.InteropServices
 Imports System.Text.Json
 Imports System.Text.RegularExpressions
 Imports Microsoft.Playwright
-Imports LanlaVo.App.Model
 Imports LanlaVo.Core
 
 Partial Public NotInheritable Class BetAutomationService

@@ -1,8 +1,4 @@
 Imports Microsoft.Playwright
-Imports LanlaVo.Core.Betting
-Imports LanlaVo.Core.Phase1
-Imports LanlaVo.Core.Phase2
-Imports LanlaVo.Phase1
 
 Partial Public NotInheritable Class BetAutomationService
     ''' <summary>

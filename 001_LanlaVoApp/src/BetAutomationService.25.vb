@@ -8,7 +8,7 @@ Partial Public NotInheritable Class BetAutomationService
 
 
     ''' <summary>
-    ''' 当選馬券を画像に保存する ( Requirement: 的中状況撮影 )。
+    ''' 当選馬券を画像に保存する。
     '''   1. DismissNoticeIfPresentAsync で残置 popup を消す
     '''   2. 投票履歴タブへ移動し、 待機 + スクショで一覧状態を debug_list.png に残す
     '''   3. 購入状況を読み取り、 CollectWinningReceiptIdsAsync で当選マーク★付き受付のみ取得

@@ -5,7 +5,7 @@ Imports LanlaVo.Core
 
 Partial Public NotInheritable Class BetAutomationService
 
-#Region "Phase D: 購入サービス"
+#Region "購入サービス"
 
     Private Shared Async Function ClickWakurenFrameAsync(page As IPage, wakuNo As Integer) As Task
 

@@ -2,7 +2,6 @@ Imports System.Net.Http
 Imports System.Security.Cryptography
 Imports System.Text.Json
 Imports Microsoft.Playwright
-Imports LanlaVo.App.ViewModels
 Imports LanlaVo.Core.Models
 
 Partial Friend NotInheritable Class IpatSession

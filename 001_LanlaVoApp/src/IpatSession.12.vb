@@ -2,7 +2,6 @@ Option Strict Off
 Imports Microsoft.Playwright
 Imports System.IO.Compression
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Window
-Imports LanlaVo.Core.Live.Handicap
 Imports LanlaVo.Core.Purchase
 
 Partial Friend NotInheritable Class IpatSession

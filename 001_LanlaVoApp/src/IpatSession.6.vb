@@ -6,7 +6,6 @@ Imports System.Net.Http.Headers
 Imports System.IO.Compression
 Imports Microsoft.Playwright
 Imports System.Text.Json
-Imports LanlaVo.Core.KeibagekiProxyScaffold
 
 Partial Friend NotInheritable Class IpatSession
 

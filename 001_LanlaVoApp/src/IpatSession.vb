@@ -5,7 +5,6 @@ Imports System.Text.RegularExpressions
 Imports Microsoft.Playwright
 Imports LanlaVo.Core.Models
 Imports LanlaVo.Core.Purchase
-Imports LanlaVo.Core.Services
 
 ''' <summary>
 ''' 即PAT（JRA のインターネット投票）のセッション。

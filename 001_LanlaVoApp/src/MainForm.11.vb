@@ -1,7 +1,6 @@
 Imports LanlaVo.Core.Infrastructure
 Imports LanlaVo.Core.Models
 Imports LanlaVo.Core.Monitoring
-Imports LanlaVo.Core.National
 Imports LanlaVo.Core.Purchase
 Imports LanlaVo.Core.Strategies
 Imports LanlaVo.Core.Voting

@@ -5,8 +5,6 @@ Imports System.Text.Json
 Imports System.Text.RegularExpressions
 Imports Microsoft.Playwright
 Imports LanlaVo.Core
-Imports LanlaVo.App.Automation
-Imports LanlaVo.App.Infra
 
 Partial Friend NotInheritable Class Win5Automation
 

@@ -1,6 +1,5 @@
 Imports LanlaVo.Core.Jra
 Imports LanlaVo.Core.Models
-Imports LanlaVo.Core.Sources
 
 Namespace Jra
     Public NotInheritable Class JraParseException

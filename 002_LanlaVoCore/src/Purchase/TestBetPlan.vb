@@ -4,7 +4,7 @@ Imports LanlaVo.Core.Models
 
 Namespace Purchase
 ''' <summary>
-''' テスト用の買い目を作る(#87)。開発の切り分け用 — 各券種と各投票方法が
+''' テスト用の買い目を作る。開発の切り分け用 — 各券種と各投票方法が
 ''' 購入フォームで表示・投票できるかを確かめるための買い目を差し込む。
 ''' <para>
 ''' 出走馬 4 頭に通常・ボックス・フォーメーション(3 連単)・ながし(馬単 /
@@ -115,7 +115,7 @@ Public Module TestBetPlan
         Return If(picked.Count = 4, picked, Nothing)
     End Function
 
-    ''' <summary>枠連用に、出走馬の馬番→枠番を作る(#87)。枠連が発売されていなければ Nothing。</summary>
+    ''' <summary>枠連用に、出走馬の馬番→枠番を作る。枠連が発売されていなければ Nothing。</summary>
     Public Function BracketsOf(horses As IEnumerable(Of HorseEntry),
                                soldBetTypes As IEnumerable(Of BetType)) As IReadOnlyDictionary(Of Integer, Integer)
         ' Returning Nothing makes Build skip the bracket quinella pattern.

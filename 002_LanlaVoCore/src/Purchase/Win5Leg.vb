@@ -10,7 +10,7 @@ Public NotInheritable Class Win5Leg
     ''' <summary>選んでいる馬番。</summary>
     Public Property Horses As New SortedSet(Of Integer)
 
-    ''' <summary>同じレースの写しを作る。horses を渡せばその馬番を、省けば今の馬番を引き継ぐ(#75)。</summary>
+    ''' <summary>同じレースの写しを作る。horses を渡せばその馬番を、省けば今の馬番を引き継ぐ。</summary>
     Public Function Clone(Optional horses As IEnumerable(Of Integer) = Nothing) As Win5Leg
         Dim c As New Win5Leg With {.Race = Race}
         ' The clone gets its own set. An empty horses list gives an empty leg, not the current
