@@ -2,7 +2,7 @@ Imports Microsoft.Playwright
 Imports System.Drawing.Drawing2D
 Partial Public NotInheritable Class BetAutomationService
 
-    Public Async Function BuyNakayamaFixedTrifectaAsync(placeText As String, raceNoText As String, fixedTickets As IEnumerable(Of Integer()), unitText As String, Optional proceedPurchase As Boolean = False) As Task
+    Public Async Function BuyFixedTrifectaAsync(placeText As String, raceNoText As String, fixedTickets As IEnumerable(Of Integer()), unitText As String, Optional proceedPurchase As Boolean = False) As Task
         Dim list = fixedTickets.Select(Function(t) t.ToArray()).ToList()
         If list.Count = 0 Then Throw New Exception("固定パターンがありません。")
         Await EnsureNormalBetAsync().ConfigureAwait(False)

@@ -52,7 +52,7 @@ Partial Public NotInheritable Class BetAutomationService
         If combos.Count = 0 Then Throw New Exception("有効な3連単フォーメーション買い目が作成できませんでした。")
 
         ' Each combination is parsed back into an integer triple in first-second-third order.
-        Await BuyNakayamaFixedTrifectaAsync(placeText, raceNoText, combos.Select(Function(x)
+        Await BuyFixedTrifectaAsync(placeText, raceNoText, combos.Select(Function(x)
                                                                                      Dim parts As String() = x.Split("-"c)
                                                                                      Return New Integer() {Integer.Parse(parts(0)), Integer.Parse(parts(1)), Integer.Parse(parts(2))}
                                                                                  End Function).ToList(), amountText, proceedPurchase).ConfigureAwait(False)

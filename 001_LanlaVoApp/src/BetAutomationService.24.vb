@@ -116,7 +116,7 @@ Partial Public NotInheritable Class BetAutomationService
         For Each ub As Integer In horses
             ' The 120 ms pause spaces out successive horse clicks.
             Await ClickTrioBoxHorseByIdAsync(_page, ub).ConfigureAwait(False)
-            Await _page.WaitForTimeoutAsync(120).ConfigureAwait(False)
+            Await _page.WaitForTimeoutAsync(WinPlaceFormationAfterCheckBoxWaitMs).ConfigureAwait(False)
         Next
 
         ' -----------------------------

@@ -63,7 +63,7 @@ Partial Public NotInheritable Class BetAutomationService
 
                                     ' Only the nearest existing ancestor supplies the log text.
                                     If rowText = "" Then rowText = If(elementClass, "").Replace(vbCrLf, " ").Replace(vbLf, " ").Trim()
-                                    If rowText.Length > WinPlaceFormationAfterCheckBoxWaitMs Then rowText = rowText.Substring(0, WinPlaceFormationAfterCheckBoxWaitMs) & "..."
+                                    If rowText.Length > 120 Then rowText = rowText.Substring(0, 120) & "..."
 
                                     ' Lowercasing lets class names such as "Star" or "HIT-MARK"
                                     ' match. The HTML covers marks that exist only as attributes

@@ -36,7 +36,7 @@ Partial Public NotInheritable Class BetAutomationService
         ' 馬番を順にクリック
         For Each u In uList
             Await ClickTrioBoxHorseByIdAsync(_page, u).ConfigureAwait(False)
-            Await _page.WaitForTimeoutAsync(120).ConfigureAwait(False)
+            Await _page.WaitForTimeoutAsync(WinPlaceFormationAfterCheckBoxWaitMs).ConfigureAwait(False)
         Next
 
         Await SetUnitAndClickSetAsync(unitText).ConfigureAwait(False)

@@ -61,7 +61,7 @@ Partial Friend NotInheritable Class IpatSession
                 Case "3連複"
                     Await betSvc.BuyFixedTrioAsync(placeText, item.RaceNoText, item.FixedTickets.ToList(), unitsText, True).ConfigureAwait(True)
                 Case "3連単"
-                    Await betSvc.BuyNakayamaFixedTrifectaAsync(placeText, item.RaceNoText, item.FixedTickets.Select(Function(ticket)
+                    Await betSvc.BuyFixedTrifectaAsync(placeText, item.RaceNoText, item.FixedTickets.Select(Function(ticket)
                                                                                                                          Dim tri = BetCart.ParseTripleCombo(ticket)
                                                                                                                          Return New Integer() {tri.Item1, tri.Item2, tri.Item3}
                                                                                                                      End Function).ToList(), unitsText, True).ConfigureAwait(True)

@@ -68,7 +68,7 @@ Friend NotInheritable Class OddsGraphForm
     ''' <summary>
     ''' Copies only R, G and B, so any alpha in the theme colour is dropped.
     ''' </summary>
-    Private Shared Function C(col As Color) As ScottPlot.Color
+    Private Shared Function ToPlotColor(col As Color) As ScottPlot.Color
         Return New ScottPlot.Color(col.R, col.G, col.B)
     End Function
 
@@ -77,14 +77,14 @@ Friend NotInheritable Class OddsGraphForm
 
         plt.Axes.DateTimeTicksBottom() ' 横軸を時刻の目盛りにする
 
-        plt.FigureBackground.Color = C(Theme.BgColor)
-        plt.DataBackground.Color = C(Theme.PanelColor)
-        plt.Axes.Color(C(Theme.DimColor))
-        plt.Grid.MajorLineColor = C(Theme.BorderColor)
+        plt.FigureBackground.Color = ToPlotColor(Theme.BgColor)
+        plt.DataBackground.Color = ToPlotColor(Theme.PanelColor)
+        plt.Axes.Color(ToPlotColor(Theme.DimColor))
+        plt.Grid.MajorLineColor = ToPlotColor(Theme.BorderColor)
 
-        plt.Legend.BackgroundColor = C(Theme.RaisedColor)
-        plt.Legend.FontColor = C(Theme.TextColor)
-        plt.Legend.OutlineColor = C(Theme.BorderColor)
+        plt.Legend.BackgroundColor = ToPlotColor(Theme.RaisedColor)
+        plt.Legend.FontColor = ToPlotColor(Theme.TextColor)
+        plt.Legend.OutlineColor = ToPlotColor(Theme.BorderColor)
         plt.Font.Set("Yu Gothic UI")
         ' Added once: each call adds another legend panel, which Clear does not remove.
         plt.ShowLegend(ScottPlot.Edge.Right)
@@ -156,7 +156,7 @@ Friend NotInheritable Class OddsGraphForm
         Dim info = _monitor.GetRace(r)
         If info IsNot Nothing Then
             Dim ln = plt.Add.VerticalLine(info.Deadline.ToOADate())
-            ln.Color = C(Theme.RedColor)
+            ln.Color = ToPlotColor(Theme.RedColor)
             ln.LinePattern = ScottPlot.LinePattern.Dashed
             ln.Text = "締切"
         End If
