@@ -46,7 +46,7 @@ case "${1:-test}" in
     [ "$rc" -eq 0 ] && [ "$total" -gt 0 ]
     ;;
   start)
-    build 001_LanlaVoApp/src/LanlaVoApp.vbproj
+    build src/LanlaVo.App/LanlaVoApp.vbproj
     build stubs/LanlaVo.Stubs/LanlaVo.Stubs.vbproj
     # The stand-ins, each on its own port on 127.0.0.1 (see README).
     base=${LANLAVO_STUB_PORT_BASE:-8700}
@@ -63,7 +63,7 @@ case "${1:-test}" in
     export LANLAVO_IPAT_BASE=http://127.0.0.1:$((base + 2))/
     export LANLAVO_BOARD_URL=http://127.0.0.1:$((base + 3))/
     export LANLAVO_UPDATE_MANIFEST=${LANLAVO_UPDATE_MANIFEST:-http://127.0.0.1:$((base + 5))/manifest.json}
-    cd 001_LanlaVoApp/src/bin/Debug/net48
+    cd src/LanlaVo.App/bin/Debug/net48
     if [ -n "${DISPLAY:-}" ]; then mono LanlaVo.exe; else xvfb-run -a -s "-screen 0 1600x1000x24 -noreset" mono LanlaVo.exe; fi
     ;;
   *) echo "usage: $0 test|start" >&2; exit 2 ;;
