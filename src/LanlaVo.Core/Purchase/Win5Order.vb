@@ -57,8 +57,7 @@ Public NotInheritable Class Win5Order
             ' OrderId is left out, so separately created orders with the same legs and unit
             ' compare equal. Horses are joined in list order, so the same horses in a different
             ' order give a different fingerprint.
-            Dim t = $"WIN5|" & String.Join("|", Legs.Select(Function(l) $"{l.Race}:{String.Join(",", l.Horses)}")) & $"|{UnitYen}"
-            Return t
+            Return $"WIN5|" & String.Join("|", Legs.Select(Function(l) $"{l.Race}:{String.Join(",", l.Horses)}")) & $"|{UnitYen}"
         End Get
     End Property
 

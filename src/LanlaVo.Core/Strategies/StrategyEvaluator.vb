@@ -244,8 +244,7 @@ Namespace Strategies
         ''' <summary>空白を取り除きます。</summary>
         Private Function NoSpace(s As String) As String
             ' Only half-width spaces, ideographic spaces and tabs are removed.
-            Dim t = If(s, "").Replace(" ", "").Replace(ChrW(&H3000), "").Replace(vbTab, "")
-            Return t
+            Return If(s, "").Replace(" ", "").Replace(ChrW(&H3000), "").Replace(vbTab, "")
         End Function
 
         ''' <summary>比べる値が等しいかどうか返します。書き方に左右されないようにします。</summary>
