@@ -347,15 +347,9 @@ Public NotInheritable Class BetCart
     Public Shared Function SplitCartItemForIpatLimits(item As PurchaseCartItem) As List(Of PurchaseCartItem)
         Dim result As New List(Of PurchaseCartItem)()
         If item Is Nothing Then Return result
-        ' Ticket lists within the yen limit are returned unsplit; otherwise only the amount is
-        ' split. BuildItemsFromCombos builds them only up to MaxTicketListPoints tickets.
-        If item.IsTicketList Then
-            Dim tlPoints = CartItemPoints(item)
-            If CLng(item.AmountYen) * tlPoints <= IpatMaxYenPerSubmission OrElse tlPoints > IpatMaxPointsPerSubmission Then
-                result.Add(item)
-                Return result
-            End If
-        End If
+        ' Ticket lists take the same path: within the limits they stay whole, over the yen limit
+        ' only the amount is split. BuildItemsFromCombos builds them only up to MaxTicketListPoints
+        ' tickets.
         Dim allCombos = ExpandCartItemCombos(item) ' 元の買い目集合
         Dim points = Math.Max(1, allCombos.Count)
         Dim total = CLng(item.AmountYen) * points
