@@ -80,6 +80,8 @@ Partial Friend NotInheritable Class MainForm
         ' appears later is still monitored under the empty-means-all rule.
         If enabledIds.Count < boxes.Count Then
             _settings.Monitor.EnabledVenues.UnionWith(enabledIds)
+            ' With none checked, 0 (no venue's code) keeps the set from being empty, which means all.
+            If enabledIds.Count = 0 Then _settings.Monitor.EnabledVenues.Add(0)
         End If
 
         RefreshRaceList()

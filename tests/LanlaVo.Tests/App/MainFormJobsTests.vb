@@ -102,6 +102,11 @@ Public Class MainFormJobsTests
                     Assert.Equal(site.Count - 12, Races(w).Count)
                     tile.Checked = True
                     Assert.Equal(site.Count, Races(w).Count)
+                    ' Unticking every tile leaves no venue, not every venue.
+                    For Each t In strip.Controls.OfType(Of CheckBox)() : t.Checked = False : Next
+                    Assert.Empty(Races(w))
+                    For Each t In strip.Controls.OfType(Of CheckBox)() : t.Checked = True : Next
+                    Assert.Equal(site.Count, Races(w).Count)
 
                     ' A past day: every race listed, all closed; 今日 comes back to today.
                     Dim past = today.AddDays(-3)
