@@ -203,6 +203,7 @@ Public Class JraParsersTests
     <InlineData("14時05分現在", OddsPageState.Live, "14:05:00")>
     <InlineData("現在発売中", OddsPageState.Live, Nothing)>
     <InlineData("最終オッズ（15時40分）", OddsPageState.Final, Nothing)>
+    <InlineData("", OddsPageState.Live, Nothing)>
     Public Sub RefreshLineGivesPageStateAndSiteTime(refresh As String, state As OddsPageState, siteTime As String)
         Dim res = JraParsers.ParseWinPlace(RacePage(refresh, WinPlaceBody()), R11, FetchedAt)
         Assert.Equal(state, res.State)
